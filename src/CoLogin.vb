@@ -1,0 +1,80 @@
+Imports System
+Imports RALNETEC.DataAccess.clsFunctions
+Imports System.Data
+Imports RALNETEC.DataAccess.clsDataAccessFunctions
+
+
+Public Class CoLogin
+    Implements IDisposable
+
+    Public Const ORGANISATION As Integer = 4
+    Public Const PERSON As Integer = 5
+    Private _msLoginName As String
+    Private _msPassword As String
+    Public VErr As VError
+
+    Public Property LoginName()
+        Get
+            Return _msLoginName
+        End Get
+        Set(ByVal Value)
+            _msLoginName = Value
+        End Set
+    End Property
+    Public Property Password()
+        Get
+            Return _msPassword
+        End Get
+        Set(ByVal Value)
+            _msPassword = Value
+        End Set
+    End Property
+    Public Function Login() As DataTable
+        Dim lErrNo As Long
+        Dim sErrDesc As String
+        Try
+            Dim sql As String = "SELECT ClsId,Id,SubClsId,RoleID FROM OrgPerson__Info WHERE LoginNm = " & GetQuote(LoginName) & ""
+            Dim dt As DataTable
+            dt = GetData(sql, "", Nothing, "DataSource").Tables(0)
+            If dt.Rows.Count <> 0 Then
+                If dt.Rows(0).Item(0) = ORGANISATION Then
+                    Dim stringsql As String = "SELECT OrgId FROM Organisation WHERE Password= " & GetQuote(ModVariables.Encrypt(Password), False) & " AND LoginNm = " & GetQuote(LoginName) & ""
+                    sql = stringsql
+                ElseIf dt.Rows(0).Item(0) = PERSON Then
+                    Dim stringsql As String = "SELECT PersonId FROM Person WHERE Password= " & GetQuote(ModVariables.Encrypt(Password), False) & " AND LoginNm = " & GetQuote(LoginName) & ""
+                    sql = stringsql
+                End If
+                Dim i As Object = GetValue(sql, "DataSource")
+                If Not i Is Nothing Then
+                    Return dt
+                Else
+                    Throw (New Exception("ERROR_WRONG_PASSWORD"))
+                End If
+            Else
+                Throw (New Exception("ERROR_WRONG_USERNAME"))
+            End If
+        Catch ex As Exception
+            ErrorLog(Today, "Login", "CoLogin", "Login", ex.Message)
+            VErr = New VError
+            Dim sError As String = ex.Message
+            Select Case sError
+                Case "ERROR_WRONG_PASSWORD"
+                    lErrNo = 17
+                    sErrDesc = ModVariables.GetErrorMessage(lErrNo)
+                    Exit Select
+                Case "ERROR_WRONG_USERNAME"
+                    lErrNo = 16
+                    sErrDesc = ModVariables.GetErrorMessage(lErrNo)
+                    Exit Select
+            End Select
+            VErr.SetErrorMsg(lErrNo, sErrDesc)
+        Finally
+        End Try
+    End Function
+
+#Region " IDisposable Support "
+    Overloads Sub Dispose() Implements IDisposable.Dispose
+        GC.SuppressFinalize(Me)
+    End Sub
+#End Region
+End Class
