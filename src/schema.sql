@@ -49,3 +49,64 @@ CREATE TABLE UserSessionInfo (
     OrgId integer, PostId integer, DesignationId integer, OrgShortName citext,
     LoginTime timestamp, LogoutTime timestamp
 );
+
+-- Records: a Vidya row, its Vidya$Record row and the record's flows. Masters key on RecId.
+CREATE TABLE Vidya (
+    VidId serial PRIMARY KEY,
+    VidClsId smallint, VidSubClsId smallint, VidTypId smallint, VidSubTypId smallint, IdCrDt timestamp
+);
+CREATE TABLE Vidya$Record (RecId integer PRIMARY KEY REFERENCES Vidya);
+CREATE TABLE Record_Flow (
+    FlowId serial PRIMARY KEY,
+    RecId integer REFERENCES Vidya$Record,
+    InwardNo citext, OutwardNo citext, InwardDate timestamp, OutwardDate timestamp,
+    FlowOrder integer, OriginatorState integer, ResponderState integer, PrevFlowId integer
+);
+-- Where an item stands (clsLocation): its parent, under the flag of its kind.
+CREATE TABLE Location (
+    ID integer, ParentFlag smallint, ParentID integer,
+    PRIMARY KEY (ID, ParentFlag)
+);
+
+-- Locations. A parent of 0 stands for none: the foreign key is on its generated NULLIF.
+CREATE TABLE Record$LocationMapping (
+    ID serial PRIMARY KEY,
+    CountryName citext, CountryID integer, StateName citext, StateID integer,
+    DistrictName citext, DistrictID integer, CityName citext, CityID integer,
+    TalukaName citext, TalukaID integer, BlockName citext, BlockID integer,
+    VillageName citext, VillageID integer, PostOfficeName citext, PostOfficeID integer,
+    PanchayatName citext, PanchayatID integer, ISDCode citext, STDCode citext, PinCode citext
+);
+CREATE TABLE Record$Location (
+    LocationID serial PRIMARY KEY,
+    CreatedOfficeId integer, LocationShortName citext, LocationName citext,
+    LocationType integer, GroupType smallint,
+    LocMapID integer CONSTRAINT "FK_Record$Location_Record$LocationMapping" REFERENCES Record$LocationMapping,
+    ParentLocationID integer,
+    ParentLocationRef integer GENERATED ALWAYS AS (NULLIF(ParentLocationID, 0)) STORED
+        CONSTRAINT "FK_Record$Location_Record$Location" REFERENCES Record$Location,
+    FormationDate timestamp, FormationOrderRef citext, FormationOrderDate timestamp,
+    ContactClsID smallint, ContactID integer, CityClass smallint, Area numeric, AreaUnit integer,
+    Population double precision, Address citext, City citext, State citext, StdCode citext, PhoneNo citext,
+    OrgID integer CONSTRAINT "FK_Record$Location_Organisation" REFERENCES Organisation,
+    Status smallint, isExternal smallint, CreatedOn timestamp, ModifiedOn timestamp,
+    Jurisdiction citext, OfficeCode citext, RateCard integer, DDOCode citext, BCOCode citext,
+    LOCNumber citext, LocatedAt integer, ParentLocationId2 integer, DesignationID integer
+);
+CREATE TABLE Record$LocationOPT (
+    PKID serial PRIMARY KEY,
+    ID integer REFERENCES Record$Location ON DELETE CASCADE, ParentID integer, OptLevel integer
+);
+CREATE TABLE Record$LocationHist (
+    ID serial PRIMARY KEY,
+    LocationID integer REFERENCES Record$Location,
+    LocationName citext, LocMapID integer, ParentLocationID integer,
+    FormationDate timestamp, FormationOrderRef citext, FormationOrderDate timestamp,
+    CityClass smallint, Address citext, StdCode citext, PhoneNo citext,
+    Reason smallint, Remarks citext, Status smallint, OfficeCode citext
+);
+CREATE TABLE LocationMapping (LocMapId integer, CategoryId integer);
+CREATE TABLE OfficeConstituencyMapping (
+    ID serial PRIMARY KEY,
+    OfficeID integer REFERENCES Record$Location, ConstituencyID integer, ConstituencyType integer
+);
