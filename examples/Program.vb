@@ -1,7 +1,7 @@
 Imports CoServer
 
 ' A caller of CoServer: it creates an organisation with a login, logs in with it and with a wrong
-' password, and prints what came back.
+' password, creates a budget record through its own subclass, and prints what came back.
 Module Program
     Sub Main()
         Dim lOrg As New Organisation With {.OrgNm = "Example Municipality", .OrgShortNm = "EXM", .City = "Pune",
@@ -15,5 +15,17 @@ Module Program
         Dim lWrong As New CoLogin With {.LoginName = "example", .Password = "guess"}
         lWrong.Login()
         Console.WriteLine("Wrong password: VErr {0} {1}", lWrong.VErr.Code, lWrong.VErr.Description)
+
+        Dim lBudget As New ExampleBudget
+        lBudget.Create()
+        Console.WriteLine("Budget record created: BudgetID={0}", lBudget.LeafID)
     End Sub
 End Module
+
+' VRecordBudget is a base that the library leaves to its callers.
+Class ExampleBudget
+    Inherits VRecordBudget
+    Sub Create()
+        CreateBudget()
+    End Sub
+End Class

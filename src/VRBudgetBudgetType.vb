@@ -140,6 +140,7 @@ Public Class VRBudgetBudgetType
             ' The flag returned here is passed to both CommitTransaction and RollBackTransaction,
             ' so every path must hand over the same value.
             lbTrasacationPending = BeginTransaction()
+            If DuplicateName(BudgetTypeNumber) Then Throw New Exception("ERROR_DUPLICATE_BUDGETNAME")
 
             lsSQL = "INSERT INTO Record$Budget_BudgetTypes" & _
                     "(CreatedOfficeId," &
@@ -324,6 +325,7 @@ Public Class VRBudgetBudgetType
 
         Try
             lbTrasacationPending = BeginTransaction()
+            If DuplicateName(BudgetTypeNumber) Then Throw New Exception("ERROR_DUPLICATE_BUDGETNAME")
             ' CreatedOn and CreatedOfficeId are not written here, so they keep the values set at
             ' creation.
             lsSQL = "UPDATE Record$Budget_BudgetTypes SET" & _

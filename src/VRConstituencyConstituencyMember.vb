@@ -34,10 +34,10 @@ Public Class VRConstituencyConstituencyMember
 
     Public Property ConstituencyMemberID() As Integer
         Get
-            Return _miConstituencyMemberID
+            Return LeafID
         End Get
         Set(ByVal Value As Integer)
-            _miConstituencyMemberID = Value
+            LeafID = Value
         End Set
     End Property
     Public Property CreatedOfficeId As Integer

@@ -110,3 +110,38 @@ CREATE TABLE OfficeConstituencyMapping (
     ID serial PRIMARY KEY,
     OfficeID integer REFERENCES Record$Location, ConstituencyID integer, ConstituencyType integer
 );
+
+-- Budget types, budget records, constituency types and members.
+CREATE TABLE Record$Budget_BudgetTypes (
+    BudgetHeadID serial PRIMARY KEY,
+    CreatedOfficeId integer,
+    CreatedOfficeRef integer GENERATED ALWAYS AS (NULLIF(CreatedOfficeId, 0)) STORED
+        CONSTRAINT "FK_Record$Budget_BudgetTypes_Record$Location" REFERENCES Record$Location,
+    BudgetHeadNumber citext, BudgetHeadName citext, ParentHeadID integer,
+    ParentHeadRef integer GENERATED ALWAYS AS (NULLIF(ParentHeadID, 0)) STORED
+        CONSTRAINT "FK_Record$Budget_BudgetTypes_Record$Budget_BudgetTypes" REFERENCES Record$Budget_BudgetTypes,
+    BudgetType smallint, Remarks citext,
+    OrgID integer CONSTRAINT "FK_Record$Constituency_Types_Organisation" REFERENCES Organisation,
+    CreatedOn timestamp, ModifiedOn timestamp
+);
+CREATE TABLE Record$Budget (BudgetID integer PRIMARY KEY REFERENCES Vidya$Record);
+CREATE TABLE Record$Constituency_Types (
+    ConstituencyTypeID integer PRIMARY KEY REFERENCES Vidya$Record,
+    CreatedOfficeId integer,
+    CreatedOfficeRef integer GENERATED ALWAYS AS (NULLIF(CreatedOfficeId, 0)) STORED
+        CONSTRAINT "FK_Record$Constituency_Types_Record$Location" REFERENCES Record$Location,
+    ConstituencyNo smallint, ConstituencyName citext, District citext, ConstituencyType smallint,
+    OrgID integer CONSTRAINT "FK_Record$Constituency_Types_Organisation" REFERENCES Organisation,
+    CreatedOn timestamp, ModifiedOn timestamp
+);
+CREATE TABLE Record$Constituency_Member (
+    MemberID integer PRIMARY KEY REFERENCES Vidya$Record,
+    CreatedOfficeId integer,
+    CreatedOfficeRef integer GENERATED ALWAYS AS (NULLIF(CreatedOfficeId, 0)) STORED
+        CONSTRAINT "FK_Record$Constituency_Member_Record$Location" REFERENCES Record$Location,
+    ConstituencyTypeID integer
+        CONSTRAINT "FK_Record$Constituency_Member_Record$Constituency_Types" REFERENCES Record$Constituency_Types,
+    MemberName citext, MemberCode citext, AppointmentDate timestamp, EndDate timestamp,
+    OrgID integer CONSTRAINT "FK_Record$Constituency_Types_Organisation" REFERENCES Organisation,
+    CreatedOn timestamp, ModifiedOn timestamp
+);
