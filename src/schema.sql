@@ -110,3 +110,71 @@ CREATE TABLE OfficeConstituencyMapping (
     ID serial PRIMARY KEY,
     OfficeID integer REFERENCES Record$Location, ConstituencyID integer, ConstituencyType integer
 );
+
+-- Departments, deputations, roles with their consoles, object categories (issue 4: J4, J11 to J14).
+-- A parent or office of 0 stands for none: the foreign key is on its generated NULLIF.
+CREATE TABLE Department (
+    DeptID serial PRIMARY KEY,
+    CreatedOfficeID integer, DeptName citext, DeptShortName citext, DeptCode citext, DeptType smallint,
+    DeptHead citext, DeptMinistry citext,
+    ParentID integer,
+    ParentRef integer GENERATED ALWAYS AS (NULLIF(ParentID, 0)) STORED
+        CONSTRAINT "FK_Department_Department" REFERENCES Department,
+    OrgID integer CONSTRAINT "FK_Department_Organisation" REFERENCES Organisation,
+    CreatedByClsID smallint, CreatedByID integer, ModifiedByClsID smallint, ModifiedByID integer,
+    CreatedOn timestamp, ModifiedOn timestamp, Status smallint, DeptHeadID integer
+);
+CREATE TABLE Deputation (
+    DeputationID serial PRIMARY KEY,
+    OfficeName citext, CreatedOfficeId integer,
+    DeptID integer CONSTRAINT "FK_Deputation_Department" REFERENCES Department,
+    OrgID integer CONSTRAINT "FK_Deputation_Organisation" REFERENCES Organisation,
+    CreatedOn timestamp, ModifiedOn timestamp
+);
+ALTER TABLE Person
+    ADD COLUMN DeptID integer CONSTRAINT "FK_Person_Department" REFERENCES Department,
+    ADD COLUMN DeputationID integer CONSTRAINT "FK_Person_Deputation" REFERENCES Deputation;
+
+CREATE TABLE Role (
+    RoleID serial PRIMARY KEY,
+    CreatedOfficeId integer,
+    CreatedOfficeRef integer GENERATED ALWAYS AS (NULLIF(CreatedOfficeId, 0)) STORED
+        CONSTRAINT "FK_Role_Record$Location" REFERENCES Record$Location,
+    RoleName citext CONSTRAINT "UK_RoleName" UNIQUE,
+    ConsoleName citext, Remarks citext,
+    OrgID integer CONSTRAINT "FK_Role_Organisation" REFERENCES Organisation,
+    CreatedOn timestamp, ModifiedOn timestamp, DefaultPage citext
+);
+-- The menu entries of a role; ParentId is the ConsoleId of the entry above, 0 at the top.
+CREATE TABLE ConsoleGroups (
+    ConsoleId serial PRIMARY KEY,
+    RoleId integer CONSTRAINT "FK_ConsoleGroups_Role" REFERENCES Role,
+    ItemName citext, ConsoleLevel citext, URL citext, DisplayName citext, ImagePath citext, ToolTip citext,
+    ConsoleIndex integer, Privilege integer, ParentId integer
+);
+
+-- Categories form a tree; OfficeCategoryHierarchy is read but written by no SQL of the library.
+CREATE TABLE ObjectCategory (
+    CategoryID serial PRIMARY KEY,
+    CreatedOfficeId integer,
+    CreatedOfficeRef integer GENERATED ALWAYS AS (NULLIF(CreatedOfficeId, 0)) STORED
+        CONSTRAINT "FK_ObjectCategory_Record$Location" REFERENCES Record$Location,
+    CategoryName citext CONSTRAINT "UK_ObjectCategoryName" UNIQUE,
+    CategoryShortName citext CONSTRAINT "UK_ObjectCategoryShortName" UNIQUE,
+    Description citext,
+    ParentID integer,
+    ParentRef integer GENERATED ALWAYS AS (NULLIF(ParentID, 0)) STORED
+        CONSTRAINT "FK_ObjectCategory_ObjectCategory" REFERENCES ObjectCategory,
+    OrgID integer CONSTRAINT "FK_ObjectCategory_Organisation" REFERENCES Organisation,
+    CreatedOn timestamp, ModifiedOn timestamp, CategoryLevel integer, OfficeCategoryHierarchy citext DEFAULT ''
+);
+-- The one mapping row of each category.
+CREATE TABLE CategoryMapping (
+    CategoryId integer PRIMARY KEY,
+    ClsId smallint, SubClsId smallint, TypeId smallint, SubTypeId smallint, ObjectId integer,
+    DeptId integer CONSTRAINT "FK_CategoryMapping_Department" REFERENCES Department,
+    Severity smallint, Nature smallint, FormId integer
+);
+-- The level of a new child of the category: one below its parent's, 1 at the top (parent 0).
+CREATE FUNCTION dbo.GetCategoryLevel(integer) RETURNS integer
+    LANGUAGE sql STABLE AS 'SELECT coalesce((SELECT CategoryLevel FROM ObjectCategory WHERE CategoryID = $1), 0) + 1';
