@@ -150,8 +150,11 @@ Namespace RALNETEC.DataAccess
         End Function
 
         ' SQL Server's "SELECT TOP n ..." becomes "SELECT ... LIMIT n" at the end of its own query,
-        ' and "Exec proc args" becomes "SELECT * FROM proc(args)".
+        ' "Exec proc args" becomes "SELECT * FROM proc(args)", and a bracketed name outside quotes,
+        ' [Dept]]Name], becomes the quoted name "dept]name" (lower case, as unquoted names are stored).
         Private Shared Function ToPostgres(ByVal psSql As String) As String
+            psSql = Regex.Replace(psSql, "'(?:[^']|'')*'|(?<![\w\]])\[((?:[^\]]|\]\])*)\]", _
+                Function(m) If(m.Groups(1).Success, """" & m.Groups(1).Value.Replace("]]", "]").Replace("""", """""").ToLowerInvariant() & """", m.Value))
             Dim exec As Match = Regex.Match(psSql, "^\s*exec\s+(\w+)\s+(.*)$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             If exec.Success Then psSql = "SELECT * FROM " & exec.Groups(1).Value & "(" & exec.Groups(2).Value & ")"
             Dim top As Match = Regex.Match(psSql, "\bselect\s+top\s+(\d+)\s+", RegexOptions.IgnoreCase)
