@@ -16,11 +16,13 @@ Public Class LoginTests
     <Fact>
     Sub PersonLogsInWithItsRole()
         Dim lsLogin As String = Unique("person")
-        Dim liPersonId As Integer = NewPerson(lsLogin, "pw2")
+        Dim lRole As New Role With {.RoleName = Unique("Clerk"), .OrgID = NewOrganisation()}
+        lRole.CreateRole()
+        Dim liPersonId As Integer = NewPerson(lsLogin, "pw2", ", RoleID", ", " & lRole.RoleID)
         Dim ldt As DataTable = New CoLogin With {.LoginName = lsLogin, .Password = "pw2"}.Login()
         Assert.Equal(CoLogin.PERSON, CInt(ldt.Rows(0)("ClsId")))
         Assert.Equal(liPersonId, CInt(ldt.Rows(0)("Id")))
-        Assert.Equal(7, CInt(ldt.Rows(0)("RoleID")))
+        Assert.Equal(lRole.RoleID, CInt(ldt.Rows(0)("RoleID")))
     End Sub
 
     <Fact>

@@ -27,8 +27,8 @@ Module TestData
 
     ''' <summary>Writes a Person row; the password is stored encrypted, as the library keeps it.</summary>
     Function NewPerson(ByVal psLogin As String, ByVal psPassword As String, Optional ByVal psColumns As String = "", Optional ByVal psValues As String = "") As Integer
-        Return clsDataAccessFunctions.AddData("INSERT INTO Person (Name, ShortName, LoginNm, Password, RoleID" & psColumns & ") VALUES (" & _
+        Return clsDataAccessFunctions.AddData("INSERT INTO Person (Name, ShortName, LoginNm, Password" & psColumns & ") VALUES (" & _
             clsFunctions.GetQuote(psLogin) & "," & clsFunctions.GetQuote(psLogin) & "," & clsFunctions.GetQuote(psLogin) & "," & _
-            clsFunctions.GetQuote(New CoUtility.Security().Encrypt(psPassword)) & ", 7" & psValues & ")")
+            clsFunctions.GetQuote(New CoUtility.Security().Encrypt(psPassword)) & psValues & ")")
     End Function
 End Module
