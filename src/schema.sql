@@ -110,3 +110,131 @@ CREATE TABLE OfficeConstituencyMapping (
     ID serial PRIMARY KEY,
     OfficeID integer REFERENCES Record$Location, ConstituencyID integer, ConstituencyType integer
 );
+
+-- Record masters (issue 5): each master's key is its record's LeafID (Vidya$Record.RecId).
+CREATE TABLE Record$Allowance (
+    AllowanceID integer PRIMARY KEY REFERENCES Vidya$Record,
+    CreatedOfficeID integer, Amount double precision, PayMode smallint, CityClass smallint, Remarks citext,
+    ValidFromDate timestamp, ValidTillDate timestamp, CreatedByClsID smallint, CreatedByID integer,
+    ModifiedByClsID smallint, ModifiedByID integer, CreatedOn timestamp, ModifiedOn timestamp,
+    Flag smallint, OrgId integer
+);
+CREATE TABLE Record$Cadre (
+    CadreID integer PRIMARY KEY REFERENCES Vidya$Record,
+    CreatedOfficeID integer, CadreName citext, CadreShortName citext, CreatedByClsID smallint, CreatedByID integer,
+    ModifiedByClsID smallint, ModifiedByID integer, CreatedOn timestamp, ModifiedOn timestamp, Status smallint, OrgId integer
+);
+CREATE TABLE Record$DepartmentExam (
+    DeptExamID integer PRIMARY KEY REFERENCES Vidya$Record,
+    CreatedOfficeID integer, DeptExamName citext, DesignationID integer, ExamType smallint, IsGazetted smallint,
+    Subjects citext, FromDate timestamp, ToDate timestamp, CreatedByClsID smallint, CreatedByID integer,
+    ModifiedByClsID smallint, ModifiedByID integer, CreatedOn timestamp, ModifiedOn timestamp, Status smallint, OrgId integer
+);
+-- A misc entry's parent of 0 stands for none: the foreign key is on its generated NULLIF.
+CREATE TABLE Record$Misc (
+    MiscID integer PRIMARY KEY REFERENCES Vidya$Record,
+    CreatedOfficeId integer, MiscCode citext, MiscName citext, Remarks citext, ParentID integer,
+    ParentRef integer GENERATED ALWAYS AS (NULLIF(ParentID, 0)) STORED
+        CONSTRAINT "FK_Record$Misc_Record$Misc" REFERENCES Record$Misc,
+    Flag smallint, OrgID integer, CreatedOn timestamp, ModifiedOn timestamp
+);
+CREATE TABLE Record$GIS (
+    GISID integer PRIMARY KEY REFERENCES Vidya$Record,
+    CreatedOfficeID integer,
+    EmpClassID integer CONSTRAINT "FK_Record$GIS_Record$Misc" REFERENCES Record$Misc,
+    CompRate citext, PremiumRate citext, ValidFromDate timestamp, ValidTillDate timestamp, Remarks citext,
+    CreatedByClsID smallint, CreatedByID integer, ModifiedByClsID smallint, ModifiedByID integer,
+    CreatedOn timestamp, ModifiedOn timestamp, Status smallint, OrgId integer
+);
+CREATE TABLE Record$GPFSeries (
+    GPFSeriesID integer PRIMARY KEY REFERENCES Vidya$Record,
+    CreatedOfficeID integer, GPFSeriesName citext, LocationID integer, Remarks citext,
+    CreatedByClsID smallint, CreatedByID integer, ModifiedByClsID smallint, ModifiedByID integer,
+    CreatedOn timestamp, ModifiedOn timestamp, Status smallint, OrgId integer
+);
+-- GetHoliday filters the location under the names OfficeID and OfficeName.
+CREATE TABLE Record$Holiday (
+    HolidayID integer PRIMARY KEY REFERENCES Vidya$Record,
+    CreatedOfficeID integer, HolidayDate timestamp, LocationCriteria smallint, LocationID integer, LocationName citext,
+    OfficeID integer GENERATED ALWAYS AS (LocationID) STORED,
+    OfficeName citext GENERATED ALWAYS AS (LocationName) STORED,
+    HolidayType smallint, CityName citext, Description citext, CreatedByClsID smallint, CreatedByID integer,
+    ModifiedByClsID smallint, ModifiedByID integer, CreatedOn timestamp, ModifiedOn timestamp, Status smallint, OrgId integer
+);
+CREATE TABLE Record$Leave (
+    LeaveID integer PRIMARY KEY REFERENCES Vidya$Record,
+    CreatedOfficeID integer, LeaveName citext, LeaveShortName citext, Entitlement integer, TribalArea smallint,
+    Remarks citext, ApplicableFromDate timestamp, ApplicableToDate timestamp, CreatedByClsID smallint, CreatedByID integer,
+    ModifiedByClsID smallint, ModifiedByID integer, CreatedOn timestamp, ModifiedOn timestamp, Status smallint,
+    LeavesPerYear real, CreditLimit real, NoticePeriod real, NoOfTimesPerYear integer, MaxLeavesDuringService real,
+    MaxLeavesInSingleStreach real, MaxLeavesWithoutMC real, LeaveCarryForward smallint, Encashable smallint, OrgId integer
+);
+CREATE TABLE Record$PayCommission (
+    PayCommissionID integer PRIMARY KEY REFERENCES Vidya$Record,
+    CreatedOfficeID integer, PayCommissionName citext, EffectiveDate timestamp, TillDate timestamp,
+    CreatedByClsID smallint, CreatedByID integer, ModifiedByClsID smallint, ModifiedByID integer,
+    CreatedOn timestamp, ModifiedOn timestamp, Status smallint, OrgId integer
+);
+CREATE TABLE Record$Scale (
+    ScaleID integer PRIMARY KEY REFERENCES Vidya$Record,
+    CreatedOfficeID integer,
+    PayCommissionID integer CONSTRAINT "FK_Record$Scale_Record$PayCommission" REFERENCES Record$PayCommission,
+    StartBasic citext, Increment1 citext, Basic1 citext, Increment2 citext, Basic2 citext, Increment3 citext,
+    Basic3 citext, Increment4 citext, Basic4 citext, Increment5 citext, EndBasic citext,
+    CreatedByClsID smallint, CreatedByID integer, ModifiedByClsID smallint, ModifiedByID integer,
+    CreatedOn timestamp, ModifiedOn timestamp, Status smallint, OrgId integer
+);
+CREATE TABLE Record$Stream (
+    StreamID integer PRIMARY KEY REFERENCES Vidya$Record,
+    CreatedOfficeID integer, StreamName citext, ParentID integer, StreamType citext,
+    CreatedByClsID smallint, CreatedByID integer, ModifiedByClsID smallint, ModifiedByID integer,
+    CreatedOn timestamp, ModifiedOn timestamp, Status smallint, OrgId integer
+);
+CREATE TABLE Record$Qualification (
+    QualificationID integer PRIMARY KEY REFERENCES Vidya$Record,
+    CreatedOfficeID integer, QualificationType citext,
+    StreamID integer CONSTRAINT "FK_Record$Qualification_Record$Stream" REFERENCES Record$Stream,
+    CreatedByClsID smallint, CreatedByID integer, ModifiedByClsID smallint, ModifiedByID integer,
+    CreatedOn timestamp, ModifiedOn timestamp, Status smallint, OrgId integer
+);
+CREATE TABLE Record$Religion (
+    ReligionID integer PRIMARY KEY REFERENCES Vidya$Record,
+    CreatedOfficeID integer, ReligionName citext, ShortName citext, ParentID integer, ApplicableDate timestamp,
+    PercentOfReservation double precision, Flag smallint, OrgID integer, CreatedByClsID smallint, CreatedByID integer,
+    ModifiedByClsID smallint, ModifiedByID integer, CreatedOn timestamp, ModifiedOn timestamp, Status smallint, Remark citext
+);
+CREATE TABLE Record$ReligionHist (
+    ID serial PRIMARY KEY,
+    ReligionID integer REFERENCES Record$Religion,
+    ReligionName citext, ShortName citext, ParentID integer, ApplicableDate timestamp,
+    PercentOfReservation double precision, Flag smallint, Status smallint
+);
+-- DeleteReligion looks for the religion or caste among persons and experts.
+ALTER TABLE Person ADD COLUMN ReleigionId integer;
+CREATE TABLE Person$Expert (ID serial PRIMARY KEY, CasteId integer);
+
+-- SQL Server's DATEPART under its short names ('m', 'yy'...), as GetHoliday calls it.
+CREATE FUNCTION dbo.getDATEPART(pPart text, pDate timestamp) RETURNS integer
+    LANGUAGE sql IMMUTABLE AS $$
+SELECT date_part(CASE lower(pPart)
+    WHEN 'yy' THEN 'year' WHEN 'yyyy' THEN 'year' WHEN 'qq' THEN 'quarter' WHEN 'q' THEN 'quarter'
+    WHEN 'mm' THEN 'month' WHEN 'm' THEN 'month' WHEN 'dy' THEN 'doy' WHEN 'y' THEN 'doy'
+    WHEN 'dd' THEN 'day' WHEN 'd' THEN 'day' WHEN 'wk' THEN 'week' WHEN 'ww' THEN 'week'
+    WHEN 'hh' THEN 'hour' WHEN 'mi' THEN 'minute' WHEN 'n' THEN 'minute' WHEN 'ss' THEN 'second'
+    WHEN 's' THEN 'second' ELSE pPart END, pDate)::integer
+$$;
+-- The number of holiday dates after pFrom up to pTo (GetNextWorkingDay adds them to its target).
+CREATE FUNCTION dbo.getHoliday(pFrom timestamp, pTo timestamp) RETURNS integer
+    LANGUAGE sql STABLE AS $$
+SELECT count(DISTINCT HolidayDate::date)::integer FROM Record$Holiday
+WHERE HolidayDate::date > pFrom::date AND HolidayDate::date <= pTo::date
+$$;
+-- The day itself when it is no holiday, else the first day after it that is none.
+CREATE FUNCTION dbo.isWorkingDay(pDay timestamp) RETURNS timestamp
+    LANGUAGE plpgsql STABLE AS $$
+BEGIN
+    WHILE EXISTS (SELECT 1 FROM Record$Holiday WHERE HolidayDate::date = pDay::date) LOOP
+        pDay := pDay + interval '1 day';
+    END LOOP;
+    RETURN pDay;
+END $$;
