@@ -416,7 +416,7 @@ Public Class VRecordGPFSeries
                 ' the exception is caught, and the later properties keep their defaults.
                 .CreatedOfficeID = pdtGPFSeries.Rows(0).Item("CreatedOfficeID")
                 .GPFSeriesName = pdtGPFSeries.Rows(0).Item("GPFSeriesName")
-                .LocationID = pdtGPFSeries.Rows(0).Item("LocationID")
+                .LocationID = IIf(IsDBNull(pdtGPFSeries.Rows(0).Item("LocationID")), 0, pdtGPFSeries.Rows(0).Item("LocationID"))
                 .Remarks = pdtGPFSeries.Rows(0).Item("Remarks")
                 .CreatedByClsID = pdtGPFSeries.Rows(0).Item("CreatedByClsID")
                 .CreatedByID = pdtGPFSeries.Rows(0).Item("CreatedByID")

@@ -154,7 +154,7 @@ Public Class VRecordMisc
             ' above 0.
             If DuplicateName(MiscName, -1) = True Then
 
-                Throw New Exception("'ERROR_DUPLICATE_MISCNAME'")
+                Throw New Exception("ERROR_DUPLICATE_MISCNAME")
 
             End If
 
@@ -453,7 +453,7 @@ Public Class VRecordMisc
             ' A child entry blocks the delete. When GetValue finds no row, Nothing compares as 0
             ' and the delete continues.
             If liMiscId > 0 Then
-                Err.Raise(25, , "'FK_Record$Misc_Record$Misc'")
+                Err.Raise(25, , "FK_Record$Misc_Record$Misc")
 
             End If
             ' The row and its base record are deleted inside one transaction, so a failure in

@@ -98,8 +98,10 @@ Public MustInherit Class Vidya
             ' The key returned by AddData becomes LeafID, which later updates, reads and deletes
             ' use.
             LeafID = AddData(lsSQL, "Vidya", "DataSource")
+            CommitTransaction(lbTrasacationPending)
         Catch oExp As Exception
             ErrorLog(Today, "Vidya", "Vidya", "CreateVidya", oExp.Message)
+            RollBackTransaction(lbTrasacationPending)
             ' Unlike VRBudgetBudgetType, failures here are logged and then raised to the caller.
             Err.Raise(Err.Number, Err.Source, Err.Description)
         End Try
