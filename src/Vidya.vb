@@ -101,6 +101,7 @@ Public MustInherit Class Vidya
             CommitTransaction(lbTrasacationPending)
         Catch oExp As Exception
             ErrorLog(Today, "Vidya", "Vidya", "CreateVidya", oExp.Message)
+            RollBackTransaction(lbTrasacationPending)
             ' Unlike VRBudgetBudgetType, failures here are logged and then raised to the caller.
             Err.Raise(Err.Number, Err.Source, Err.Description)
         End Try
