@@ -312,7 +312,7 @@ Public Class MstPost
             lsSql = " SELECT Mst_PostArea.*, isnull(RLOC.LocationShortName,'') LocationShortName" & _
                     " FROM Mst_PostArea " & _
                     " Left Outer join Record$Location RLOC on RLOC.LocationID = Mst_PostArea.LocationID " & _
-            " WHERE PostAreaID = " & piPostID
+            " WHERE PostID = " & piPostID
 
 
             ldtblGetPostArea = GetData(lsSql, "", Nothing, "DataSource").Tables(0)

@@ -110,3 +110,65 @@ CREATE TABLE OfficeConstituencyMapping (
     ID serial PRIMARY KEY,
     OfficeID integer REFERENCES Record$Location, ConstituencyID integer, ConstituencyType integer
 );
+
+-- Designations, posts and their hierarchies; person-post mapping (Designation, MstPost,
+-- clsClasses, PersonPostMapping). A parent or created office of 0 stands for none: the foreign key
+-- is on its generated NULLIF. Each <table>OPT holds the closure rows of clsHierarchy.
+CREATE TABLE Designation (
+    DesignationID serial PRIMARY KEY,
+    DesignationName citext CONSTRAINT "UK_DesignationName" UNIQUE,
+    DesignationShortName citext CONSTRAINT "UK_DesignationShortName" UNIQUE,
+    CreatedOfficeId integer,
+    CreatedOfficeRef integer GENERATED ALWAYS AS (NULLIF(CreatedOfficeId, 0)) STORED
+        CONSTRAINT "FK_Designation_Record$Location" REFERENCES Record$Location,
+    ClsID smallint, CadreID integer, IsTechnical smallint, RetirementAge integer, PostCategory smallint,
+    OrgID integer CONSTRAINT "FK_Designation_Organisation" REFERENCES Organisation,
+    ParentID integer,
+    ParentRef integer GENERATED ALWAYS AS (NULLIF(ParentID, 0)) STORED
+        CONSTRAINT "FK_Designation_Designation" REFERENCES Designation,
+    CreatedOn timestamp, ModifiedOn timestamp, AuthorityType smallint, SysCode citext
+);
+CREATE TABLE DesignationOPT (
+    PKID serial PRIMARY KEY,
+    ID integer REFERENCES Designation ON DELETE CASCADE, ParentID integer, OptLevel integer
+);
+ALTER TABLE Person ADD COLUMN DesignID integer CONSTRAINT "FK_Person_Designation" REFERENCES Designation;
+-- The post a person holds (0: none; GetVacantOfficePosts reads it with NOT IN) and the department.
+ALTER TABLE Person ADD COLUMN PostID integer DEFAULT 0;
+ALTER TABLE Person ADD COLUMN DeptID integer;
+
+-- OrderReferance holds the post type (1 or 2) that the lists compare with a number, as SQL
+-- Server compares text with a number.
+CREATE TABLE Mst_Post (
+    ID serial PRIMARY KEY,
+    PostName citext, PostShortname citext,
+    ParentId integer,
+    ParentRef integer GENERATED ALWAYS AS (NULLIF(ParentId, 0)) STORED
+        CONSTRAINT "FK_Mst_Post_Mst_Post" REFERENCES Mst_Post,
+    FormationDate timestamp, OrderReferance citext, OrderDate timestamp, OrgId integer, Status smallint,
+    CreatedOn timestamp, ModifiedOn timestamp, OfficeId integer, DesignationId integer, SequenceNo integer
+);
+CREATE FUNCTION text_eq_int(citext, integer) RETURNS boolean
+    LANGUAGE sql IMMUTABLE AS 'SELECT $1::text = $2::text';
+CREATE OPERATOR = (LEFTARG = citext, RIGHTARG = integer, FUNCTION = text_eq_int);
+CREATE TABLE Mst_PostOPT (
+    PKID serial PRIMARY KEY,
+    ID integer REFERENCES Mst_Post ON DELETE CASCADE, ParentID integer, OptLevel integer
+);
+CREATE TABLE Mst_PostReportTo (
+    ID serial PRIMARY KEY,
+    PostId integer REFERENCES Mst_Post, ReportToID integer REFERENCES Mst_Post
+);
+CREATE TABLE Mst_PostDept (
+    ID serial PRIMARY KEY,
+    PostId integer REFERENCES Mst_Post, DeptId integer
+);
+CREATE TABLE Mst_PostArea (
+    PostAreaID serial PRIMARY KEY,
+    PostId integer REFERENCES Mst_Post, LocationID integer
+);
+CREATE TABLE Person_PostMapping (
+    MappingId serial PRIMARY KEY,
+    EmployeeId integer, PostID integer REFERENCES Mst_Post,
+    FromDate timestamp, ToDate timestamp, MappingType smallint
+);
