@@ -141,7 +141,9 @@ Public Class DesignationTests
         lA.ParentID = lD.DesignationID
         lA.UpdateDesignation()
         Assert.Null(lA.VErr)
-        Assert.Equal(4, CInt(lDesig.GetDesignations(liOrgId, CStr(lC.DesignationID)).Rows(0)("DesignationLevel")))
+        Dim ldt As DataTable = lDesig.GetDesignations(liOrgId, lA.DesignationID & "," & lC.DesignationID & "," & lD.DesignationID, pbSortOrder:=False)
+        Assert.Equal({lC.DesignationID, lA.DesignationID, lD.DesignationID}, ldt.AsEnumerable().Select(Function(r) CInt(r("DesignationID"))).ToArray())
+        Assert.Equal(4, CInt(ldt.Rows(0)("DesignationLevel")))
         Assert.Equal({lA.DesignationID, lB.DesignationID, lD.DesignationID}, Ids(lDesig.GetRelative(CStr(lC.DesignationID), TypeofHierarchy.GetParent, 0, False)))
         Assert.Equal({lC.DesignationID}, Ids(lDesig.GetRelative(CStr(lD.DesignationID), TypeofHierarchy.GetChild, 4, False)))
         Assert.True(lDesig.ChkCyclicRef(lD.DesignationID, lC.DesignationID))

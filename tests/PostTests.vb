@@ -53,7 +53,7 @@ Public Class PostTests
         lPost.objPostArea.Add(New MstPostArea With {.LocationID = liOther})
         lPost.save()
         Dim lLeaf As MstPost = NewPost(liOrgId, liOther, liDesig, lTop.ID)
-        Dim liPerson As Integer = NewPerson(Unique("emp"), "pw", ", PostID", ", " & lPost.ID)
+        NewPerson(Unique("emp"), "pw", ", PostID", ", " & lPost.ID)
 
         Dim lRead As New MstPost
         lRead.GetmyDetails(lPost.ID)
@@ -65,6 +65,10 @@ Public Class PostTests
         Assert.Equal(CStr(New Designation().GetDesignationByID(liDesig2).DesignationName), lRead.DesignationName)
         Assert.NotEmpty(lRead.EmployeeName)
         Assert.StartsWith("Office", lRead.OfficeName)
+        Dim lVacant As New MstPost
+        lVacant.GetmyDetails(lTop.ID)
+        Assert.Equal("", lVacant.EmployeeName)
+        Assert.Equal(lRead.OfficeName, lVacant.OfficeName)
 
         ' Lists: sorted by level, filtered by office, designation and department.
         Dim ldt As DataTable = lRead.GetListofPosts(liOrgId)
@@ -102,8 +106,8 @@ Public Class PostTests
         Dim lC As MstPost = NewPost(liOrgId, liOffice, liDesig, lB.ID)
         Dim lPost As New MstPost
 
-        ldtAssert({lA.ID, lB.ID, lC.ID}, lPost.GetRelative(CStr(lA.ID), TypeofHierarchy.GetChild, 0))
-        ldtAssert({lA.ID, lC.ID}, lPost.GetRelative(CStr(lA.ID), TypeofHierarchy.GetChild, 0, CStr(liDesig), CStr(liOffice)))
+        Assert.Equal({lA.ID, lB.ID, lC.ID}, Ids(lPost.GetRelative(CStr(lA.ID), TypeofHierarchy.GetChild, 0)))
+        Assert.Equal({lA.ID, lC.ID}, Ids(lPost.GetRelative(CStr(lA.ID), TypeofHierarchy.GetChild, 0, CStr(liDesig), CStr(liOffice))))
         Assert.Equal(lA.ID & "," & lB.ID, lPost.GetRelativeIds(CStr(lB.ID), TypeofHierarchy.GetParent, 1))
         Assert.Equal(lB.ID & "," & lC.ID, lPost.GetRelativeIds(CStr(lB.ID), TypeofHierarchy.Both, 3))
         Dim ldt As DataTable = lPost.GetRelative(CStr(lC.ID), TypeofHierarchy.GetParent, 0)
@@ -166,10 +170,6 @@ Public Class PostTests
         Assert.Equal({lC.ID}, Ids(lds.Tables(0)))
         Assert.Equal(1, lds.Tables(0).Rows(0).GetChildRows("PostArea").Length)
         Assert.Equal(0, lRead.GetPosts(liOrgId, , , lA.ID & "," & lD.ID, , 0, 2500).Tables(0).Rows.Count)
-    End Sub
-
-    Private Shared Sub ldtAssert(ByVal paIds() As Integer, ByVal pdt As DataTable)
-        Assert.Equal(paIds, Ids(pdt))
     End Sub
 
     <Fact>
