@@ -137,8 +137,8 @@ ALTER TABLE Person ADD COLUMN DesignID integer CONSTRAINT "FK_Person_Designation
 ALTER TABLE Person ADD COLUMN PostID integer DEFAULT 0;
 ALTER TABLE Person ADD COLUMN DeptID integer;
 
--- OrderReferance holds the post type (1 or 2) that the lists compare with a number, as SQL
--- Server compares text with a number.
+-- OrderReferance is written as text and holds the post type (1 or 2) that the lists compare with a
+-- number (OrderReferance = 1), as SQL Server compares text with a number: the operator below.
 CREATE TABLE Mst_Post (
     ID serial PRIMARY KEY,
     PostName citext, PostShortname citext,
@@ -148,9 +148,9 @@ CREATE TABLE Mst_Post (
     FormationDate timestamp, OrderReferance citext, OrderDate timestamp, OrgId integer, Status smallint,
     CreatedOn timestamp, ModifiedOn timestamp, OfficeId integer, DesignationId integer, SequenceNo integer
 );
-CREATE FUNCTION text_eq_int(citext, integer) RETURNS boolean
+CREATE FUNCTION citext_eq_integer(citext, integer) RETURNS boolean
     LANGUAGE sql IMMUTABLE AS 'SELECT $1::text = $2::text';
-CREATE OPERATOR = (LEFTARG = citext, RIGHTARG = integer, FUNCTION = text_eq_int);
+CREATE OPERATOR = (LEFTARG = citext, RIGHTARG = integer, FUNCTION = citext_eq_integer);
 CREATE TABLE Mst_PostOPT (
     PKID serial PRIMARY KEY,
     ID integer REFERENCES Mst_Post ON DELETE CASCADE, ParentID integer, OptLevel integer
