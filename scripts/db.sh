@@ -4,7 +4,7 @@
 # Sourced by scripts/test.sh and scripts/example.sh, it exports DataSource, the variable from
 # which the library reads its connection string.
 set -euo pipefail
-cd "$(dirname "$0")/.."
+cd "$(dirname "${BASH_SOURCE[0]}")/.."
 as_root() { if [ "$(id -u)" = 0 ]; then "$@"; else sudo "$@"; fi; }
 as_postgres() { as_root su postgres -c "$*"; }
 if ! ls /usr/lib/postgresql/*/bin/postgres >/dev/null 2>&1; then
