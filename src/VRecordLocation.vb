@@ -1358,7 +1358,8 @@ Public Class VRecordLocation
     ''' </history>
 #Region "Delete Location"
     ''' <summary>
-    ''' Refuses when any location names this one as its parent. Otherwise it deletes the
+    ''' Refuses when any location names this one as its parent, or a person's post or a
+    ''' department head refers to it. Otherwise it deletes the
     ''' history, the location row and the base record in one transaction. A failure rolls back
     ''' all three and is reported through VErr, with each named foreign key mapped to its code
     ''' and any other message giving 1.
@@ -1382,8 +1383,10 @@ Public Class VRecordLocation
             If liParentID > 0 Then
                 ' Raised inside the Try, so the transaction rolls back and the error is
                 ' reported through VErr.
-                Err.Raise(38, , "'FK_Record$Location_Record$Location'")
+                Err.Raise(38, , "FK_Record$Location_Record$Location")
             End If
+            IsRefferedWith("Person", "PostID")
+            IsRefferedWith("Department", "DeptHeadID")
 
             ' History rows are removed before the location row, then the base record, all
             ' inside the same transaction.
@@ -2175,7 +2178,7 @@ Public Class VRecordLocation
                             lsReffered = "Department Head"
                     End Select
             End Select
-            Throw New Exception("'Reffered With " & lsReffered & "'")
+            Throw New Exception("Reffered With " & lsReffered)
         End If
 
     End Sub

@@ -108,7 +108,7 @@ CREATE TABLE Record$LocationHist (
 CREATE TABLE LocationMapping (LocMapId integer, CategoryId integer);
 CREATE TABLE OfficeConstituencyMapping (
     ID serial PRIMARY KEY,
-    OfficeID integer REFERENCES Record$Location, ConstituencyID integer, ConstituencyType integer
+    OfficeID integer, ConstituencyID integer, ConstituencyType integer
 );
 
 -- Budget types, budget records, constituency types and members.
@@ -343,3 +343,7 @@ BEGIN
     END LOOP;
     RETURN pDay;
 END $$;
+
+-- The post of a person: GetLocations names the person on a post, and a location that is a
+-- person's post is not deleted.
+ALTER TABLE Person ADD COLUMN PostID integer;

@@ -176,7 +176,36 @@ Namespace RALNETEC.DataAccess
                         " LIMIT " & top.Groups(1).Value & psSql.Substring(liEnd)
                 top = Regex.Match(psSql, "\bselect\s+top\s+(\d+)\s+", RegexOptions.IgnoreCase)
             End While
-            Return psSql
+            Return IfToUnion(psSql)
+        End Function
+
+        ' A batch "IF cond query ELSE IF cond query ... ELSE query" becomes one query: the rows of the
+        ' branch whose condition is the first to hold (a NULL condition does not hold).
+        Private Shared Function IfToUnion(ByVal psSql As String) As String
+            If Not Regex.IsMatch(psSql, "^\s*if\b", RegexOptions.IgnoreCase) Then Return psSql
+            Dim laMarks As New List(Of Match)
+            Dim liDepth As Integer = 0
+            For Each lToken As Match In Regex.Matches(psSql, "'(?:[^']|'')*'|[()]|\b(?:if|else|select)\b", RegexOptions.IgnoreCase)
+                If lToken.Value = "(" Then liDepth += 1
+                If lToken.Value = ")" Then liDepth -= 1
+                If liDepth = 0 AndAlso Char.IsLetter(lToken.Value(0)) Then laMarks.Add(lToken)
+            Next
+            Dim lsCases As String = ""
+            Dim liConditions As Integer = 0
+            Dim lsBranches As New List(Of String)
+            For i As Integer = 0 To laMarks.Count - 1
+                Dim liEnd As Integer = If(i + 1 < laMarks.Count, laMarks(i + 1).Index, psSql.Length)
+                Dim lsText As String = psSql.Substring(laMarks(i).Index, liEnd - laMarks(i).Index)
+                If LCase(laMarks(i).Value) = "if" Then
+                    liConditions += 1
+                    lsCases &= " WHEN coalesce(" & lsText.Substring(2) & ", false) THEN " & liConditions
+                End If
+                If LCase(laMarks(i).Value) = "select" Then lsBranches.Add(lsText)
+            Next
+            For i As Integer = 0 To lsBranches.Count - 1
+                lsBranches(i) = "SELECT * FROM (" & lsBranches(i) & ") branch WHERE (CASE" & lsCases & " ELSE " & If(lsBranches.Count > liConditions, lsBranches.Count, 0) & " END) = " & (i + 1)
+            Next
+            Return String.Join(" UNION ALL ", lsBranches)
         End Function
     End Class
 End Namespace
