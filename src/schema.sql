@@ -108,7 +108,7 @@ CREATE TABLE Record$LocationHist (
 CREATE TABLE LocationMapping (LocMapId integer, CategoryId integer);
 CREATE TABLE OfficeConstituencyMapping (
     ID serial PRIMARY KEY,
-    OfficeID integer REFERENCES Record$Location, ConstituencyID integer, ConstituencyType integer
+    OfficeID integer, ConstituencyID integer, ConstituencyType integer
 );
 
 -- Budget types, budget records, constituency types and members.
@@ -366,7 +366,8 @@ CREATE TABLE DesignationOPT (
     ID integer REFERENCES Designation ON DELETE CASCADE, ParentID integer, OptLevel integer
 );
 ALTER TABLE Person ADD COLUMN DesignID integer CONSTRAINT "FK_Person_Designation" REFERENCES Designation;
--- The post a person holds (0: none; GetVacantOfficePosts reads it with NOT IN).
+-- The post a person holds (0: none; GetVacantOfficePosts reads it with NOT IN): GetLocations
+-- names the person on a post, and a location that is a person's post is not deleted.
 ALTER TABLE Person ADD COLUMN PostID integer DEFAULT 0;
 
 -- OrderReferance is written as text and holds the post type (1 or 2) that the lists compare with a
