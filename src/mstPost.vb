@@ -247,7 +247,7 @@ Public Class MstPost
         Dim ldtblGetmyDetails As DataTable
         Dim lrowGetmyDetails As DataRow
         Try
-            lsSql = "SELECT MP.*,isnull(P.Name,'') as EmployeeName,Desig.DesignationName,RL.LocationName OfficeName " & _
+            lsSql = "SELECT MP.*,P.Name as EmployeeName,Desig.DesignationName,RL.LocationName OfficeName " & _
             " FROM mst_post MP " & _
             " LEFT OUTER JOIN person P on p.PostId=MP.id  " & _
             "Inner join Record$location RL on RL.LocationID = MP.Officeid  " & _
@@ -426,7 +426,7 @@ Public Class MstPost
             DesignationId = dtPostMast("DesignationId")
             SequenceNo = dtPostMast("SequenceNo")
             _msDesignationName = dtPostMast("DesignationName")
-            _msEmpName = dtPostMast("EmployeeName")
+            _msEmpName = IIf(IsDBNull(dtPostMast("EmployeeName")), "", dtPostMast("EmployeeName"))
             msOfficeName = dtPostMast("OfficeName")
         Catch ex As Exception
             Err.Raise(Err.Number, Err.Source, Err.Description)
