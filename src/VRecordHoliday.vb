@@ -528,10 +528,10 @@ Public Class VRecordHoliday
                 lsSql = lsSql & " AND  LocationCriteria IN (" & CheckSqlList(psLocationCriteria) & ")"
             End If
             If psLocationID <> "" Then
-                lsSql = lsSql & " AND  OfficeID IN (" & CheckSqlList(psLocationID) & ")"
+                lsSql = lsSql & " AND  LocationID IN (" & CheckSqlList(psLocationID) & ")"
             End If
             If psLocationName <> "" Then
-                lsSql = lsSql & " AND  OfficeName IN (" & GetQuoteForIn(psLocationName) & ")"
+                lsSql = lsSql & " AND  LocationName IN (" & GetQuoteForIn(psLocationName) & ")"
             End If
             If psHolidayType <> "" Then
                 lsSql = lsSql & " AND  HolidayType IN (" & CheckSqlList(psHolidayType) & ")"

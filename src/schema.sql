@@ -257,12 +257,9 @@ CREATE TABLE Record$GPFSeries (
     CreatedByClsID smallint, CreatedByID integer, ModifiedByClsID smallint, ModifiedByID integer,
     CreatedOn timestamp, ModifiedOn timestamp, Status smallint, OrgId integer
 );
--- GetHoliday filters the location under the names OfficeID and OfficeName.
 CREATE TABLE Record$Holiday (
     HolidayID integer PRIMARY KEY REFERENCES Vidya$Record,
     CreatedOfficeID integer, HolidayDate timestamp, LocationCriteria smallint, LocationID integer, LocationName citext,
-    OfficeID integer GENERATED ALWAYS AS (LocationID) STORED,
-    OfficeName citext GENERATED ALWAYS AS (LocationName) STORED,
     HolidayType smallint, CityName citext, Description citext, CreatedByClsID smallint, CreatedByID integer,
     ModifiedByClsID smallint, ModifiedByID integer, CreatedOn timestamp, ModifiedOn timestamp, Status smallint, OrgId integer
 );
