@@ -146,7 +146,7 @@ CREATE TABLE Record$Constituency_Member (
     CreatedOn timestamp, ModifiedOn timestamp
 );
 
--- Departments, deputations, roles with their consoles, object categories (issue 4: J4, J11 to J14).
+-- Departments, deputations, roles with their consoles, object categories.
 -- A parent or office of 0 stands for none: the foreign key is on its generated NULLIF.
 CREATE TABLE Department (
     DeptID serial PRIMARY KEY,
@@ -216,7 +216,7 @@ CREATE TABLE CategoryMapping (
 CREATE FUNCTION dbo.GetCategoryLevel(integer) RETURNS integer
     LANGUAGE sql STABLE AS 'SELECT coalesce((SELECT CategoryLevel FROM ObjectCategory WHERE CategoryID = $1), 0) + 1';
 
--- Record masters (issue 5): each master's key is its record's LeafID (Vidya$Record.RecId).
+-- Record masters: each master's key is its record's LeafID (Vidya$Record.RecId).
 CREATE TABLE Record$Allowance (
     AllowanceID integer PRIMARY KEY REFERENCES Vidya$Record,
     CreatedOfficeID integer, Amount double precision, PayMode smallint, CityClass smallint, Remarks citext,
@@ -318,12 +318,7 @@ CREATE TABLE Person$Expert (ID serial PRIMARY KEY, CasteId integer);
 -- SQL Server's DATEPART under its short names ('m', 'yy'...), as GetHoliday calls it.
 CREATE FUNCTION dbo.getDATEPART(pPart text, pDate timestamp) RETURNS integer
     LANGUAGE sql IMMUTABLE AS $$
-SELECT date_part(CASE lower(pPart)
-    WHEN 'yy' THEN 'year' WHEN 'yyyy' THEN 'year' WHEN 'qq' THEN 'quarter' WHEN 'q' THEN 'quarter'
-    WHEN 'mm' THEN 'month' WHEN 'm' THEN 'month' WHEN 'dy' THEN 'doy' WHEN 'y' THEN 'doy'
-    WHEN 'dd' THEN 'day' WHEN 'd' THEN 'day' WHEN 'wk' THEN 'week' WHEN 'ww' THEN 'week'
-    WHEN 'hh' THEN 'hour' WHEN 'mi' THEN 'minute' WHEN 'n' THEN 'minute' WHEN 'ss' THEN 'second'
-    WHEN 's' THEN 'second' ELSE pPart END, pDate)::integer
+SELECT date_part(CASE lower(pPart) WHEN 'm' THEN 'month' WHEN 'yy' THEN 'year' ELSE pPart END, pDate)::integer
 $$;
 -- The number of holiday dates after pFrom up to pTo (GetNextWorkingDay adds them to its target).
 CREATE FUNCTION dbo.getHoliday(pFrom timestamp, pTo timestamp) RETURNS integer
