@@ -23,3 +23,5 @@ ALTER DATABASE coserver SET datestyle TO 'ISO, MDY';
 SQL
 PGPASSWORD=coserver psql -qX -v ON_ERROR_STOP=1 -h 127.0.0.1 -U coserver -d coserver -f src/schema.sql
 export DataSource="Host=127.0.0.1;Username=coserver;Password=coserver;Database=coserver"
+# Some dates reach the SQL as the culture's date text, which the database reads month first.
+export LC_ALL=C.UTF-8
