@@ -11,12 +11,6 @@ Public Class BudgetConstituencyTests
         End Sub
     End Class
 
-    ''' <summary>Organisation 1, which the find-or-create lookups create under.</summary>
-    Private Sub EnsureOrganisationOne()
-        NewOrganisation()
-        clsDataAccessFunctions.UpdateData("INSERT INTO Organisation (OrgId, OrgNm, OrgClsId) VALUES (1, 'First', 4) ON CONFLICT DO NOTHING")
-    End Sub
-
     Private Function NewBudgetType(ByVal piOrgId As Integer, ByVal psNumber As String, Optional ByVal piParent As Integer = 0) As VRBudgetBudgetType
         Dim lType As New VRBudgetBudgetType With {.OrgID = piOrgId, .BudgetTypeNumber = psNumber, .BudgetTypeName = "Head " & psNumber,
                                                  .BudgetType = VRBudgetBudgetType.enBudgetType.GrantNo, .ParentID = piParent}

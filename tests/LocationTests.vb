@@ -117,7 +117,7 @@ Public Class LocationTests
         Assert.Null(lLoc.GetLocations(liOrg, "1) OR (1=1"))
 
         Assert.Equal(CStr(lA.LocationID), lLoc.GetLocationByName(lA.LocationName, , , lTop.LocationID))
-        clsDataAccessFunctions.UpdateData("INSERT INTO Organisation (OrgId, OrgNm, OrgClsId) VALUES (1, 'First', 4) ON CONFLICT DO NOTHING")
+        EnsureOrganisationOne()
         Dim lsNewId As String = lLoc.GetLocationByName("C" & lsTag, "CTALUKA", liType, lTop.LocationID)
         Assert.Equal("CTALU", Load(CInt(lsNewId)).LocationShortName)
 

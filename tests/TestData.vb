@@ -25,6 +25,12 @@ Module TestData
         Return CInt(lOrg.GetOrganisation(CoServer.CoLogin.ORGANISATION, , lOrg.OrgNm).Rows(0)("OrgId"))
     End Function
 
+    ''' <summary>Organisation 1, which the library's find-or-create lookups create under.</summary>
+    Sub EnsureOrganisationOne()
+        NewOrganisation()
+        clsDataAccessFunctions.UpdateData("INSERT INTO Organisation (OrgId, OrgNm, OrgClsId) VALUES (1, 'First', 4) ON CONFLICT DO NOTHING")
+    End Sub
+
     ''' <summary>Writes a Person row; the password is stored encrypted, as the library keeps it.</summary>
     Function NewPerson(ByVal psLogin As String, ByVal psPassword As String, Optional ByVal psColumns As String = "", Optional ByVal psValues As String = "") As Integer
         Return clsDataAccessFunctions.AddData("INSERT INTO Person (Name, ShortName, LoginNm, Password" & psColumns & ") VALUES (" & _
