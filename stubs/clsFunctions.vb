@@ -39,8 +39,8 @@ Namespace RALNETEC.DataAccess
         End Function
 
         ''' <summary>The values of a column of the rows that match, as a comma list (the GetList procedure).</summary>
-        Public Shared Function GetList(ByVal psColumn As String, ByVal psTable As String, ByVal psWhere As String, Optional ByVal psDataSource As String = "DataSource") As String
-            Return CStr(clsDataAccessFunctions.Execute("SELECT * FROM GetList(@p0, @p1, @p2)", psDataSource, psColumn, psTable, psWhere))
+        Public Shared Function GetList(ByVal psColumn As String, ByVal psTable As String, ByVal psWhere As String) As String
+            Return CStr(clsDataAccessFunctions.Execute("SELECT * FROM GetList(@p0, @p1, @p2)", "DataSource", psColumn, psTable, psWhere))
         End Function
 
         ''' <summary>
@@ -48,7 +48,7 @@ Namespace RALNETEC.DataAccess
         ''' children or both, only those at a level when piLevel is above 0, and psIds themselves when
         ''' pbIncludeMe is set.
         ''' </summary>
-        Public Shared Function GetRelative(ByVal psTable As String, ByVal psIds As String, ByVal penType As clsEnums.TypeofHierarchy, ByVal piLevel As Integer, Optional ByVal pbIncludeMe As Boolean = True, Optional ByVal psDataSource As String = "DataSource") As String
+        Public Shared Function GetRelative(ByVal psTable As String, ByVal psIds As String, ByVal penType As clsEnums.TypeofHierarchy, ByVal piLevel As Integer, Optional ByVal pbIncludeMe As Boolean = True) As String
             Dim laIds() As Integer = Array.ConvertAll(Split(psIds, ","), Function(s) Integer.Parse(s.Trim(), CultureInfo.InvariantCulture))
             Dim lsOpt As String = psTable & "OPT"
             Dim lsSql As String = ""
@@ -61,7 +61,7 @@ Namespace RALNETEC.DataAccess
             End If
             If pbIncludeMe Then lsSql &= " UNION SELECT unnest(@p0)"
             Dim lsList As New List(Of String)
-            For Each lRow As DataRow In clsDataAccessFunctions.Query("SELECT ID FROM (" & lsSql & ") X ORDER BY ID", psDataSource, laIds, piLevel).Rows
+            For Each lRow As DataRow In clsDataAccessFunctions.Query("SELECT ID FROM (" & lsSql & ") X ORDER BY ID", "DataSource", laIds, piLevel).Rows
                 lsList.Add(CStr(lRow(0)))
             Next
             Return String.Join(",", lsList)

@@ -64,8 +64,8 @@ Namespace RALNETEC.DataAccess
         End Function
 
         ''' <summary>True when the new parent is the item itself or lies under it.</summary>
-        Public Function ChkCyclicRef(ByVal psTable As String, ByVal piID As Integer, ByVal piNewParentId As Integer, Optional ByVal psDataSource As String = "DataSource") As Boolean
-            Return CLng(clsDataAccessFunctions.Execute("SELECT COUNT(*) FROM " & psTable & "OPT WHERE ID = @p0 AND ParentID = @p1", psDataSource, piNewParentId, piID)) > 0
+        Public Function ChkCyclicRef(ByVal psTable As String, ByVal piID As Integer, ByVal piNewParentId As Integer) As Boolean
+            Return CLng(clsDataAccessFunctions.Execute("SELECT COUNT(*) FROM " & psTable & "OPT WHERE ID = @p0 AND ParentID = @p1", "DataSource", piNewParentId, piID)) > 0
         End Function
     End Class
 End Namespace
