@@ -12,11 +12,12 @@ CREATE FUNCTION patindex(text, text) RETURNS integer
 CREATE FUNCTION space(integer) RETURNS text
     LANGUAGE sql IMMUTABLE AS 'SELECT repeat('' '', $1)';
 CREATE OPERATOR + (LEFTARG = text, RIGHTARG = text, FUNCTION = textcat);
--- The values of a column in the rows that match, as a comma list.
+-- The values of a column in the rows that match, as a comma list; NULL and empty values are left out.
 CREATE FUNCTION GetList(pColumn text, pTable text, pWhere text) RETURNS TABLE (List text)
     LANGUAGE plpgsql AS $$
 BEGIN
-    RETURN QUERY EXECUTE format('SELECT string_agg(%s::text, '','') FROM %s WHERE %s', pColumn, pTable, pWhere);
+    RETURN QUERY EXECUTE format('SELECT coalesce(string_agg(nullif(%s::text, ''''), '',''), '''') FROM %s WHERE %s',
+        pColumn, pTable, pWhere);
 END $$;
 
 CREATE TABLE Organisation (
@@ -403,3 +404,68 @@ ALTER TABLE Designation ADD COLUMN CadreRef integer GENERATED ALWAYS AS (NULLIF(
     CONSTRAINT "FK_Designation_Record$Cadre" REFERENCES Record$Cadre;
 ALTER TABLE Record$DepartmentExam ADD CONSTRAINT "FK_Record$DepartmentExam_Designation"
     FOREIGN KEY (DesignationID) REFERENCES Designation;
+
+-- The names that the error maps match on: each master's organisation, and the office that created it
+-- or that it is for. An office of 0 stands for none: the foreign key is on its generated NULLIF.
+ALTER TABLE Record$Allowance
+    ADD CONSTRAINT "FK_Record$Allowance_Organisation" FOREIGN KEY (OrgId) REFERENCES Organisation,
+    ADD COLUMN CreatedOfficeRef integer GENERATED ALWAYS AS (NULLIF(CreatedOfficeID, 0)) STORED
+        CONSTRAINT "FK_Record$Allowance_Record$Location_Created" REFERENCES Record$Location;
+ALTER TABLE Record$Cadre
+    ADD CONSTRAINT "FK_Record$Cadre_Organisation" FOREIGN KEY (OrgId) REFERENCES Organisation,
+    ADD COLUMN CreatedOfficeRef integer GENERATED ALWAYS AS (NULLIF(CreatedOfficeID, 0)) STORED
+        CONSTRAINT "FK_Record$Cadre_Record$Location_Created" REFERENCES Record$Location;
+ALTER TABLE Record$DepartmentExam
+    ADD CONSTRAINT "FK_Record$DepartmentExam_Organisation" FOREIGN KEY (OrgId) REFERENCES Organisation,
+    ADD COLUMN CreatedOfficeRef integer GENERATED ALWAYS AS (NULLIF(CreatedOfficeID, 0)) STORED
+        CONSTRAINT "FK_Record$DepartmentExam_Record$Location_Created" REFERENCES Record$Location;
+ALTER TABLE Record$GIS
+    ADD CONSTRAINT "FK_Record$GIS_Organisation" FOREIGN KEY (OrgId) REFERENCES Organisation,
+    ADD COLUMN CreatedOfficeRef integer GENERATED ALWAYS AS (NULLIF(CreatedOfficeID, 0)) STORED
+        CONSTRAINT "FK_Record$GIS_Record$Location_Created" REFERENCES Record$Location;
+ALTER TABLE Record$GPFSeries
+    ADD CONSTRAINT "FK_Record$GPFSeries_Organisation" FOREIGN KEY (OrgId) REFERENCES Organisation,
+    ADD COLUMN CreatedOfficeRef integer GENERATED ALWAYS AS (NULLIF(CreatedOfficeID, 0)) STORED
+        CONSTRAINT "FK_Record$GPFSeries_Record$Location_Created" REFERENCES Record$Location,
+    ADD COLUMN LocationRef integer GENERATED ALWAYS AS (NULLIF(LocationID, 0)) STORED
+        CONSTRAINT "FK_Record$GPFSeries_Record$Location" REFERENCES Record$Location;
+ALTER TABLE Record$Holiday
+    ADD CONSTRAINT "FK_Record$Holiday_Organisation" FOREIGN KEY (OrgId) REFERENCES Organisation,
+    ADD COLUMN CreatedOfficeRef integer GENERATED ALWAYS AS (NULLIF(CreatedOfficeID, 0)) STORED
+        CONSTRAINT "FK_Record$Holiday_Record$Location_Created" REFERENCES Record$Location,
+    ADD COLUMN LocationRef integer GENERATED ALWAYS AS (NULLIF(LocationID, 0)) STORED
+        CONSTRAINT "FK_Record$Holiday_Record$Location" REFERENCES Record$Location;
+ALTER TABLE Record$Leave
+    ADD CONSTRAINT "FK_Record$Leave_Organisation" FOREIGN KEY (OrgId) REFERENCES Organisation,
+    ADD COLUMN CreatedOfficeRef integer GENERATED ALWAYS AS (NULLIF(CreatedOfficeID, 0)) STORED
+        CONSTRAINT "FK_Record$Leave_Record$Location_Created" REFERENCES Record$Location;
+ALTER TABLE Record$PayCommission
+    ADD CONSTRAINT "FK_Record$PayCommission_Organisation" FOREIGN KEY (OrgId) REFERENCES Organisation,
+    ADD COLUMN CreatedOfficeRef integer GENERATED ALWAYS AS (NULLIF(CreatedOfficeID, 0)) STORED
+        CONSTRAINT "FK_Record$PayCommission_Record$Location_Created" REFERENCES Record$Location;
+ALTER TABLE Record$Qualification
+    ADD CONSTRAINT "FK_Record$Qualification_Organisation" FOREIGN KEY (OrgId) REFERENCES Organisation,
+    ADD COLUMN CreatedOfficeRef integer GENERATED ALWAYS AS (NULLIF(CreatedOfficeID, 0)) STORED
+        CONSTRAINT "FK_Record$Qualification_Record$Location_Created" REFERENCES Record$Location;
+ALTER TABLE Record$Religion
+    ADD CONSTRAINT "FK_Record$Religion_Organisation" FOREIGN KEY (OrgId) REFERENCES Organisation,
+    ADD COLUMN CreatedOfficeRef integer GENERATED ALWAYS AS (NULLIF(CreatedOfficeID, 0)) STORED
+        CONSTRAINT "FK_Record$Religion_Record$Location_Created" REFERENCES Record$Location;
+ALTER TABLE Record$Scale
+    ADD CONSTRAINT "FK_Record$Scale_Organisation" FOREIGN KEY (OrgId) REFERENCES Organisation,
+    ADD COLUMN CreatedOfficeRef integer GENERATED ALWAYS AS (NULLIF(CreatedOfficeID, 0)) STORED
+        CONSTRAINT "FK_Record$Scale_Record$Location_Created" REFERENCES Record$Location;
+ALTER TABLE Record$Stream
+    ADD CONSTRAINT "FK_Record$Stream_Organisation" FOREIGN KEY (OrgId) REFERENCES Organisation,
+    ADD COLUMN CreatedOfficeRef integer GENERATED ALWAYS AS (NULLIF(CreatedOfficeID, 0)) STORED
+        CONSTRAINT "FK_Record$Stream_Record$Location_Created" REFERENCES Record$Location;
+ALTER TABLE Record$Misc
+    ADD CONSTRAINT "FK_Record$Misc_Organisation" FOREIGN KEY (OrgId) REFERENCES Organisation,
+    ADD COLUMN CreatedOfficeRef integer GENERATED ALWAYS AS (NULLIF(CreatedOfficeId, 0)) STORED
+        CONSTRAINT "FK_Record$Misc_Record$Location" REFERENCES Record$Location;
+ALTER TABLE Department
+    ADD COLUMN CreatedOfficeRef integer GENERATED ALWAYS AS (NULLIF(CreatedOfficeID, 0)) STORED
+        CONSTRAINT "FK_Department_Record$Location_Created" REFERENCES Record$Location;
+ALTER TABLE Deputation
+    ADD COLUMN CreatedOfficeRef integer GENERATED ALWAYS AS (NULLIF(CreatedOfficeId, 0)) STORED
+        CONSTRAINT "FK_Deputation_Record$Location_Department" REFERENCES Record$Location;

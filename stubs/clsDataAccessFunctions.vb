@@ -152,9 +152,15 @@ Namespace RALNETEC.DataAccess
         ' SQL Server's "SELECT TOP n ..." becomes "SELECT ... LIMIT n" at the end of its own query,
         ' "Exec proc args" becomes "SELECT * FROM proc(args)", and a bracketed name outside quotes,
         ' [Dept]]Name], becomes the quoted name "dept]name" (lower case, as unquoted names are stored).
+        ' A number written straight before a word, 3AND, gets a space, and a literal that holds only a
+        ' time, '00:00:00', is read on 1900-01-01, as SQL Server reads both.
         Private Shared Function ToPostgres(ByVal psSql As String) As String
-            psSql = Regex.Replace(psSql, "'(?:[^']|'')*'|(?<![\w\]])\[((?:[^\]]|\]\])*)\]", _
-                Function(m) If(m.Groups(1).Success, """" & m.Groups(1).Value.Replace("]]", "]").Replace("""", """""").ToLowerInvariant() & """", m.Value))
+            psSql = Regex.Replace(psSql, "'(?:[^']|'')*'|(?<![\w\]])\[((?:[^\]]|\]\])*)\]|(?<![\w.$@])\d+(?:\.\d+)?(?=[a-z_])(?!e[+-]?\d)", _
+                Function(m)
+                    If m.Groups(1).Success Then Return """" & m.Groups(1).Value.Replace("]]", "]").Replace("""", """""").ToLowerInvariant() & """"
+                    If Not m.Value.StartsWith("'"c) Then Return m.Value & " "
+                    Return Regex.Replace(m.Value, "^'(\d{1,2}:\d{2}:\d{2})'$", "'1900-01-01 $1'")
+                End Function, RegexOptions.IgnoreCase)
             Dim exec As Match = Regex.Match(psSql, "^\s*exec\s+(\w+)\s+(.*)$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             If exec.Success Then psSql = "SELECT * FROM " & exec.Groups(1).Value & "(" & exec.Groups(2).Value & ")"
             Dim top As Match = Regex.Match(psSql, "\bselect\s+top\s+(\d+)\s+", RegexOptions.IgnoreCase)

@@ -44,18 +44,19 @@ Namespace RALNETEC.DataAccess
         End Function
 
         ''' <summary>
-        ''' The IDs related to psIds in the table's closure rows, as a comma list: their parents, their
-        ''' children or both, only those at a level when piLevel is above 0, and psIds themselves when
-        ''' pbIncludeMe is set.
+        ''' The IDs related to psIds in the table's closure rows, as a comma list: for GetParent the items
+        ''' whose rows have one of psIds as ParentID (those under them), for GetChild the ParentIDs of their
+        ''' rows (those above them), or both; only those at a level when piLevel is above 0, and psIds
+        ''' themselves when pbIncludeMe is set.
         ''' </summary>
         Public Shared Function GetRelative(ByVal psTable As String, ByVal psIds As String, ByVal penType As clsEnums.TypeofHierarchy, ByVal piLevel As Integer, Optional ByVal pbIncludeMe As Boolean = True) As String
             Dim laIds() As Integer = Array.ConvertAll(Split(psIds, ","), Function(s) Integer.Parse(s.Trim(), CultureInfo.InvariantCulture))
             Dim lsOpt As String = psTable & "OPT"
             Dim lsSql As String = ""
-            If penType <> clsEnums.TypeofHierarchy.GetChild Then
+            If penType <> clsEnums.TypeofHierarchy.GetParent Then
                 lsSql = "SELECT ParentID AS ID FROM " & lsOpt & " WHERE ID = ANY(@p0) AND ID <> ParentID AND (@p1 <= 0 OR OptLevel = @p1)"
             End If
-            If penType <> clsEnums.TypeofHierarchy.GetParent Then
+            If penType <> clsEnums.TypeofHierarchy.GetChild Then
                 lsSql &= IIf(lsSql = "", "", " UNION ") & "SELECT ID FROM " & lsOpt & " WHERE ParentID = ANY(@p0) AND ID <> ParentID" & _
                          " AND (@p1 <= 0 OR ID IN (SELECT ID FROM " & lsOpt & " WHERE ID = ParentID AND OptLevel = @p1))"
             End If

@@ -9,8 +9,8 @@ Public Class DeputationTests
     End Function
 
     ''' <summary>Creates a deputation through the class and answers its DeputationID.</summary>
-    Private Function NewDeputation(ByVal piOrgId As Integer, ByVal piDeptId As Integer, ByVal psOffice As String) As Integer
-        Dim lDep As New Deputation With {.OfficeName = psOffice, .DepartmentID = piDeptId, .OrgID = piOrgId, .CreatedOfficeId = 4,
+    Private Function NewDeputation(ByVal piOrgId As Integer, ByVal piDeptId As Integer, ByVal psOffice As String, Optional ByVal piCreatedOfficeId As Integer = 0) As Integer
+        Dim lDep As New Deputation With {.OfficeName = psOffice, .DepartmentID = piDeptId, .OrgID = piOrgId, .CreatedOfficeId = piCreatedOfficeId,
                                          .CreatedOn = New Date(2026, 3, 1), .ModifiedOn = New Date(2026, 3, 2)}
         lDep.CreateDeputation()
         Assert.Null(lDep.VErr)
@@ -22,11 +22,12 @@ Public Class DeputationTests
         Dim liOrgId As Integer = NewOrganisation()
         Dim liDeptId As Integer = NewDeptRow(liOrgId)
         Dim lsOffice As String = Unique("Collectorate")
-        Dim liId As Integer = NewDeputation(liOrgId, liDeptId, lsOffice)
+        Dim liOffice As Integer = NewOffice()
+        Dim liId As Integer = NewDeputation(liOrgId, liDeptId, lsOffice, liOffice)
         Dim lDep As Deputation = New Deputation().GetDeputationByID(liId)
         Assert.Equal(lsOffice, lDep.OfficeName)
         Assert.Equal(liDeptId, lDep.DepartmentID)
-        Assert.Equal(4, lDep.CreatedOfficeId)
+        Assert.Equal(liOffice, lDep.CreatedOfficeId)
         Assert.Equal(New Date(2026, 3, 1), lDep.CreatedOn)
         lDep.OfficeName = lsOffice & "'s annex"
         lDep.UpdateDeputation()

@@ -127,9 +127,9 @@ Public Class DesignationTests
         Dim lD As Designation = NewDesignation(liOrgId)
         Dim lDesig As New Designation
 
-        Assert.Equal({lA.DesignationID, lB.DesignationID}, Ids(lDesig.GetRelative(CStr(lC.DesignationID), TypeofHierarchy.GetParent, 0, False)))
-        Assert.Equal({lB.DesignationID}, Ids(lDesig.GetRelative(CStr(lC.DesignationID), TypeofHierarchy.GetParent, 2, False)))
-        Assert.Equal({lA.DesignationID, lC.DesignationID}, Ids(lDesig.GetRelative(CStr(lA.DesignationID), TypeofHierarchy.GetChild, 3)))
+        Assert.Equal({lA.DesignationID, lB.DesignationID}, Ids(lDesig.GetRelative(CStr(lC.DesignationID), TypeofHierarchy.GetChild, 0, False)))
+        Assert.Equal({lB.DesignationID}, Ids(lDesig.GetRelative(CStr(lC.DesignationID), TypeofHierarchy.GetChild, 2, False)))
+        Assert.Equal({lA.DesignationID, lC.DesignationID}, Ids(lDesig.GetRelative(CStr(lA.DesignationID), TypeofHierarchy.GetParent, 3)))
         Assert.Equal({lA.DesignationID, lB.DesignationID, lC.DesignationID}, Ids(lDesig.GetRelative(CStr(lB.DesignationID), TypeofHierarchy.Both, 0)))
         Assert.Equal(lB.DesignationID & "," & lA.DesignationID, lDesig.GetParentDesgIDs(lC.DesignationID))
 
@@ -149,8 +149,8 @@ Public Class DesignationTests
         Dim ldt As DataTable = lDesig.GetDesignations(liOrgId, lA.DesignationID & "," & lC.DesignationID & "," & lD.DesignationID, pbSortOrder:=False)
         Assert.Equal({lC.DesignationID, lA.DesignationID, lD.DesignationID}, ldt.AsEnumerable().Select(Function(r) CInt(r("DesignationID"))).ToArray())
         Assert.Equal(4, CInt(ldt.Rows(0)("DesignationLevel")))
-        Assert.Equal({lA.DesignationID, lB.DesignationID, lD.DesignationID}, Ids(lDesig.GetRelative(CStr(lC.DesignationID), TypeofHierarchy.GetParent, 0, False)))
-        Assert.Equal({lC.DesignationID}, Ids(lDesig.GetRelative(CStr(lD.DesignationID), TypeofHierarchy.GetChild, 4, False)))
+        Assert.Equal({lA.DesignationID, lB.DesignationID, lD.DesignationID}, Ids(lDesig.GetRelative(CStr(lC.DesignationID), TypeofHierarchy.GetChild, 0, False)))
+        Assert.Equal({lC.DesignationID}, Ids(lDesig.GetRelative(CStr(lD.DesignationID), TypeofHierarchy.GetParent, 4, False)))
         Assert.True(lDesig.ChkCyclicRef(lD.DesignationID, lC.DesignationID))
     End Sub
 End Class

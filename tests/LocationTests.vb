@@ -95,6 +95,11 @@ Public Class LocationTests
         Assert.Equal(45, lChild.VErr.Code)
         Assert.Equal("Cannot delete this post. There is a reference with Department Head.", lChild.VErr.Description)
         Assert.Equal(lChild.LocationName, Load(lChild.LocationID).LocationName)
+        Dim lOffice As VRecordLocation = NewLocation(liOrg, liType)
+        Dim lHoliday As New VRecordHoliday With {.OrgID = liOrg, .HolidayDate = #1/26/2038#, .LocationID = lOffice.LocationID, .LocationName = "", .CityName = "", .Description = ""}
+        lHoliday.CreateHoliday()
+        lOffice.DeleteLocation()
+        Assert.Equal(30, lOffice.VErr.Code)
     End Sub
 
     <Fact>
@@ -144,19 +149,23 @@ Public Class LocationTests
     End Sub
 
     <Fact>
-    Sub JurisdictionJoinsTheParentsWithTheirStoredLists()
+    Sub JurisdictionJoinsTheLocationsUnderWithTheirStoredLists()
         Dim liOrg As Integer = NewOrganisation()
         Dim liType As Integer = NewLocationType(liOrg)
-        Dim lTop As New VRecordLocation With {.LocationName = Unique("Zone"), .LocationShortName = Unique("Z"), .LocationType = liType, .OrgID = liOrg, .Jurisdiction = "900,901"}
-        lTop.CreateLocation()
-        Dim lMid As VRecordLocation = NewLocation(liOrg, liType, lTop.LocationID)
+        Dim lOther As VRecordLocation = NewLocation(liOrg, liType)
+        Dim lTop As VRecordLocation = NewLocation(liOrg, liType)
+        Dim lMid As New VRecordLocation With {.LocationName = Unique("Circle"), .LocationShortName = Unique("C"), .LocationType = liType, .OrgID = liOrg,
+            .ParentLocationID = lTop.LocationID, .Jurisdiction = CStr(lOther.LocationID)}
+        lMid.CreateLocation()
         Dim lLow As VRecordLocation = NewLocation(liOrg, liType, lMid.LocationID)
-        Dim lsList As String = lLow.GetJurisdiction(liOrg, CStr(lLow.LocationID))
-        Assert.Equal({"900", "901", CStr(lLow.LocationID), CStr(lMid.LocationID), CStr(lTop.LocationID)}.OrderBy(Function(s) s), lsList.Split(","c).OrderBy(Function(s) s))
-        Dim ldt As DataTable = lLow.GetJurisdictionDS(liOrg, lMid.LocationID)
-        Assert.Equal({lTop.LocationID, lMid.LocationID}, Ids(ldt))
-        Assert.Equal(lTop.LocationID & ",900,901", CStr(ldt.Select("LocationID = " & lTop.LocationID)(0)("Jurisdiction")).Trim())
-        Assert.Equal(CStr(lMid.LocationID), CStr(ldt.Select("LocationID = " & lMid.LocationID)(0)("Jurisdiction")))
+        ' The circle's own, the division under it and its stored list; not the zone above it.
+        Dim lsList As String = lLow.GetJurisdiction(liOrg, CStr(lMid.LocationID))
+        Assert.Equal({lOther.LocationID, lMid.LocationID, lLow.LocationID}, lsList.Split(","c).Select(Function(s) CInt(s)).OrderBy(Function(i) i))
+        ' The division stores no list of its own.
+        Dim ldt As DataTable = lLow.GetJurisdictionDS(liOrg, lTop.LocationID)
+        Assert.Equal({lOther.LocationID, lTop.LocationID, lMid.LocationID, lLow.LocationID}, Ids(ldt))
+        Assert.Equal(lMid.LocationID & "," & lOther.LocationID, CStr(ldt.Select("LocationID = " & lMid.LocationID)(0)("Jurisdiction")).Trim())
+        Assert.Equal(CStr(lLow.LocationID), CStr(ldt.Select("LocationID = " & lLow.LocationID)(0)("Jurisdiction")))
         Assert.Equal("", lLow.GetJurisdiction(liOrg, "1;DROP TABLE Person"))
     End Sub
 

@@ -8,11 +8,6 @@ Public Class PostTests
     Private Shared ReadOnly mdtStamp As New Date(2026, 5, 6, 0, 0, 0)
 
     ''' <summary>A Record$Location row standing for an office or an area.</summary>
-    Private Shared Function NewOffice() As Integer
-        Dim lsName As String = Unique("Office")
-        Return clsDataAccessFunctions.AddData("INSERT INTO Record$Location (LocationName, LocationShortName, OfficeCode) VALUES ('" & lsName & "', 'S" & lsName & "', 'C" & lsName & "')")
-    End Function
-
     Private Shared Function NewDesignationId(ByVal piOrgId As Integer) As Integer
         Dim lsName As String = Unique("PostDesig")
         Dim lDesig As New Designation With {.DesignationName = lsName, .DesignationShortName = lsName, .OrgID = piOrgId}
@@ -96,6 +91,16 @@ Public Class PostTests
     End Sub
 
     <Fact>
+    Sub PostWithItsDatesUnsetIsSaved()
+        Dim liOrgId As Integer = NewOrganisation()
+        Dim lPost As New MstPost With {.PostName = Unique("Peon"), .OrgID = liOrgId, .OfficeId = NewOffice(), .DesignationId = NewDesignationId(liOrgId), .OrderRef = "1"}
+        lPost.save()
+        Dim lRead As New MstPost
+        lRead.GetmyDetails(lPost.ID)
+        Assert.Equal(lPost.PostName, lRead.PostName)
+    End Sub
+
+    <Fact>
     Sub PostHierarchyAnswersRelativesAndRefusesCycles()
         Dim liOrgId As Integer = NewOrganisation()
         Dim liOffice As Integer = NewOffice()
@@ -106,11 +111,11 @@ Public Class PostTests
         Dim lC As MstPost = NewPost(liOrgId, liOffice, liDesig, lB.ID)
         Dim lPost As New MstPost
 
-        Assert.Equal({lA.ID, lB.ID, lC.ID}, Ids(lPost.GetRelative(CStr(lA.ID), TypeofHierarchy.GetChild, 0)))
-        Assert.Equal({lA.ID, lC.ID}, Ids(lPost.GetRelative(CStr(lA.ID), TypeofHierarchy.GetChild, 0, CStr(liDesig), CStr(liOffice))))
-        Assert.Equal(lA.ID & "," & lB.ID, lPost.GetRelativeIds(CStr(lB.ID), TypeofHierarchy.GetParent, 1))
+        Assert.Equal({lA.ID, lB.ID, lC.ID}, Ids(lPost.GetRelative(CStr(lA.ID), TypeofHierarchy.GetParent, 0)))
+        Assert.Equal({lA.ID, lC.ID}, Ids(lPost.GetRelative(CStr(lA.ID), TypeofHierarchy.GetParent, 0, CStr(liDesig), CStr(liOffice))))
+        Assert.Equal(lA.ID & "," & lB.ID, lPost.GetRelativeIds(CStr(lB.ID), TypeofHierarchy.GetChild, 1))
         Assert.Equal(lB.ID & "," & lC.ID, lPost.GetRelativeIds(CStr(lB.ID), TypeofHierarchy.Both, 3))
-        Dim ldt As DataTable = lPost.GetRelative(CStr(lC.ID), TypeofHierarchy.GetParent, 0)
+        Dim ldt As DataTable = lPost.GetRelative(CStr(lC.ID), TypeofHierarchy.GetChild, 0)
         Assert.Equal({lA.ID, lB.ID, lC.ID}, ldt.AsEnumerable().Select(Function(r) CInt(r("ID"))).ToArray())
 
         Assert.True(lPost.ChkCyclicRef(lA.ID, lC.ID))
@@ -146,8 +151,8 @@ Public Class PostTests
         Dim lRead As New MstPost
         lRead.GetmyDetails(lB.ID)
         Assert.Equal(lMove.PostName, lRead.PostName)
-        Assert.Equal(lB.ID & "," & lC.ID & "," & lD.ID, lRead.GetRelativeIds(CStr(lC.ID), TypeofHierarchy.GetParent, 0))
-        Assert.Equal({lB.ID, lC.ID, lD.ID}, Ids(lRead.GetRelative(CStr(lD.ID), TypeofHierarchy.GetChild, 0)))
+        Assert.Equal(lB.ID & "," & lC.ID & "," & lD.ID, lRead.GetRelativeIds(CStr(lC.ID), TypeofHierarchy.GetChild, 0))
+        Assert.Equal({lB.ID, lC.ID, lD.ID}, Ids(lRead.GetRelative(CStr(lD.ID), TypeofHierarchy.GetParent, 0)))
         Assert.True(lRead.ChkCyclicRef(lD.ID, lC.ID))
         Assert.False(lRead.ChkCyclicRef(lA.ID, lC.ID))
 

@@ -205,7 +205,8 @@ Public Class RecordTests
     <Fact>
     Sub HolidayIsCreatedReadUpdatedListedByMonthYearAndOfficeAndDeleted()
         Dim liOrg As Integer = NewOrganisation()
-        Dim lAugust As New VRecordHoliday With {.OrgID = liOrg, .HolidayDate = #8/15/2037#, .LocationCriteria = 1, .LocationID = 77, .LocationName = "Pune",
+        Dim liPune As Integer = NewOffice()
+        Dim lAugust As New VRecordHoliday With {.OrgID = liOrg, .HolidayDate = #8/15/2037#, .LocationCriteria = 1, .LocationID = liPune, .LocationName = "Pune",
                                                  .HolidayType = 1, .CityName = "Pune", .Description = "Independence Day", .Status = 1}
         lAugust.CreateHoliday()
         Assert.Null(lAugust.VErr)
@@ -213,7 +214,7 @@ Public Class RecordTests
                                                   .HolidayType = 1, .CityName = "Pune", .Description = "Gandhi Jayanti", .Status = 1}
         lOctober.CreateHoliday()
         Dim lRead As VRecordHoliday = lAugust.GetHolidayById(lAugust.LeafID)
-        Assert.Equal(77, lRead.LocationID)
+        Assert.Equal(liPune, lRead.LocationID)
         Assert.Equal(0, lAugust.GetHolidayById(lOctober.LeafID).LocationID)
         lRead.Description = "Swatantrata Diwas"
         lRead.UpdateHoliday()
@@ -221,7 +222,7 @@ Public Class RecordTests
         Assert.Equal("Swatantrata Diwas", lAugust.GetHolidayById(lAugust.LeafID).Description)
         Assert.Equal({lAugust.LeafID}, Ids(lAugust.GetHoliday(liOrg, psMonth:="8", psYear:="2037"), "HolidayID"))
         Assert.Empty(lAugust.GetHoliday(liOrg, psMonth:="8", psYear:="2036").Rows)
-        Assert.Equal({lAugust.LeafID}, Ids(lAugust.GetHoliday(liOrg, psLocationID:="77", psLocationName:="pune"), "HolidayID"))
+        Assert.Equal({lAugust.LeafID}, Ids(lAugust.GetHoliday(liOrg, psLocationID:=CStr(liPune), psLocationName:="pune"), "HolidayID"))
         Assert.Equal({lOctober.LeafID, lAugust.LeafID}, Ids(lAugust.GetHoliday(liOrg, psYear:="2037", pbSortOrder:=False), "HolidayID"))
         lRead.DeleteHoliday()
         Assert.Null(lRead.VErr)
@@ -464,5 +465,12 @@ Public Class RecordTests
         Dim lGIS As New VRecordGIS With {.OrgID = liOrg, .EmpClassID = Integer.MaxValue}
         lGIS.CreateGIS()
         Assert.Equal(21, lGIS.VErr.Code)
+        Dim lCadre As New VRecordCadre With {.OrgID = 987654, .CadreName = Unique("Ministerial"), .CadreShortName = Unique("MIN")}
+        lCadre.CreateCadre()
+        Assert.Equal(3, lCadre.VErr.Code)
+        Assert.Equal(0, VidyaRows(lCadre.LeafID))
+        Dim lHoliday As New VRecordHoliday With {.OrgID = liOrg, .HolidayDate = #1/26/2038#, .LocationID = 987654, .LocationName = "", .CityName = "", .Description = ""}
+        lHoliday.CreateHoliday()
+        Assert.Equal(20, lHoliday.VErr.Code)
     End Sub
 End Class

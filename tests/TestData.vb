@@ -31,6 +31,12 @@ Module TestData
         clsDataAccessFunctions.UpdateData("INSERT INTO Organisation (OrgId, OrgNm, OrgClsId) VALUES (1, 'First', 4) ON CONFLICT DO NOTHING")
     End Sub
 
+    ''' <summary>A Record$Location row with a name, short name and office code of its own.</summary>
+    Function NewOffice() As Integer
+        Dim lsName As String = Unique("Office")
+        Return clsDataAccessFunctions.AddData("INSERT INTO Record$Location (LocationName, LocationShortName, OfficeCode) VALUES ('" & lsName & "', 'S" & lsName & "', 'C" & lsName & "')")
+    End Function
+
     ''' <summary>Writes a Person row; the password is stored encrypted, as the library keeps it.</summary>
     Function NewPerson(ByVal psLogin As String, ByVal psPassword As String, Optional ByVal psColumns As String = "", Optional ByVal psValues As String = "") As Integer
         Return clsDataAccessFunctions.AddData("INSERT INTO Person (Name, ShortName, LoginNm, Password" & psColumns & ") VALUES (" & _
