@@ -154,6 +154,8 @@ Module ModVariables
                     Return "Cannot delete record as there is a refernce with Existing Location"
                 Case ERROR_REFERENCE_WITH_EXAMDETAILS
                     Return "Cannot delete record as there is a reference with ExamDetails"
+                Case ERROR_REFERENCE_WITH_BUDGETTYPE
+                    Return "Cannot delete record as there is a reference with BudgetType"
                 Case ERROR_REFERENCED_EITH_RELEGION_CASTE
                     Return "Cannot delete record as there is a reference with Employee."
                 Case ERROR_REFFERED_WITH_SCALE

@@ -703,6 +703,15 @@ Public Class ObjectCategory
                 .ParentID = pdtObjectCategory.Rows(0).Item("ParentID")
                 .OrgID = pdtObjectCategory.Rows(0).Item("OrgID")
                 .CategoryID = pdtObjectCategory.Rows(0).Item("CategoryID")
+                .ClassID = pdtObjectCategory.Rows(0).Item("ClsId")
+                .SubClassID = pdtObjectCategory.Rows(0).Item("SubClsId")
+                .TypeID = pdtObjectCategory.Rows(0).Item("TypeId")
+                .SubTypeID = pdtObjectCategory.Rows(0).Item("SubTypeId")
+                .ObjectID = pdtObjectCategory.Rows(0).Item("ObjectId")
+                .DepartmentID = IIf(IsDBNull(pdtObjectCategory.Rows(0).Item("DeptId")), 0, pdtObjectCategory.Rows(0).Item("DeptId"))
+                .Severity = pdtObjectCategory.Rows(0).Item("Severity")
+                .Nature = pdtObjectCategory.Rows(0).Item("Nature")
+                .FormID = pdtObjectCategory.Rows(0).Item("FormId")
             End With
         Catch ex As Exception
             Err.Raise(Err.Number, Err.Source, Err.Description)

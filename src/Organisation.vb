@@ -447,6 +447,7 @@ Public Class Organisation
             Dim _sViol = lserror
             llErrNo = 1
             lsMsg = GetErrorMessage(llErrNo)
+            VErr.SetErrorMsg(llErrNo, lsMsg)
         End Try
     End Sub
 
@@ -492,6 +493,7 @@ Public Class Organisation
             Dim _sViol = lserror
             llErrNo = 1
             lsMsg = GetErrorMessage(llErrNo)
+            VErr.SetErrorMsg(llErrNo, lsMsg)
         End Try
     End Sub
 
@@ -524,6 +526,7 @@ Public Class Organisation
             Dim _sViol = lserror
             llErrNo = 1
             lsMsg = GetErrorMessage(llErrNo)
+            VErr.SetErrorMsg(llErrNo, lsMsg)
         End Try
     End Sub
     Public Function GetOrganisation(ByVal plOrgClsId As Long, _

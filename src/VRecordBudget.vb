@@ -61,14 +61,15 @@ Public MustInherit Class VRecordBudget
   ''************************************************************************************************
   Public Sub UpdateBudget()
 
-    Dim msTransactionID As String
+    Dim msTransactionID As Boolean
     Dim lsError As String
     Dim llErrNum As Long
     Dim lsErrDesc As String
     Dim ls As String
     Try
-
+      msTransactionID = BeginTransaction()
       Call Me.UpdaeRecord()
+      CommitTransaction(msTransactionID)
 
     Catch ex As Exception
       Dim lsMessage As String = ex.Message
@@ -102,7 +103,7 @@ Public MustInherit Class VRecordBudget
     Dim lbAllDeletesOK As Boolean
     Dim ls As String
     Try
-
+      lbAllDeletesOK = BeginTransaction()
       '' Delete Budget Data
       ls = "DELETE FROM Record$Budget " & _
           "WHERE BudgetID = " & Me.LeafID & ""
@@ -111,6 +112,7 @@ Public MustInherit Class VRecordBudget
 
       '' Delete generic Record Data
       Call Me.DeleteRecord()
+      CommitTransaction(lbAllDeletesOK)
 
     Catch ex As Exception
       Dim lsMessage As String = ex.Message

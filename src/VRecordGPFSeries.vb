@@ -533,10 +533,10 @@ Public Class VRecordGPFSeries
             If psLocationID <> "" Then
                 ' LocationID is passed to GetQuote as a single value, unlike the ID lists, which
                 ' go through CleanIDList.
-                lsSql = lsSql & " AND  LocationID IN (" & clsFunctions.GetQuote(psLocationID) & ")"
+                lsSql = lsSql & " AND  GS.LocationID IN (" & clsFunctions.GetQuote(psLocationID) & ")"
             End If
             If psStatus <> "" Then
-                lsSql = lsSql & " AND  Status IN (" & CleanIDList(psStatus) & ")"
+                lsSql = lsSql & " AND  GS.Status IN (" & CleanIDList(psStatus) & ")"
             End If
             ' The sort text is filtered first, then the direction is appended: True gives Asc and
             ' False gives DESC.

@@ -1311,7 +1311,7 @@ Public Class VRecordLocation
             ' The CityClass flag is declared as Integer, so True stored into it becomes -1;
             ' that is why it alone is compared with -1 while every other flag is Boolean. No
             ' flag is ever reset in this class, so once any tracked setter has flagged a
-            ' change this stays True for the life of the object. Jurisdiction, OfficeCode,
+            ' change this stays True for the life of the object. OfficeCode,
             ' Reason, Remark and AddConstituency are not part of this test, so changing only
             ' those neither rewrites Record$Location nor touches history.
             PropertyChanged = (_mbLocationShortNameChanged _
@@ -1342,6 +1342,7 @@ Public Class VRecordLocation
             Or _mbBCOCodeChanged _
             Or _mbLOCNumberChanged _
             Or _mbLOcatedAtChanged _
+            Or _mbJurisdictionChanged _
             Or _mbParentLocationID2Changed)
         Catch ex As Exception
 

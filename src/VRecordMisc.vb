@@ -390,6 +390,7 @@ Public Class VRecordMisc
         Dim lbTransReqd As Boolean
         Try
             lbTransReqd = BeginTransaction()
+            If DuplicateName(MiscName, -1) = True Then Throw New Exception("ERROR_DUPLICATE_MISCNAME")
             Dim lsSql As String
             lsSql = "UPDATE Record$Misc " & _
                     " SET MiscCode = " & GetQuote(MiscCode, False) & ", " & _

@@ -457,7 +457,7 @@ Public Class VRecordReligion
         Dim lbBeginTransaction As Boolean
         Try
             lbBeginTransaction = BeginTransaction()
-
+            If DuplicateName(ReligionName) Then Throw New Exception("ERROR_DUPLICATE_RELIGIONNAME")
 
             'function will check either properties were changed or not
             If PropertyChanged() = True Then

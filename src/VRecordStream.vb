@@ -416,7 +416,7 @@ GetQuote(ModifiedOn) & " , " & Status & "," & OrgID & " )"
             ' control to the rollback below.
             If GetValue(lsSql) > 0 Then
 
-                Err.Raise(35, , "'FK_Stream_Stream'")
+                Err.Raise(35, , "FK_Stream_Stream")
             Else
 
                 DeleteStream_Table()
@@ -444,6 +444,9 @@ GetQuote(ModifiedOn) & " , " & Status & "," & OrgID & " )"
                 Case "FK_Record$Qualification_Record$Stream"
 
                     llErrorCode = 32
+                    lsErrorMessage = GetErrorMessage(llErrorCode)
+                Case "FK_Stream_Stream"
+                    llErrorCode = 35
                     lsErrorMessage = GetErrorMessage(llErrorCode)
                 Case Else
                     llErrorCode = 1

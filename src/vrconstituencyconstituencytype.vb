@@ -305,6 +305,7 @@ Public Class VRConstituencyConstituencyType : Inherits VRecordConstituency : Imp
         Try
 
             bBeginTransactionCalled = BeginTransaction()
+            If DuplicateName(ConstituencyTypeName) Then Throw New Exception("ERROR_DUPLICATE_CONSTITUENCYNAME")
             lsSQL = "UPDATE Record$Constituency_Types  " & _
                                  "SET ConstituencyNo = " & ConstituencyTypeNo & ", " & _
                                 "ConstituencyName= " & clsFunctions.GetQuote(ConstituencyTypeName) & ", " & _

@@ -88,6 +88,26 @@ Public Class BudgetConstituencyTests
     End Sub
 
     <Fact>
+    Sub RefusedBudgetDeleteAndFailedUpdateLeaveTheRecordAsItWas()
+        Dim lBudget As New CallerBudget With {.RecordFlows = New ArrayList}
+        lBudget.Create()
+        ' Another caller adds a flow that this instance does not hold, so the record's delete is refused.
+        Dim lOther As New CallerBudget With {.LeafID = lBudget.LeafID, .RecordFlowRequired = True}
+        lOther.RecordFlows.Add(RecordTests.NewFlow("IN-1"))
+        lOther.UpdateBudget()
+        Assert.Null(lOther.VErr)
+        lBudget.DeleteBudget()
+        Assert.Equal(1, lBudget.VErr.Code)
+        Assert.Equal(1L, clsDataAccessFunctions.GetValue("SELECT COUNT(*) FROM Record$Budget WHERE BudgetID = " & lBudget.LeafID))
+
+        lOther.DeleteBudget()
+        Assert.Null(lOther.VErr)
+        lOther.RecordFlows.Add(RecordTests.NewFlow("IN-2"))
+        lOther.UpdateBudget()
+        Assert.Equal(1, lOther.VErr.Code)
+    End Sub
+
+    <Fact>
     Sub ConstituencyTypeIsCreatedFoundUpdatedAndDeleted()
         Dim liOrg As Integer = NewOrganisation()
         Dim lsName As String = Unique("Pune North")
@@ -136,6 +156,10 @@ Public Class BudgetConstituencyTests
         Dim lType As VRConstituencyConstituencyType = NewConstituencyType(liOrg, Unique("Ward"))
         Assert.Equal(1, NewConstituencyType(liOrg, lType.ConstituencyTypeName).VErr.Code)
         Assert.Equal(3, NewConstituencyType(999999, Unique("Ward")).VErr.Code)
+        Dim lRenamed As VRConstituencyConstituencyType = lType.GetConstituencytypeByID(NewConstituencyType(liOrg, Unique("Ward")).ConstituencyTypeID)
+        lRenamed.ConstituencyTypeName = lType.ConstituencyTypeName
+        lRenamed.UpdateConstituencyType()
+        Assert.Equal(5, lRenamed.VErr.Code)
         Dim lMember As New VRConstituencyConstituencyMember With {.OrgID = liOrg, .ConstituencyTypeID = lType.ConstituencyTypeID, .ConstituencyMemberName = "B", .ConstituencyMemberCode = "B1"}
         lMember.CreateConstituencyMember()
         lType.DeleteConstituencyType()

@@ -61,6 +61,10 @@ Public Class LocationTests
         lLoc.UpdateLocation()
         Assert.Equal({lsName, lsName & " West"}, HistoryNames(lLoc.LocationID))
         Assert.Equal(lsName & " West", Load(lLoc.LocationID).LocationName)
+        lLoc = Load(lLoc.LocationID)
+        lLoc.Jurisdiction = "901,902"
+        lLoc.UpdateLocation()
+        Assert.Equal("901,902", Load(lLoc.LocationID).Jurisdiction)
 
         lLoc.DeleteLocation()
         Assert.Null(lLoc.VErr)
@@ -100,6 +104,12 @@ Public Class LocationTests
         lHoliday.CreateHoliday()
         lOffice.DeleteLocation()
         Assert.Equal(30, lOffice.VErr.Code)
+        Dim lHeadOffice As VRecordLocation = NewLocation(liOrg, liType)
+        Dim lHead As New VRBudgetBudgetType With {.OrgID = liOrg, .BudgetTypeNumber = Unique("H"), .BudgetTypeName = "Head", .CreatedOfficeId = lHeadOffice.LocationID}
+        lHead.CreateBudgetType()
+        lHeadOffice.DeleteLocation()
+        Assert.Equal(40, lHeadOffice.VErr.Code)
+        Assert.Equal("Cannot delete record as there is a reference with BudgetType", lHeadOffice.VErr.Description)
     End Sub
 
     <Fact>

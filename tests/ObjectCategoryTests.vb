@@ -21,6 +21,9 @@ Public Class ObjectCategoryTests
         Dim lCat As ObjectCategory = New ObjectCategory().GetObjectCategoryByID(liId)
         Assert.Equal(lsName, lCat.CategoryName)
         Assert.Equal(1, lCat.CategoryLevel)
+        ' An update of the description alone keeps the mapping read back with the category.
+        lCat.Description = "Roads and bridges"
+        lCat.UpdateObjectCategory()
         Dim lRow As DataRow = lCat.GetObjectCategory(liOrgId, CStr(liId)).Rows(0)
         Assert.Equal({7, 1, 2, 3, 11}, {"ClsId", "SubClsId", "Severity", "Nature", "FormId"}.Select(Function(c) CInt(lRow(c))).ToArray())
         Assert.True(IsDBNull(lRow("DeptId")))

@@ -14,7 +14,14 @@ Public Class OrganisationTests
         lOrg.UpdateOrganisation()
         Assert.Null(lOrg.VErr)
         Assert.Equal("Pune", CType(New Organisation().GetOrganisationByID(liOrgId), Organisation).City)
+        Dim liDept As Integer = clsDataAccessFunctions.AddData("INSERT INTO Department (DeptName, OrgID) VALUES ('Works', " & liOrgId & ")")
         lOrg.DeleterOrganisation()
+        Assert.Equal(1, lOrg.VErr.Code)
+        Assert.Equal("UnKnown Error", lOrg.VErr.Description)
+        clsDataAccessFunctions.DeleteData("DELETE FROM Department WHERE DeptID = " & liDept)
+        lOrg.VErr = Nothing
+        lOrg.DeleterOrganisation()
+        Assert.Null(lOrg.VErr)
         Assert.Null(New Organisation().GetOrganisationByID(liOrgId))
     End Sub
 

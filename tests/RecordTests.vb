@@ -20,7 +20,7 @@ Public Class RecordTests
         End Sub
     End Class
 
-    Private Shared Function NewFlow(ByVal psInwardNo As String) As VRecordFlow
+    Friend Shared Function NewFlow(ByVal psInwardNo As String) As VRecordFlow
         Return New VRecordFlow With {.InwardNo = psInwardNo, .OutwardNo = "OUT", .InwardDate = #3/1/2026#, .OutwardDate = #3/2/2026#, .FlowOrder = 1}
     End Function
 
@@ -199,6 +199,15 @@ Public Class RecordTests
         lRead.DeleteGPFSeries()
         Assert.Null(lRead.VErr)
         Assert.Null(lSeries.GetGPFSeriesByID(lSeries.LeafID))
+    End Sub
+
+    <Fact>
+    Sub GPFSeriesIsListedByLocationAndStatus()
+        Dim liOrg As Integer = NewOrganisation()
+        Dim liOffice As Integer = NewOffice()
+        Dim lSeries As New VRecordGPFSeries With {.OrgID = liOrg, .GPFSeriesName = Unique("PWD"), .LocationID = liOffice, .Remarks = "", .Status = 1}
+        lSeries.CreateGPFSeries()
+        Assert.Equal({lSeries.LeafID}, Ids(lSeries.GetGPFSeries(liOrg, psLocationID:=CStr(liOffice), psStatus:="1"), "GPFSeriesID"))
     End Sub
 
     ' J21
@@ -411,10 +420,20 @@ Public Class RecordTests
         Assert.Equal("Name already exist", lDuplicate.VErr.Description)
         Assert.Equal(0, VidyaRows(lDuplicate.LeafID))
         Assert.Null(NewMisc(liOrg, psName:=lsName, pbtFlag:=VRecordMisc.MISC_TYPE.SCHEME).VErr)
+        Dim lRenamed As VRecordMisc = NewMisc(liOrg)
+        lRenamed = lRenamed.GetMiscByID(lRenamed.LeafID)
+        lRenamed.MiscName = lsName
+        lRenamed.UpdateMisc()
+        Assert.Equal(5, lRenamed.VErr.Code)
 
         lsName = Unique("Maratha")
         Assert.Null(NewReligion(liOrg, lsName, VRecordReligion.RELIGION_TYPE.CASTE).VErr)
         Assert.Equal(18, NewReligion(liOrg, lsName, VRecordReligion.RELIGION_TYPE.CASTE).VErr.Code)
+        Dim lCaste As VRecordReligion = NewReligion(liOrg, Unique("Kunbi"), VRecordReligion.RELIGION_TYPE.CASTE)
+        lCaste = lCaste.GetReligionById(lCaste.LeafID)
+        lCaste.ReligionName = lsName
+        lCaste.UpdateReligion()
+        Assert.Equal(18, lCaste.VErr.Code)
         Assert.Null(NewReligion(liOrg, lsName, VRecordReligion.RELIGION_TYPE.SUB_CASTE).VErr)
     End Sub
 
@@ -437,6 +456,11 @@ Public Class RecordTests
         lReadStream.DeleteStream()
         Assert.Equal(32, lReadStream.VErr.Code)
         Assert.Equal(1, VidyaRows(lStream.LeafID))
+        Dim lParentStream As VRecordStream = NewStream(liOrg)
+        NewStream(liOrg, lParentStream.LeafID)
+        Dim lReadParent As VRecordStream = lStream.GetStreamByID(lParentStream.LeafID)
+        lReadParent.DeleteStream()
+        Assert.Equal(35, lReadParent.VErr.Code)
 
         Dim lClass As VRecordMisc = NewMisc(liOrg)
         Dim lGIS As New VRecordGIS With {.OrgID = liOrg, .EmpClassID = lClass.LeafID}
