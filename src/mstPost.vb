@@ -534,6 +534,10 @@ Public Class MstPost
 
                 UpdateData(lsSql, "DataSource")
             End If
+            ' The post heads the departments listed in HeadDeptIds.
+            If CleanIdList(msHeadDeptIds) <> "" Then
+                UpdateData("UPDATE Department SET DeptHeadID = " & ID & " WHERE DeptID IN (" & CleanIdList(msHeadDeptIds) & ")", "DataSource")
+            End If
 
             'To save the multilevel fields.
             UpdateData(SaveData("Mst_Post", "DataSource"), "DataSource")
@@ -567,6 +571,7 @@ Public Class MstPost
             ' Set on every entry, so entries loaded for or added to another post are saved under
             ' this one.
             lPostDepartment.PostID = ID
+            lPostDepartment.ID = 0
             lPostDepartment.Save()
 
         Next
@@ -576,6 +581,7 @@ Public Class MstPost
         Dim lmstPostArea As MstPostArea
         For Each lmstPostArea In mAlPostArea
             lmstPostArea.PostID = ID
+            lmstPostArea.PostAreaID = 0
             lmstPostArea.Save()
         Next
 
@@ -592,6 +598,7 @@ Public Class MstPost
         Dim lmstPostReportTo As mstPostReportTo
         For Each lmstPostReportTo In mAlReportTo
             lmstPostReportTo.PostID = ID
+            lmstPostReportTo.ID = 0
             lmstPostReportTo.Save()
         Next
     End Sub
@@ -657,6 +664,9 @@ Public Class MstPost
 
             If plDesignationId > 0 Then
                 lsSql = lsSql & " AND DesignationId = " & plDesignationId
+            End If
+            If plDeptID > 0 Then
+                lsSql = lsSql & " AND ID IN (SELECT PostID FROM Mst_PostDept WHERE DeptID = " & plDeptID & ")"
             End If
             'Uses the stored procedure GetList
             lsPostIds = GetData("Exec GetList 'ID' , 'Mst_Post' , '" & lsSql & "'", "", Nothing, "DataSource").Tables(0).Rows(0).Item(0)
@@ -811,6 +821,9 @@ Public Class MstPost
             End If
             If plDesignationId > 0 Then
                 lSQLPostArea = lSQLPostArea & " AND MstP.DesignationId=" & plDesignationId
+            End If
+            If plDeptID > 0 Then
+                lSQLPostArea = lSQLPostArea & " AND MstP.ID IN (SELECT PostID FROM Mst_PostDept WHERE DeptID = " & plDeptID & ")"
             End If
             If pdArea <> -1 Then
                 lSQLPostArea = lSQLPostArea & " AND MstP.OrderReferance = " & lbyType

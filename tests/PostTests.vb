@@ -271,4 +271,57 @@ Public Class PostTests
         Assert.Equal({lPost.ID, lNext.ID}, Ids(lMap.FillPosts(liEmp), "PostId"))
         Assert.Equal(0, lMap.FillPosts(liEmp + 1000).Rows.Count)
     End Sub
+
+    ''' <summary>A post under a new boss with one department, two areas and a report-to line to the boss.</summary>
+    Private Function NewPostWithLines(ByVal piOrgId As Integer, ByVal piDeptId As Integer) As MstPost
+        Dim liOffice As Integer = NewOffice()
+        Dim liDesig As Integer = NewDesignationId(piOrgId)
+        Dim lBoss As MstPost = NewPost(piOrgId, liOffice, liDesig)
+        Dim lPost As MstPost = NewPost(piOrgId, liOffice, liDesig, lBoss.ID)
+        lPost.objPostDept.Add(New MstPostDepartment With {.DepartmentId = piDeptId})
+        lPost.objPostArea.Add(New MstPostArea With {.LocationID = liOffice})
+        lPost.objPostArea.Add(New MstPostArea With {.LocationID = NewOffice()})
+        lPost.objPostReportTo.Add(New mstPostReportTo With {.ReportToID = lBoss.ID})
+        lPost.save()
+        Return lPost
+    End Function
+
+    <Fact>
+    Sub SavingAPostAgainKeepsItsLines()
+        Dim liOrgId As Integer = NewOrganisation()
+        Dim lPost As MstPost = NewPostWithLines(liOrgId, NewDepartmentId(liOrgId))
+        lPost.save()
+        Assert.Equal({1L, 2L, 1L}, {"Mst_PostDept", "Mst_PostArea", "Mst_PostReportTo"}.Select(
+            Function(t) CLng(clsDataAccessFunctions.GetValue("SELECT COUNT(*) FROM " & t & " WHERE PostId = " & lPost.ID))).ToArray())
+    End Sub
+
+    <Fact>
+    Sub GetPostIDsFiltersByDepartment()
+        Dim liOrgId As Integer = NewOrganisation()
+        Dim lPost As MstPost = NewPostWithLines(liOrgId, NewDepartmentId(liOrgId))
+        Dim liDept As Integer = NewDepartmentId(liOrgId)
+        Dim lOther As MstPost = NewPostWithLines(liOrgId, liDept)
+        Assert.Equal(CStr(lOther.ID), lPost.GetPostIDs(liOrgId, , , liDept))
+    End Sub
+
+    <Fact>
+    Sub GetPostsOfADepartmentAnswersItsPostsWithTheirAreas()
+        Dim liOrgId As Integer = NewOrganisation()
+        NewPostWithLines(liOrgId, NewDepartmentId(liOrgId))
+        Dim liDept As Integer = NewDepartmentId(liOrgId)
+        Dim lPost As MstPost = NewPostWithLines(liOrgId, liDept)
+        Dim lds As DataSet = lPost.GetPosts(liOrgId, plDeptID:=liDept)
+        Assert.Equal({lPost.ID}, Ids(lds.Tables(0)))
+        Assert.Equal(2, lds.Tables(0).Rows(0).GetChildRows("PostArea").Length)
+    End Sub
+
+    <Fact>
+    Sub SavedPostHeadsTheDepartmentsListed()
+        Dim liOrgId As Integer = NewOrganisation()
+        Dim liDept As Integer = NewDepartmentId(liOrgId)
+        Dim lPost As MstPost = NewPostWithLines(liOrgId, liDept)
+        lPost.HeadDeptIds = CStr(liDept)
+        lPost.save()
+        Assert.Equal(lPost.ID, CInt(clsDataAccessFunctions.GetValue("SELECT DeptHeadID FROM Department WHERE DeptID = " & liDept)))
+    End Sub
 End Class
