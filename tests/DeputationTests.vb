@@ -3,11 +3,6 @@ Imports RALNETEC.DataAccess
 Imports Xunit
 
 Public Class DeputationTests
-    ''' <summary>A department written straight to its table, for deputations to point at.</summary>
-    Private Function NewDeptRow(ByVal piOrgId As Integer) As Integer
-        Return clsDataAccessFunctions.AddData("INSERT INTO Department (DeptName, OrgID) VALUES (" & clsFunctions.GetQuote(Unique("Dept")) & ", " & piOrgId & ")")
-    End Function
-
     ''' <summary>Creates a deputation through the class and answers its DeputationID.</summary>
     Private Function NewDeputation(ByVal piOrgId As Integer, ByVal piDeptId As Integer, ByVal psOffice As String, Optional ByVal piCreatedOfficeId As Integer = 0) As Integer
         Dim lDep As New Deputation With {.OfficeName = psOffice, .DepartmentID = piDeptId, .OrgID = piOrgId, .CreatedOfficeId = piCreatedOfficeId,
@@ -20,7 +15,7 @@ Public Class DeputationTests
     <Fact>
     Sub DeputationIsCreatedReadUpdatedAndDeleted()
         Dim liOrgId As Integer = NewOrganisation()
-        Dim liDeptId As Integer = NewDeptRow(liOrgId)
+        Dim liDeptId As Integer = NewDepartmentId(liOrgId)
         Dim lsOffice As String = Unique("Collectorate")
         Dim liOffice As Integer = NewOffice()
         Dim liId As Integer = NewDeputation(liOrgId, liDeptId, lsOffice, liOffice)
@@ -41,7 +36,7 @@ Public Class DeputationTests
     <Fact>
     Sub AMissingOrganisationOrAPersonOnDeputationGiveTheirCodes()
         Dim liOrgId As Integer = NewOrganisation()
-        Dim liDeptId As Integer = NewDeptRow(liOrgId)
+        Dim liDeptId As Integer = NewDepartmentId(liOrgId)
         Dim lNoOrg As New Deputation With {.OfficeName = Unique("Nowhere"), .DepartmentID = liDeptId, .OrgID = liOrgId + 100000}
         lNoOrg.CreateDeputation()
         Assert.Equal(3L, lNoOrg.VErr.Code)
@@ -61,8 +56,8 @@ Public Class DeputationTests
     <Fact>
     Sub ListFiltersByIdOfficeAndDepartmentAndRefusesABadSort()
         Dim liOrgId As Integer = NewOrganisation()
-        Dim liDept1 As Integer = NewDeptRow(liOrgId)
-        Dim liDept2 As Integer = NewDeptRow(liOrgId)
+        Dim liDept1 As Integer = NewDepartmentId(liOrgId)
+        Dim liDept2 As Integer = NewDepartmentId(liOrgId)
         Dim lsTag As String = Unique("D")
         Dim liA As Integer = NewDeputation(liOrgId, liDept1, "A" & lsTag)
         Dim liBB As Integer = NewDeputation(liOrgId, liDept2, "B" & lsTag)

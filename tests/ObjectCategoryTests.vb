@@ -29,7 +29,7 @@ Public Class ObjectCategoryTests
         Assert.True(IsDBNull(lRow("DeptId")))
         lCat.Description = "Highways"
         lCat.ClassID = 8
-        lCat.DepartmentID = clsDataAccessFunctions.AddData("INSERT INTO Department (DeptName, OrgID) VALUES ('Works', " & liOrgId & ")")
+        lCat.DepartmentID = NewDepartmentId(liOrgId)
         lCat.UpdateObjectCategory()
         Assert.Null(lCat.VErr)
         lRow = lCat.GetObjectCategory(liOrgId, CStr(liId)).Rows(0)

@@ -14,7 +14,7 @@ Public Class OrganisationTests
         lOrg.UpdateOrganisation()
         Assert.Null(lOrg.VErr)
         Assert.Equal("Pune", CType(New Organisation().GetOrganisationByID(liOrgId), Organisation).City)
-        Dim liDept As Integer = clsDataAccessFunctions.AddData("INSERT INTO Department (DeptName, OrgID) VALUES ('Works', " & liOrgId & ")")
+        Dim liDept As Integer = NewDepartmentId(liOrgId)
         lOrg.DeleterOrganisation()
         Assert.Equal(1, lOrg.VErr.Code)
         Assert.Equal("UnKnown Error", lOrg.VErr.Description)

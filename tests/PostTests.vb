@@ -123,10 +123,6 @@ Public Class PostTests
         Assert.False(lPost.ChkCyclicRef(lC.ID, lA.ID))
     End Sub
 
-    Private Function NewDepartmentId(ByVal piOrgId As Integer) As Integer
-        Return clsDataAccessFunctions.AddData("INSERT INTO Department (DeptName, DeptShortName, OrgID) VALUES ('Works', 'Works', " & piOrgId & ")")
-    End Function
-
     <Fact>
     Sub UpdatedPostCarriesItsSubtreeAndListsItsDepartments()
         Dim liOrgId As Integer = NewOrganisation()

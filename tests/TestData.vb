@@ -37,6 +37,11 @@ Module TestData
         Return clsDataAccessFunctions.AddData("INSERT INTO Record$Location (LocationName, LocationShortName, OfficeCode) VALUES ('" & lsName & "', 'S" & lsName & "', 'C" & lsName & "')")
     End Function
 
+    ''' <summary>A department named Works, written straight to its table, for other rows to point at.</summary>
+    Function NewDepartmentId(ByVal piOrgId As Integer) As Integer
+        Return clsDataAccessFunctions.AddData("INSERT INTO Department (DeptName, DeptShortName, OrgID) VALUES ('Works', 'Works', " & piOrgId & ")")
+    End Function
+
     ''' <summary>Writes a Person row; the password is stored encrypted, as the library keeps it.</summary>
     Function NewPerson(ByVal psLogin As String, ByVal psPassword As String, Optional ByVal psColumns As String = "", Optional ByVal psValues As String = "") As Integer
         Return clsDataAccessFunctions.AddData("INSERT INTO Person (Name, ShortName, LoginNm, Password" & psColumns & ") VALUES (" & _
