@@ -535,8 +535,9 @@ Public Class MstPost
                 UpdateData(lsSql, "DataSource")
             End If
             ' The post heads the departments listed in HeadDeptIds.
-            If CleanIdList(msHeadDeptIds) <> "" Then
-                UpdateData("UPDATE Department SET DeptHeadID = " & ID & " WHERE DeptID IN (" & CleanIdList(msHeadDeptIds) & ")", "DataSource")
+            Dim lsHeadDeptIds As String = CleanIdList(msHeadDeptIds)
+            If lsHeadDeptIds <> "" Then
+                UpdateData("UPDATE Department SET DeptHeadID = " & ID & " WHERE DeptID IN (" & lsHeadDeptIds & ")", "DataSource")
             End If
 
             'To save the multilevel fields.
