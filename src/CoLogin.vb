@@ -32,6 +32,7 @@ Public Class CoLogin
     Public Function Login() As DataTable
         Dim lErrNo As Long
         Dim sErrDesc As String
+        VErr = Nothing
         Try
             Dim sql As String = "SELECT ClsId,Id,SubClsId,RoleID FROM OrgPerson__Info WHERE LoginNm = " & GetQuote(LoginName) & ""
             Dim dt As DataTable
@@ -43,6 +44,8 @@ Public Class CoLogin
                 ElseIf dt.Rows(0).Item(0) = PERSON Then
                     Dim stringsql As String = "SELECT PersonId FROM Person WHERE Password= " & GetQuote(ModVariables.Encrypt(Password), False) & " AND LoginNm = " & GetQuote(LoginName) & ""
                     sql = stringsql
+                Else
+                    Throw (New Exception("ERROR_WRONG_PASSWORD"))
                 End If
                 Dim i As Object = GetValue(sql, "DataSource")
                 If Not i Is Nothing Then
@@ -66,6 +69,9 @@ Public Class CoLogin
                     lErrNo = 16
                     sErrDesc = ModVariables.GetErrorMessage(lErrNo)
                     Exit Select
+                Case Else
+                    lErrNo = 1
+                    sErrDesc = ModVariables.GetErrorMessage(lErrNo)
             End Select
             VErr.SetErrorMsg(lErrNo, sErrDesc)
         Finally

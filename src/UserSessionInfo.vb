@@ -144,23 +144,24 @@ Public Class UserSessionInfo
             lbIsTransactionBegun = BeginTrans("DataSource")
             If penMode = MODE.LOGIN Then
                 ' Single quotes in the session id are doubled so they stay inside the SQL string
-                ' literal, e.g. ab'c is written as 'ab''c'. LoginTime is embedded using the
-                ' current culture's default date text, so the database must accept that format.
+                ' literal, e.g. ab'c is written as 'ab''c'. LoginTime is written as invariant
+                ' 'yyyy-MM-dd HH:mm:ss' text, whatever the current culture.
                 lsSQL = "INSERT INTO UserSessionInfo (SessionId,UserId,UserClassId,UserSubClassId,OfficeId,OrgId,PostId,DesignationId,OrgShortName,LoginTime) " & _
                           "VALUES ( '" & Replace(SessionId, "'", "''") & "'," & UserId & "," & _
                                      UserClassId & "," & UserSubClassId & "," & OfficeId & "," & OrgId & "," & PostId & _
                                       "," & DesignationId & "," & RALNETEC.DataAccess.clsFunctions.GetQuote(OrgShortName, False) & _
-                                      ",'" & LoginTime & "')"
+                                      "," & RALNETEC.DataAccess.clsFunctions.GetQuote(LoginTime) & ")"
                 ID = AddData(lsSQL, "UserSessionInfo", "DataSource")
             Else
                 ' Only LogOutTime changes here, and every row sharing this SessionId is updated.
                 lsSQL = "UPDATE UserSessionInfo " & _
-                       "SET  LogOutTime='" & LogoutTime & _
-                       "' WHERE SessionId='" & Replace(SessionId, "'", "''") & "'"
+                       "SET  LogOutTime=" & RALNETEC.DataAccess.clsFunctions.GetQuote(LogoutTime) & _
+                       " WHERE SessionId='" & Replace(SessionId, "'", "''") & "'"
                 UpdateData(lsSQL, "DataSource")
             End If
         Catch ex As Exception
             RollBackTrans(lbIsTransactionBegun, "DataSource")
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
             CommitTrans(lbIsTransactionBegun, "DataSource")
         End Try
@@ -181,6 +182,7 @@ Public Class UserSessionInfo
                 FillData(ldTable.Rows(0))
             End If
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
             If ldTable IsNot Nothing Then
                 ldTable.Dispose()
@@ -191,7 +193,7 @@ Public Class UserSessionInfo
 
     ''' <summary>
     ''' Columns are read in this order, so a null column throws partway and leaves the fields before
-    ''' it already overwritten.
+    ''' it already overwritten. LogoutTime, null until the logout is saved, keeps its value then.
     ''' </summary>
     Private Sub FillData(ByVal dtUserSessionInfo As DataRow)
         Try
@@ -205,7 +207,7 @@ Public Class UserSessionInfo
             DesignationId = CInt(dtUserSessionInfo("DesignationId"))
             OrgShortName = CStr(dtUserSessionInfo("OrgShortName"))
             LoginTime = CDate(dtUserSessionInfo("LoginTime"))
-            LogoutTime = CDate(dtUserSessionInfo("LogoutTime"))
+            LogoutTime = IIf(IsDBNull(dtUserSessionInfo("LogoutTime")), LogoutTime, dtUserSessionInfo("LogoutTime"))
 
         Catch ex As Exception
             Err.Raise(Err.Number, Err.Source, Err.Description)
