@@ -53,7 +53,7 @@ Public Class Organisation
     Private _miULBCategory As Integer
     ''' <summary>
     ''' Replaced with a new VError each time create, update or delete fails. A successful call
-    ''' leaves it as it was.
+    ''' leaves it Nothing.
     ''' </summary>
     Public VErr As VError
     Public _msOgrade As String
@@ -416,6 +416,7 @@ Public Class Organisation
         Dim lException As Exception
         Dim lsMsg As String
 
+        VErr = Nothing
         Try
 
             lbStartedTransaction = BeginTransaction()
@@ -463,6 +464,7 @@ Public Class Organisation
 
         Dim lException As Exception
         Dim lsMsg As String
+        VErr = Nothing
         Try
 
             lbStartedTransaction = BeginTransaction()
@@ -509,6 +511,7 @@ Public Class Organisation
 
         Dim lException As Exception
         Dim lsMsg As String
+        VErr = Nothing
         Try
             lbStartedTransaction = BeginTransaction()
 
@@ -564,6 +567,7 @@ Public Class Organisation
             Return GetData(lsSql, "", Nothing, "DataSource").Tables(0)
         Catch ex As Exception
             ErrorLog(Today, "CoServer", "Organisation.vb", "GetOrganisation", ex.Message)
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         End Try
 
     End Function
@@ -592,8 +596,8 @@ Public Class Organisation
 
     End Function
     ''' <summary>
-    ''' Returns an Organisation, or Nothing when no row matches or any step fails. The return type
-    ''' is Object, so callers must cast.
+    ''' Returns an Organisation, or Nothing when no row matches; a failing step is logged and raised
+    ''' again. The return type is Object, so callers must cast.
     ''' </summary>
     Public Function GetOrganisationByID(ByVal plOrgId As Long)
         Dim lsSql As String
@@ -613,6 +617,7 @@ Public Class Organisation
 
         Catch ex As Exception
             ErrorLog(DateTime.Now, "CoServer", "Organisation.vb", "GetOrganisationByID", ex.Message & ex.StackTrace)
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         End Try
     End Function
 
@@ -644,7 +649,7 @@ Public Class Organisation
     ''' <summary>
     ''' Only the first row is read. Every column except ParentId is converted without a null check,
     ''' so a database null in any other column throws InvalidCastException. GetOrganisationByID then
-    ''' logs it and returns Nothing. CByte throws OverflowException above 255.
+    ''' logs it and raises it again. CByte throws OverflowException above 255.
     ''' </summary>
     Private Sub Initialise_Organisation(ByRef pyOrg As Organisation, ByVal pdtOrg As DataTable)
         With pyOrg

@@ -19,7 +19,6 @@ Public Class OrganisationTests
         Assert.Equal(1, lOrg.VErr.Code)
         Assert.Equal("UnKnown Error", lOrg.VErr.Description)
         clsDataAccessFunctions.DeleteData("DELETE FROM Department WHERE DeptID = " & liDept)
-        lOrg.VErr = Nothing
         lOrg.DeleterOrganisation()
         Assert.Null(lOrg.VErr)
         Assert.Null(New Organisation().GetOrganisationByID(liOrgId))
@@ -37,6 +36,8 @@ Public Class OrganisationTests
         ldt = lOrg.GetOrganisation(CoLogin.ORGANISATION, liFirst & "," & liLater, , "0", "OrgNm", False)
         Assert.Equal({liFirst, liLater}, ldt.AsEnumerable().Select(Function(r) CInt(r("OrgId"))).ToArray())
         Assert.Equal(0, lOrg.GetOrganisation(CoLogin.PERSON, CStr(liFirst)).Rows.Count)
-        Assert.Null(lOrg.GetOrganisation(CoLogin.ORGANISATION, , , , "OrgNm; DROP TABLE Person"))
+        Assert.ThrowsAny(Of Exception)(Function() lOrg.GetOrganisation(CoLogin.ORGANISATION, , , , "OrgNm; DROP TABLE Person"))
+        clsDataAccessFunctions.UpdateData("UPDATE Organisation SET City = NULL WHERE OrgId = " & liFirst)
+        Assert.ThrowsAny(Of Exception)(Function() lOrg.GetOrganisationByID(liFirst))
     End Sub
 End Class
