@@ -31,6 +31,7 @@ Public Class PersonPostMapping : Inherits RALNETEC.DataAccess.clsHierarchy
             dtPostid = GetData(strSql).Tables(0)
             Return dtPostid
         Catch exp As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         End Try
     End Function
     '''/// <summary>
@@ -40,17 +41,17 @@ Public Class PersonPostMapping : Inherits RALNETEC.DataAccess.clsHierarchy
         Dim Trans As Boolean
         Try
             Dim strSQL As String = "Insert into Person_PostMapping(EmployeeId,PostID,FromDate,ToDate,MappingType) " & _
-                "VALUES (" & EmployeeId & "," & PostId & ",'" & FromDate & "','" & ToDate & "'," & Type & ")"
+                "VALUES (" & EmployeeId & "," & PostId & "," & GetQuote(FromDate) & "," & GetQuote(ToDate) & "," & Type & ")"
             ' Trans stays False if the failure comes before BeginTrans, and that value is what
             ' RollBackTrans then gets.
             Trans = BeginTrans()
             AddData(strSQL, "Person_PostMapping")
             CommitTrans(Trans)
         Catch ex As Exception
-            ' The caller receives no error and the function returns Nothing whether or not the
-            ' insert succeeded, so only the log records a failure.
+            ' The failure is logged, the insert rolled back and the error raised again to the caller.
             RALNETEC.DataAccess.clsFunctions.ErrorLog(Today(), "CoServer.Person_Post Mapping", "PersonPostMapping", "SaveMapping", ex.Message)
             RollBackTrans(Trans)
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         End Try
     End Function
 
@@ -64,14 +65,15 @@ Public Class PersonPostMapping : Inherits RALNETEC.DataAccess.clsHierarchy
         Try
             Dim strSQL As String = "Update Person_PostMapping SET" & _
                 " EmployeeId = " & EmployeeId & ", PostID = " & PostId & _
-                ", FromDate = '" & FromDate & "', ToDate = '" & ToDate & _
-                "', MappingType = " & Type & " Where MappingId = " & mapId
+                ", FromDate = " & GetQuote(FromDate) & ", ToDate = " & GetQuote(ToDate) & _
+                ", MappingType = " & Type & " Where MappingId = " & mapId
             Trans = BeginTrans()
             AddData(strSQL, "Person_PostMapping")
             CommitTrans(Trans)
         Catch ex As Exception
             RALNETEC.DataAccess.clsFunctions.ErrorLog(Today(), "CoServer.Person_Post Mapping", "PersonPostMapping", "UpdateMapping", ex.Message)
             RollBackTrans(Trans)
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         End Try
     End Function
     '''/// <summary>
@@ -99,12 +101,13 @@ Public Class PersonPostMapping : Inherits RALNETEC.DataAccess.clsHierarchy
         Dim dtPost As New DataTable
         Try
             strSql = "Select Distinct PostId From Person_PostMapping Where EmployeeID=" & EmpId & _
-                " And '" & Today() & "' Between FromDate and ToDate"
+                " And " & GetQuote(Today()) & " Between FromDate and ToDate"
             dtPost = GetData(strSql).Tables(0)
             Return dtPost
         Catch ex As Exception
-            ' On failure the error is logged and the function returns Nothing.
+            ' On failure the error is logged and raised again.
             RALNETEC.DataAccess.clsFunctions.ErrorLog(Today(), "CoServer.Person_Post Mapping", "PersonPostMapping", "FillPosts", ex.Message)
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         End Try
     End Function
     Public Property MappingId() As Integer

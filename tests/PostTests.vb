@@ -268,6 +268,37 @@ Public Class PostTests
         Assert.Equal(0, lMap.FillPosts(liEmp + 1000).Rows.Count)
     End Sub
 
+    <Fact>
+    Sub MappingDatesReadAlikeUnderADayFirstCultureAndFailuresReachTheCaller()
+        Dim liOrgId As Integer = NewOrganisation()
+        Dim lPost As MstPost = NewPost(liOrgId, NewOffice(), NewDesignationId(liOrgId))
+        Dim liEmp As Integer = NewPerson(Unique("emp"), "pw")
+        Dim lMap As New PersonPostMapping With {.EmployeeId = liEmp, .PostId = lPost.ID, .FromDate = Today, .ToDate = Today, .Type = 1}
+        lMap.SaveMapping()
+        Dim lCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+        Try
+            Assert.Equal({lPost.ID}, Ids(lMap.FillPosts(liEmp), "PostId"))
+            Dim lOld As New PersonPostMapping With {.EmployeeId = liEmp, .PostId = lPost.ID, .FromDate = New Date(2020, 1, 13), .ToDate = New Date(2020, 1, 14), .Type = 2}
+            lOld.SaveMapping()
+            Assert.Equal(New Date(2020, 1, 13), CDate(lMap.GetMappedDetails(lPost.ID).Select("MappingType = 2")(0)("FromDate")))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = lCulture
+        End Try
+        Dim liMapId As Integer = CInt(lMap.GetMappedDetails(lPost.ID).Select("MappingType = 1")(0)("MappingId"))
+        lMap.PostId = lPost.ID + 100000
+        Assert.ThrowsAny(Of Exception)(Function() lMap.SaveMapping())
+        Assert.ThrowsAny(Of Exception)(Function() lMap.UpdateMapping(liMapId))
+        Dim lsSource As String = Environment.GetEnvironmentVariable("DataSource")
+        Environment.SetEnvironmentVariable("DataSource", lsSource & ";Port=1")
+        Try
+            Assert.ThrowsAny(Of Exception)(Function() lMap.GetMappedDetails(lPost.ID))
+            Assert.ThrowsAny(Of Exception)(Function() lMap.FillPosts(liEmp))
+        Finally
+            Environment.SetEnvironmentVariable("DataSource", lsSource)
+        End Try
+    End Sub
+
     ''' <summary>A post under a new boss with one department, two areas and a report-to line to the boss.</summary>
     Private Function NewPostWithLines(ByVal piOrgId As Integer, ByVal piDeptId As Integer) As MstPost
         Dim liOffice As Integer = NewOffice()
