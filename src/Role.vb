@@ -121,6 +121,7 @@ Public Class Role
     End Sub
     Public Sub CreateRole()
         Dim lbTransactionActive As Boolean
+        VErr = Nothing
         Try
             lbTransactionActive = BeginTransaction()
             Dim lsSql As String
@@ -183,6 +184,7 @@ Public Class Role
             ' Returns Nothing when no row has this RoleID.
             GetRoleByID = lyRole
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
         End Try
     End Function
@@ -202,13 +204,15 @@ Public Class Role
             ' 0 means no role has this name.
             GetRoleIDByName = liID
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
         End Try
     End Function
 
     Public Sub UpdateRole()
-        Dim lsTransactionActive As String
+        Dim lsTransactionActive As Boolean
         Dim lsSql As String
+        VErr = Nothing
         Try
             lsTransactionActive = BeginTransaction()
             ' CreatedOn and CreatedOfficeId are not part of the update and keep their stored
@@ -257,6 +261,7 @@ Public Class Role
     Public Sub DeleteRole()
         Dim lsSql As String
         Dim lbTransactionActive As Boolean
+        VErr = Nothing
         Try
             lbTransactionActive = BeginTransaction()
             ' Child rows go first so that deleting the Role row is not blocked by
@@ -454,6 +459,7 @@ Public Class Role
             End If
 
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
         End Try
     End Sub

@@ -84,6 +84,26 @@ Public Class RoleTests
     End Sub
 
     <Fact>
+    Sub AFaultyRowAConsoleThatCannotBeSavedAndAnUnreachableDatabaseAreReported()
+        Dim lRole As Role = NewRole(NewOrganisation(), Unique("Gone"))
+        clsDataAccessFunctions.UpdateData("UPDATE Role SET CreatedOn = NULL WHERE RoleID = " & lRole.RoleID)
+        Assert.ThrowsAny(Of Exception)(Function() lRole.GetRoleByID(lRole.RoleID))
+        lRole.DeleteRole()
+        lRole.AddConsole("Masters", "1", "", "Masters", "", "", 1, 1)
+        lRole.UpdateRole()
+        Assert.Equal(1L, lRole.VErr.Code)
+        Dim lsSource As String = Environment.GetEnvironmentVariable("DataSource")
+        Environment.SetEnvironmentVariable("DataSource", lsSource & ";Port=1")
+        Try
+            Dim lOffline As New Role
+            lOffline.UpdateRole()
+            Assert.Equal(1L, lOffline.VErr.Code)
+        Finally
+            Environment.SetEnvironmentVariable("DataSource", lsSource)
+        End Try
+    End Sub
+
+    <Fact>
     Sub ListFiltersByIdAndNameAndRefusesABadSort()
         Dim liOrgId As Integer = NewOrganisation()
         Dim lsTag As String = Unique("R")
