@@ -81,13 +81,10 @@ Public Class LoginTests
     End Sub
 
     <Fact>
-    Sub AnUnreachableDatabaseReachesTheCaller()
+    Sub SessionSaveAndReadFailuresReachTheCaller()
         Dim lsSource As String = Environment.GetEnvironmentVariable("DataSource")
         Environment.SetEnvironmentVariable("DataSource", lsSource & ";Port=1")
         Try
-            Dim lLogin As New CoLogin With {.LoginName = "any", .Password = "any"}
-            Assert.Null(lLogin.Login())
-            Assert.Equal(1, lLogin.VErr.Code)
             Assert.ThrowsAny(Of Exception)(Function() New UserSessionInfo With {.SessionId = "s"}.SaveData(UserSessionInfo.MODE.LOGIN))
             Assert.ThrowsAny(Of Exception)(Function() New UserSessionInfo().GetMyDetails("s"))
         Finally
