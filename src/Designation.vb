@@ -174,6 +174,7 @@ Public Class Designation
                 Return True
             End If
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         End Try
 
     End Function
@@ -191,6 +192,7 @@ Public Class Designation
                 Return True
             End If
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         End Try
 
     End Function
@@ -198,6 +200,7 @@ Public Class Designation
     Public Sub CreateDesignation()
         Dim lsSql As String
         Dim lblnNewTransaction As Boolean
+        VErr = Nothing
         Try
             lblnNewTransaction = BeginTransaction()
             If DuplicateName(DesignationName) = True Then _
@@ -275,7 +278,7 @@ Public Class Designation
 
 
         Catch ex As Exception
-
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
 
         End Try
@@ -308,19 +311,20 @@ Public Class Designation
                                             "DesignationOPT DesOPT on DesOPT.ID = Des.DesignationID and DesOPT.ID = DesOPT.PArentID " & _
                     " WHERE(Des.OrgID IS NULL OR Des.OrgID = " & plOrgID & ")"
 
-            If psDesignationID <> "" Then lsSql = lsSql & " AND  Des.DesignationID IN (" & psDesignationID & ")"
+            If psDesignationID <> "" Then lsSql = lsSql & " AND  Des.DesignationID IN (" & CheckIdList(psDesignationID) & ")"
             If psDesignationName <> "" Then lsSql = lsSql & " AND  Des.DesignationName IN (" & GetQuoteForIn(psDesignationName) & ")"
             If psDesignationShortName <> "" Then lsSql = lsSql & " AND  Des.DesignationShortName IN (" & GetQuoteForIn(psDesignationShortName) & ")"
-            If psClsID <> "" Then lsSql = lsSql & " AND  Des.ClsID IN (" & psClsID & ")"
-            If psCadreID <> "" Then lsSql = lsSql & " AND  Des.CadreID IN (" & psCadreID & ")"
-            If psRetirementAgeBetWeen <> "" Then lsSql = lsSql & " AND  Des.RetirementAge > (" & GetSplit(psRetirementAgeBetWeen, "L", ",") & ")"
-            If psRetirementAgeBetWeen <> "" Then lsSql = lsSql & " AND  Des.RetirementAge < (" & GetSplit(psRetirementAgeBetWeen, "R", ",") & ")"
-            If psParentID <> "" Then lsSql = lsSql & " AND  Des.ParentID IN (" & psParentID & ")"
-            If psPostCategory <> "" Then lsSql = lsSql & " AND  Des.PostCategory IN (" & psPostCategory & ")"
-            If psDesignationLevel <> "" Then lsSql = lsSql & " AND  DesOPT.OptLevel IN (" & psDesignationLevel & ")  "
+            If psClsID <> "" Then lsSql = lsSql & " AND  Des.ClsID IN (" & CheckIdList(psClsID) & ")"
+            If psCadreID <> "" Then lsSql = lsSql & " AND  Des.CadreID IN (" & CheckIdList(psCadreID) & ")"
+            If psRetirementAgeBetWeen <> "" Then lsSql = lsSql & " AND  Des.RetirementAge > (" & CheckIdList(GetSplit(psRetirementAgeBetWeen, "L", ",")) & ")"
+            If psRetirementAgeBetWeen <> "" Then lsSql = lsSql & " AND  Des.RetirementAge < (" & CheckIdList(GetSplit(psRetirementAgeBetWeen, "R", ",")) & ")"
+            If psParentID <> "" Then lsSql = lsSql & " AND  Des.ParentID IN (" & CheckIdList(psParentID) & ")"
+            If psPostCategory <> "" Then lsSql = lsSql & " AND  Des.PostCategory IN (" & CheckIdList(psPostCategory) & ")"
+            If psDesignationLevel <> "" Then lsSql = lsSql & " AND  DesOPT.OptLevel IN (" & CheckIdList(psDesignationLevel) & ")  "
 
             lsSql = lsSql & " AND Des.IsTechnical = " & piIsTechnical
 
+            If Not System.Text.RegularExpressions.Regex.IsMatch(psSortOn, "^\s*[A-Za-z_][A-Za-z0-9_.]*(\s*,\s*[A-Za-z_][A-Za-z0-9_.]*)*\s*$") Then Throw New ArgumentException("Invalid sort column.")
             lsSql = lsSql & " Order by " & psSortOn & "  "
 
             lsSql = lsSql & IIf(pbSortOrder = True, "Asc", "DESC")
@@ -329,6 +333,7 @@ Public Class Designation
             Return llDesignations
 
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
         End Try
     End Function
@@ -353,6 +358,7 @@ Public Class Designation
             End If
             GetDesignationByID = llDes
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
         End Try
     End Function
@@ -378,12 +384,14 @@ Public Class Designation
                 GetDesignationByName = ""
             End If
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
         End Try
     End Function
     Public Sub UpdateDesignation()
         Dim lsSql As String
         Dim lblnNewTransaction As Boolean
+        VErr = Nothing
         Try
             lblnNewTransaction = BeginTransaction()
             If DuplicateName(DesignationName) = True Then _
@@ -440,6 +448,7 @@ Public Class Designation
         Dim lsSql As String
         Dim lblnNewTransaction As Boolean
         Dim llDesg As Object
+        VErr = Nothing
         Try
             lblnNewTransaction = BeginTransaction()
             lsSql = "SELECT DesignationID FROM Designation WHERE ParentID = " & DesignationID & " "
@@ -533,17 +542,19 @@ Public Class Designation
             Return MyBase.ChkCyclicRef("Designation", piID, piNewParentId)
 
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         End Try
     End Function
     Public Function GetDesignationByPersonId(ByVal psPersonId As String) As DataSet
         Try
-            Dim lsql As String = "Select DesignationID, DesignationName, DesignationShortName, Replace(P.Name,'$',' ') as PersonName, PersonId,D.OrgID,D.AuthorityType From Designation D Inner Join Person P On D.DesignationID=P.DesignID Where P.PersonId IN (" & psPersonId & ")"
+            Dim lsql As String = "Select DesignationID, DesignationName, DesignationShortName, Replace(P.Name,'$',' ') as PersonName, PersonId,D.OrgID,D.AuthorityType From Designation D Inner Join Person P On D.DesignationID=P.DesignID Where P.PersonId IN (" & CheckIdList(psPersonId) & ")"
 
             Dim ds As DataSet
             ds = clsDataAccessFunctions.GetData(lsql, "", Nothing, "DataSource")
             Return ds
         Catch ex As Exception
             ErrorLog(Today, "RALNETEC.CoServer", "Designation", "GetDesignationByPersonId", ex.Message)
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
 
         End Try
@@ -565,8 +576,16 @@ Public Class Designation
                 GetDesignationBySysCode = ""
             End If
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
         End Try
+    End Function
+    Private Shared Function CheckIdList(ByVal psList As String) As String
+        ' Only whole numbers separated by commas, e.g. "3, 7,-1"; anything else throws.
+        If Not System.Text.RegularExpressions.Regex.IsMatch(psList, "^\s*-?[0-9]+(\s*,\s*-?[0-9]+)*\s*$") Then
+            Throw New ArgumentException("Invalid id list.")
+        End If
+        Return psList
     End Function
 #End Region
 

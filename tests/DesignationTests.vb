@@ -93,6 +93,10 @@ Public Class DesignationTests
         lSecond.DesignationShortName = lFirst.DesignationShortName
         lSecond.UpdateDesignation()
         Assert.Equal(6, lSecond.VErr.Code)
+        ' A later success on the same object leaves no error behind.
+        lSecond.DesignationShortName = Unique("x")
+        lSecond.UpdateDesignation()
+        Assert.Null(lSecond.VErr)
 
         Dim lBad As New Designation With {.DesignationName = Unique("x"), .DesignationShortName = Unique("x"), .OrgID = liOrgId, .ParentID = -5}
         lBad.CreateDesignation()
@@ -101,6 +105,16 @@ Public Class DesignationTests
         lBad.CreateDesignation()
         Assert.Equal(3, lBad.VErr.Code)
         Assert.Equal("", New Designation().GetDesignationByName(lBad.DesignationName, , 0))
+    End Sub
+
+    <Fact>
+    Sub ListsTakeNumbersAndColumnNamesAndReportAFailure()
+        Dim liOrgId As Integer = NewOrganisation()
+        Dim lDesig As Designation = NewDesignation(liOrgId)
+        Assert.Equal({lDesig.DesignationID}, Ids(lDesig.GetDesignations(liOrgId, CStr(lDesig.DesignationID), psRetirementAgeBetWeen:="57, 59", psSortOn:="Des.DesignationName")))
+        Assert.ThrowsAny(Of Exception)(Function() lDesig.GetDesignations(liOrgId, psCadreID:="1,x"))
+        Assert.ThrowsAny(Of Exception)(Function() lDesig.GetDesignations(liOrgId, psSortOn:="DesignationName DESC"))
+        Assert.ThrowsAny(Of Exception)(Function() lDesig.GetDesignationByPersonId("x"))
     End Sub
 
     <Fact>
