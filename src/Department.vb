@@ -42,8 +42,8 @@ Public Class Department
     Private _mlDeptHeadID As Long
 
     ''' <summary>
-    ''' Replaced with a new VError on each failed create, update or delete, and never cleared on
-    ''' success. A value left from an earlier failure stays visible after a later call succeeds.
+    ''' Cleared at the start of each create, update or delete and replaced with a new VError when
+    ''' that call fails, so it is Nothing after a call that succeeds.
     ''' </summary>
     Public VErr As VError
 
@@ -224,6 +224,7 @@ Public Class Department
         Dim lsErrorDescription As String
         Dim lsProcName As String = "CreateDepartment"
 
+        VErr = Nothing
         Try
             ' The value returned here is handed back to CommitTransaction or RollbackTransaction,
             ' so every exit path needs it.
@@ -245,7 +246,7 @@ Public Class Department
             End If
 
             ' DeptID is left out of the column list. The object's DepartmentID is not used for the
-            ' insert and is not refreshed afterwards.
+            ' insert and is set afterwards from the new row's key.
             lsSql = "INSERT INTO Department(CreatedOfficeID,DeptName, DeptShortName,DeptCode,DeptType,DeptHead,DeptMinistry,ParentID,OrgID, CreatedByClsID,CreatedByID,ModifiedByClsID, ModifiedByID,CreatedOn,ModifiedOn,Status, DeptHeadID )  VALUES (" & _
                         CreatedOfficeID & "," & _
                          GetQuote(DepartmentName, False) & "," & _
@@ -266,7 +267,7 @@ Public Class Department
                          DepartmentHeadID & ") "
 
             'Inserting data into the database
-            AddData(lsSql, "Department", "DataSource")
+            DepartmentID = AddData(lsSql, "Department", "DataSource")
 
             CommitTransaction(blnTrans)
         Catch ex As Exception
@@ -400,7 +401,7 @@ Public Class Department
                 Return False
             End If
         Catch ex As Exception
-
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         End Try
     End Function
 
@@ -422,7 +423,7 @@ Public Class Department
                 Return False
             End If
         Catch ex As Exception
-
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         End Try
     End Function
 
@@ -444,7 +445,7 @@ Public Class Department
                 Return False
             End If
         Catch ex As Exception
-
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         End Try
     End Function
 
@@ -472,7 +473,7 @@ Public Class Department
             Initialise_Department(Me, ldtData)
 
         Catch ex As Exception
-
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
 
         End Try
@@ -486,6 +487,7 @@ Public Class Department
         Dim lsTrans As String
         Dim lsErrorDescription As String
 
+        VErr = Nothing
         Try
             lsTrans = BeginTransaction()
 
@@ -562,6 +564,7 @@ Public Class Department
         Dim lsSql As String
         Dim lsResult As Object
 
+        VErr = Nothing
         Try
 
             blnTrans = BeginTransaction()
@@ -633,8 +636,9 @@ Public Class Department
     End Function
 
     ''' <summary>
-    ''' Only the first row is read. A DBNull in any column fails the conversion to the property
-    ''' type. Fields assigned before that column keep their new values.
+    ''' Only the first row is read. A NULL OrgID, a department of no organisation, reads as 0; a
+    ''' DBNull in any other column fails the conversion to the property type and is raised to the
+    ''' caller. Fields assigned before that column keep their new values.
     ''' </summary>
     Private Sub Initialise_Department(ByRef pyDepartment As Department, ByVal pdtDepartment As DataTable)
         ' Initializes the fields of the class Department
@@ -649,7 +653,7 @@ Public Class Department
             .DepartmentHead = pdtDepartment.Rows(0)("DepartmentHead")
             .DepartmentMinistry = pdtDepartment.Rows(0)("DeptMinistry")
             .ParentID = pdtDepartment.Rows(0)("ParentID")
-            .OrgID = pdtDepartment.Rows(0)("OrgID")
+            .OrgID = IIf(IsDBNull(pdtDepartment.Rows(0)("OrgID")), 0, pdtDepartment.Rows(0)("OrgID"))
             .CreatedByClsID = pdtDepartment.Rows(0)("CreatedByClsID")
             .CreatedByID = pdtDepartment.Rows(0)("CreatedByID")
             .ModifiedByClsID = pdtDepartment.Rows(0)("ModifiedByClsID")

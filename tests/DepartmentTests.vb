@@ -91,6 +91,37 @@ Public Class DepartmentTests
     End Sub
 
     <Fact>
+    Sub ALaterSuccessClearsVErrAndACreatedDepartmentCanBeDeleted()
+        Dim liOrgId As Integer = NewOrganisation()
+        Dim lsName As String = Unique("Stores")
+        Dim liDeptId As Integer = NewDepartment(liOrgId, lsName)
+        Dim lDept As New Department With {.OrgID = liOrgId, .DepartmentType = 1, .DepartmentName = lsName, .DepartmentShortName = Unique("S"), .DepartmentCode = Unique("C")}
+        lDept.CreateDepartment()
+        Assert.Equal(5L, lDept.VErr.Code)
+        lDept.GetDepartmentByID(liDeptId)
+        lDept.UpdateDepartment()
+        Assert.Null(lDept.VErr)
+        Dim lNew As New Department With {.OrgID = liOrgId, .DepartmentType = 1, .DepartmentName = Unique("New"), .DepartmentShortName = Unique("S"), .DepartmentCode = Unique("C")}
+        lNew.CreateDepartment()
+        lNew.DeleteDepartment()
+        Assert.Null(lNew.VErr)
+        Assert.Equal(0, lNew.GetDepartments(liOrgId, psDepartmentName:=lNew.DepartmentName).Rows.Count)
+    End Sub
+
+    <Fact>
+    Sub ADepartmentOfNoOrganisationLoadsAndABadRowIsReported()
+        Dim liDeptId As Integer = NewDepartment(NewOrganisation(), Unique("Shared"), piHeadId:=77)
+        clsDataAccessFunctions.UpdateData("UPDATE Department SET OrgID = NULL WHERE DeptID = " & liDeptId)
+        Dim lDept As New Department
+        lDept.GetDepartmentByID(liDeptId)
+        Assert.Equal(0, lDept.OrgID)
+        Assert.Equal(77L, lDept.DepartmentHeadID)
+        clsDataAccessFunctions.UpdateData("UPDATE Department SET CreatedOn = NULL WHERE DeptID = " & liDeptId)
+        Assert.ThrowsAny(Of Exception)(Sub() lDept.GetDepartmentByID(liDeptId))
+        clsDataAccessFunctions.DeleteData("DELETE FROM Department WHERE DeptID = " & liDeptId)
+    End Sub
+
+    <Fact>
     Sub ListFiltersByEachFieldAndRefusesABadSort()
         Dim liOrgId As Integer = NewOrganisation()
         Dim lsTag As String = Unique("L")
