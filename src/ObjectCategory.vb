@@ -13,8 +13,8 @@ Imports CoServer.ModVariables
 
 ''' <summary>
 ''' One category in an organisation's tree, with its single CategoryMapping row. Create, update and
-''' delete each run in one transaction. Failures are not thrown to the caller; they are reported
-''' through VErr.
+''' delete each run in one transaction. Their failures are not thrown to the caller; they are
+''' reported through VErr.
 ''' </summary>
 Public Class ObjectCategory
     Implements System.IDisposable
@@ -43,8 +43,8 @@ Public Class ObjectCategory
     Private _mdtModifiedOn As Date
 
     ''' <summary>
-    ''' Assigned only in the failure paths of create, update and delete. A successful call leaves
-    ''' whatever VErr held before, so callers should not read it as proof of success.
+    ''' Cleared at the start of create, update and delete and assigned only in their failure paths,
+    ''' so it is Nothing after a call that succeeds.
     ''' </summary>
     Public VErr As VError
 
@@ -247,7 +247,7 @@ Public Class ObjectCategory
                 Return False
             End If
         Catch ex As Exception
-
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         End Try
     End Function
 
@@ -269,7 +269,7 @@ Public Class ObjectCategory
                 Return False
             End If
         Catch ex As Exception
-
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         End Try
     End Function
 
@@ -289,6 +289,7 @@ Public Class ObjectCategory
         Dim lsErrMsg As String
         Dim ldtData As DataSet
         Dim liTGTLevel As Integer
+        VErr = Nothing
         Try
             ' The transaction starts before the duplicate checks, so the rollback in the catch
             ' covers a failure at any step.
@@ -476,6 +477,7 @@ Public Class ObjectCategory
             lstr = lstr & IIf(pbSortOrder = True, "Asc", "DESC")
             Return GetData(lstr).Tables(0)
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
         End Try
     End Function
@@ -522,6 +524,7 @@ Public Class ObjectCategory
             End If
             Return lobjobjectCategory
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
         End Try
     End Function
@@ -539,6 +542,7 @@ Public Class ObjectCategory
         Dim lsUpdatestr As String
         Dim lsErrMsg As String
         Dim liTGTLevel As Integer
+        VErr = Nothing
         Try
             ' Same order as in create: the transaction first, then the duplicate pre-checks that
             ' raise constraint names as messages.
@@ -629,6 +633,7 @@ Public Class ObjectCategory
         Dim lsCreateStr As String
         Dim lsUpdateStr As String
         Dim lvalue As Object
+        VErr = Nothing
         Try
             lbStartTrans = BeginTransaction()
 

@@ -63,6 +63,13 @@ Public Class ObjectCategoryTests
     End Sub
 
     <Fact>
+    Sub ACategoryThatCannotBeReadIsReported()
+        Dim liId As Integer = NewCategory(NewOrganisation(), Unique("Parks")).CategoryID
+        clsDataAccessFunctions.UpdateData("UPDATE CategoryMapping SET Severity = NULL WHERE CategoryId = " & liId)
+        Assert.ThrowsAny(Of Exception)(Function() New ObjectCategory().GetObjectCategoryByID(liId))
+    End Sub
+
+    <Fact>
     Sub DuplicatesAndMissingReferencesGiveTheirCodes()
         Dim liOrgId As Integer = NewOrganisation()
         Dim lsName As String = Unique("Water")
@@ -90,6 +97,9 @@ Public Class ObjectCategoryTests
         lOther.ParentID = lOther.CategoryID + 100000
         lOther.UpdateObjectCategory()
         Assert.Equal(8L, lOther.VErr.Code)
+        lOther.ParentID = 0
+        lOther.UpdateObjectCategory()
+        Assert.Null(lOther.VErr)
     End Sub
 
     <Fact>
@@ -109,8 +119,8 @@ Public Class ObjectCategoryTests
         Assert.Equal({liB1}, Ids(lCat.GetObjectCategory(liOrgId, lsAll, psObjectIds:="31")))
         Assert.Equal({liC1}, Ids(lCat.GetObjectCategory(liOrgId, psCategoryShortName:="C" & lsTag & "S")))
         Assert.Empty(Ids(lCat.GetObjectCategory(NewOrganisation(), lsAll)))
-        Assert.Null(lCat.GetObjectCategory(liOrgId, lsAll, psSortOn:="CategoryName; DELETE FROM CategoryMapping"))
-        Assert.Null(lCat.GetObjectCategory(liOrgId, liTop & ") OR (1=1"))
+        Assert.ThrowsAny(Of Exception)(Function() lCat.GetObjectCategory(liOrgId, lsAll, psSortOn:="CategoryName; DELETE FROM CategoryMapping"))
+        Assert.ThrowsAny(Of Exception)(Function() lCat.GetObjectCategory(liOrgId, liTop & ") OR (1=1"))
         Assert.Equal(3, lCat.GetObjectCategory(liOrgId, lsAll).Rows.Count)
     End Sub
 End Class
