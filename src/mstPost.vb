@@ -484,14 +484,14 @@ Public Class MstPost
            "VALUES (" & _
            clsFunctions.GetQuote(PostName, False) & "," & _
            clsFunctions.GetQuote(PostShortName, False) & "," & _
-           ParentID & ",'" & _
-           FormationDate & "'," & _
-           clsFunctions.GetQuote(OrderRef, False) & ",'" & _
-           OrderDate & "'," & _
+           ParentID & "," & _
+           clsFunctions.GetQuote(FormationDate) & "," & _
+           clsFunctions.GetQuote(OrderRef, False) & "," & _
+           clsFunctions.GetQuote(OrderDate) & "," & _
            OrgID & "," & _
-           Status & ",'" & _
-           CreatedOn & "','" & _
-           ModifiedOn & "'," & _
+           Status & "," & _
+           clsFunctions.GetQuote(CreatedOn) & "," & _
+           clsFunctions.GetQuote(ModifiedOn) & "," & _
            OfficeId & "," & _
            DesignationId & "," & _
            SequenceNo & ")"
@@ -511,18 +511,18 @@ Public Class MstPost
                 clsFunctions.GetQuote(PostShortName, False) & "," & _
                 "ParentId=" & _
                 ParentID & "," & _
-                "FormationDate='" & _
-                FormationDate & "'," & _
+                "FormationDate=" & _
+                clsFunctions.GetQuote(FormationDate) & "," & _
                 "OrderReferance=" & _
                 clsFunctions.GetQuote(OrderRef, False) & "," & _
-                "OrderDate='" & _
-                OrderDate & "'," & _
+                "OrderDate=" & _
+                clsFunctions.GetQuote(OrderDate) & "," & _
                 "OrgId=" & _
                 OrgID & "," & _
                 "Status=" & _
                 Status & "," & _
-                "ModifiedOn='" & _
-                ModifiedOn & "'," & _
+                "ModifiedOn=" & _
+                clsFunctions.GetQuote(ModifiedOn) & "," & _
                 "DesignationId=" & _
                 DesignationId & "," & _
                 "SequenceNo=" & _

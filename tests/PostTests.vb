@@ -101,6 +101,27 @@ Public Class PostTests
     End Sub
 
     <Fact>
+    Sub PostDatesAreSavedUnderADayFirstCulture()
+        Dim liOrgId As Integer = NewOrganisation()
+        Dim liOffice As Integer = NewOffice()
+        Dim liDesig As Integer = NewDesignationId(liOrgId)
+        Dim lOld As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Dim lPost As MstPost
+        Try
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+            lPost = NewPost(liOrgId, liOffice, liDesig)
+            lPost.OrderDate = New Date(2026, 5, 20)
+            lPost.save()
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = lOld
+        End Try
+        Dim lRead As New MstPost
+        lRead.GetmyDetails(lPost.ID)
+        Assert.Equal(mdtStamp, lRead.FormationDate)
+        Assert.Equal(New Date(2026, 5, 20), lRead.OrderDate)
+    End Sub
+
+    <Fact>
     Sub PostHierarchyAnswersRelativesAndRefusesCycles()
         Dim liOrgId As Integer = NewOrganisation()
         Dim liOffice As Integer = NewOffice()
