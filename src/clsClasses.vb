@@ -218,6 +218,7 @@ Public Class MstPostDepartment
             End If
 
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
             lPosts = Nothing
         End Try
@@ -424,6 +425,7 @@ Public Class MstPostArea
             End If
 
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
             lPosts = Nothing
         End Try

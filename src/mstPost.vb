@@ -239,8 +239,7 @@ Public Class MstPost
     ''' <summary>
     ''' Loads one post by ID. The inner joins to office location and designation mean a post missing
     ''' either returns no row, and nothing is loaded. The Person left join can give several rows for
-    ''' one post, and only the first is used. Errors are swallowed, so properties may stay unchanged
-    ''' or be partly filled.
+    ''' one post, and only the first is used. Errors are raised again to the caller.
     ''' </summary>
     Public Sub GetmyDetails(ByVal piID As Long)
         Dim lsSql As String
@@ -259,16 +258,16 @@ Public Class MstPost
                 Me.FillData(ldtblGetmyDetails.Rows(0))
             End If
         Catch ex As Exception
-            'no handling
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
-            ldtblGetmyDetails.Dispose()
+            If Not ldtblGetmyDetails Is Nothing Then ldtblGetmyDetails.Dispose()
             ldtblGetmyDetails = Nothing
         End Try
 
     End Sub
     ''' <summary>
     ''' Appends one MstPostDepartment per Mst_PostDept row of the post. DeptName is '' when no
-    ''' department row matches. Errors are swallowed, so the list may come back empty or partial.
+    ''' department row matches. Errors are raised again to the caller.
     ''' </summary>
     Public Sub GetPostDepts(ByVal piPostID As Long)
         Dim lsSql As String
@@ -294,9 +293,9 @@ Public Class MstPost
 
 
         Catch ex As Exception
-            'no handling
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
-            ldtblGetPostDepartment.Dispose()
+            If Not ldtblGetPostDepartment Is Nothing Then ldtblGetPostDepartment.Dispose()
             ldtblGetPostDepartment = Nothing
         End Try
     End Sub
@@ -327,9 +326,9 @@ Public Class MstPost
 
 
         Catch ex As Exception
-            'no handling
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
-            ldtblGetPostArea.Dispose()
+            If Not ldtblGetPostArea Is Nothing Then ldtblGetPostArea.Dispose()
             ldtblGetPostArea = Nothing
         End Try
     End Sub
@@ -394,9 +393,9 @@ Public Class MstPost
 
 
         Catch ex As Exception
-            'no handling
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
-            ldtblPostReportTo.Dispose()
+            If Not ldtblPostReportTo Is Nothing Then ldtblPostReportTo.Dispose()
             ldtblPostReportTo = Nothing
         End Try
     End Sub
@@ -858,7 +857,7 @@ Public Class MstPost
         Catch ex As Exception
             clsFunctions.ErrorLog(Now, "Coserver", "MStPost", "GetPosts", ex.Message)
         Finally
-            ldsPost.Dispose()
+            If Not ldsPost Is Nothing Then ldsPost.Dispose()
         End Try
     End Function
 
