@@ -131,6 +131,7 @@ Public Class mstPostReportTo
             CommitTransaction(lbBeginTransaction)
         Catch ex As Exception
             RollBackTransaction(lbBeginTransaction)
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
         End Try
     End Sub
@@ -261,6 +262,7 @@ Public Class MstPostDepartment
             CommitTransaction(lbBeginTransaction)
         Catch ex As Exception
             RollBackTransaction(lbBeginTransaction)
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
         End Try
 
@@ -469,6 +471,7 @@ Public Class MstPostArea
             CommitTransaction(lbBeginTransaction)
         Catch ex As Exception
             RollBackTransaction(lbBeginTransaction)
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
         End Try
     End Sub
@@ -536,6 +539,7 @@ Public Class MstPostArea
 
         Catch ex As Exception
             clsDataAccessFunctions.RollBackTrans(lbBeginTrans, "DataSource")
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
             clsDataAccessFunctions.CommitTrans(lbBeginTrans, "DataSource")
         End Try

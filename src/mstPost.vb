@@ -454,10 +454,10 @@ Public Class MstPost
 
     ''' <summary>
     ''' Inserts when ID &lt;= 0, otherwise updates. It then writes the multilevel fields and
-    ''' rewrites the child lists. Errors from the main statements are caught here and not raised to
-    ''' the caller.
+    ''' rewrites the child lists. An error rolls all of it back and is reported through VErr.
     ''' </summary>
     Public Sub save()
+        VErr = Nothing
         Dim lbOpenTrans As Boolean
         Dim ldtblMstPost As DataTable
         Try
@@ -541,15 +541,17 @@ Public Class MstPost
 
             'To save the multilevel fields.
             UpdateData(SaveData("Mst_Post", "DataSource"), "DataSource")
-
-        Catch ex As Exception
-            RollBackTrans(lbOpenTrans, "DataSource")
-        Finally
-            ldtblMstPost = Nothing
             ' Child rows are written after the post row and before CommitTrans, so a new post
             ' already has its ID here.
             SaveDetails()
             SaveReportTo()
+
+        Catch ex As Exception
+            RollBackTrans(lbOpenTrans, "DataSource")
+            VErr = New VError
+            VErr.SetErrorMsg(1, GetErrorMessage(1))
+        Finally
+            ldtblMstPost = Nothing
             CommitTrans(lbOpenTrans, "DataSource")
         End Try
 
@@ -893,9 +895,10 @@ Public Class MstPost
     End Function
 
     ''' <summary>
-    ''' Deletes the Mst_Post row for ID inside a transaction. Errors are caught and not raised.
+    ''' Deletes the Mst_Post row for ID inside a transaction. An error is reported through VErr.
     ''' </summary>
     Public Function DeletePost()
+        VErr = Nothing
 
         Dim lbOpenTrans As Boolean
         Try
@@ -906,6 +909,8 @@ Public Class MstPost
 
         Catch ex As Exception
             RollBackTrans(lbOpenTrans, "DataSource")
+            VErr = New VError
+            VErr.SetErrorMsg(1, GetErrorMessage(1))
 
         Finally
             CommitTrans(lbOpenTrans, "DataSource")

@@ -85,8 +85,10 @@ Public Class PostTests
 
         ' A leaf goes; a post that others stand under stays.
         lLeaf.DeletePost()
+        Assert.Null(lLeaf.VErr)
         Assert.Equal({lTop.ID, lPost.ID}, Ids(lRead.GetListofPosts(liOrgId)))
         lTop.DeletePost()
+        Assert.Equal(1, lTop.VErr.Code)
         Assert.Equal({lTop.ID, lPost.ID}, Ids(lRead.GetListofPosts(liOrgId)))
     End Sub
 
@@ -119,6 +121,31 @@ Public Class PostTests
         lRead.GetmyDetails(lPost.ID)
         Assert.Equal(mdtStamp, lRead.FormationDate)
         Assert.Equal(New Date(2026, 5, 20), lRead.OrderDate)
+    End Sub
+
+    <Fact>
+    Sub FailedSavesChangeNoLinesAndSaySo()
+        Dim liOrgId As Integer = NewOrganisation()
+        Dim lPost As MstPost = NewPostWithLines(liOrgId, NewDepartmentId(liOrgId))
+        Dim liBoss As Integer = lPost.ParentID
+        Dim lGone As MstPost = NewPost(liOrgId, NewOffice(), NewDesignationId(liOrgId))
+        lGone.DeletePost()
+        ' A parent, then a report-to post, since deleted: the post keeps its lines and VErr says so.
+        lPost.ParentID = lGone.ID
+        lPost.objPostArea.Clear()
+        lPost.save()
+        Assert.Equal(1, lPost.VErr.Code)
+        Assert.Equal(2L, CLng(clsDataAccessFunctions.GetValue("SELECT COUNT(*) FROM Mst_PostArea WHERE PostId = " & lPost.ID)))
+        lPost.ParentID = liBoss
+        lPost.objPostReportTo.Add(New mstPostReportTo With {.ReportToID = lGone.ID})
+        lPost.save()
+        Assert.Equal(1, lPost.VErr.Code)
+        lPost.objPostReportTo.RemoveAt(1)
+        lPost.save()
+        Assert.Null(lPost.VErr)
+        ' A line saved by itself raises its failure.
+        Assert.ThrowsAny(Of Exception)(Sub() Call New MstPostArea With {.PostID = lGone.ID, .LocationID = NewOffice()}.Save())
+        Assert.ThrowsAny(Of Exception)(Sub() Call New MstPostDepartment With {.DepartmentId = NewDepartmentId(liOrgId)}.Save())
     End Sub
 
     <Fact>
@@ -251,7 +278,7 @@ Public Class PostTests
         Assert.Equal(0, lArea.CheckEmpOnArea(liArea2, liDesig, 0).Rows.Count)
         lArea.DeletePostArea(CStr(lPost.ID), liArea & ", " & liOffice)
         Assert.Equal({liArea2}, Ids(lArea.getListOfAssignArea(lPost.ID).Tables(0), "LocationID"))
-        lArea.DeletePostArea(lPost.ID & ";DELETE FROM Mst_PostArea", CStr(liArea2))
+        Assert.ThrowsAny(Of Exception)(Sub() lArea.DeletePostArea(lPost.ID & ";DELETE FROM Mst_PostArea", CStr(liArea2)))
         Assert.Equal({liArea2}, Ids(lArea.getListOfAssignArea(lPost.ID).Tables(0), "LocationID"))
     End Sub
 
