@@ -239,8 +239,7 @@ Public Class MstPost
     ''' <summary>
     ''' Loads one post by ID. The inner joins to office location and designation mean a post missing
     ''' either returns no row, and nothing is loaded. The Person left join can give several rows for
-    ''' one post, and only the first is used. Errors are swallowed, so properties may stay unchanged
-    ''' or be partly filled.
+    ''' one post, and only the first is used. Errors are raised again to the caller.
     ''' </summary>
     Public Sub GetmyDetails(ByVal piID As Long)
         Dim lsSql As String
@@ -259,16 +258,16 @@ Public Class MstPost
                 Me.FillData(ldtblGetmyDetails.Rows(0))
             End If
         Catch ex As Exception
-            'no handling
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
-            ldtblGetmyDetails.Dispose()
+            If Not ldtblGetmyDetails Is Nothing Then ldtblGetmyDetails.Dispose()
             ldtblGetmyDetails = Nothing
         End Try
 
     End Sub
     ''' <summary>
     ''' Appends one MstPostDepartment per Mst_PostDept row of the post. DeptName is '' when no
-    ''' department row matches. Errors are swallowed, so the list may come back empty or partial.
+    ''' department row matches. Errors are raised again to the caller.
     ''' </summary>
     Public Sub GetPostDepts(ByVal piPostID As Long)
         Dim lsSql As String
@@ -294,9 +293,9 @@ Public Class MstPost
 
 
         Catch ex As Exception
-            'no handling
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
-            ldtblGetPostDepartment.Dispose()
+            If Not ldtblGetPostDepartment Is Nothing Then ldtblGetPostDepartment.Dispose()
             ldtblGetPostDepartment = Nothing
         End Try
     End Sub
@@ -327,9 +326,9 @@ Public Class MstPost
 
 
         Catch ex As Exception
-            'no handling
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
-            ldtblGetPostArea.Dispose()
+            If Not ldtblGetPostArea Is Nothing Then ldtblGetPostArea.Dispose()
             ldtblGetPostArea = Nothing
         End Try
     End Sub
@@ -394,9 +393,9 @@ Public Class MstPost
 
 
         Catch ex As Exception
-            'no handling
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
-            ldtblPostReportTo.Dispose()
+            If Not ldtblPostReportTo Is Nothing Then ldtblPostReportTo.Dispose()
             ldtblPostReportTo = Nothing
         End Try
     End Sub
@@ -455,10 +454,10 @@ Public Class MstPost
 
     ''' <summary>
     ''' Inserts when ID &lt;= 0, otherwise updates. It then writes the multilevel fields and
-    ''' rewrites the child lists. Errors from the main statements are caught here and not raised to
-    ''' the caller.
+    ''' rewrites the child lists. An error rolls all of it back and is reported through VErr.
     ''' </summary>
     Public Sub save()
+        VErr = Nothing
         Dim lbOpenTrans As Boolean
         Dim ldtblMstPost As DataTable
         Try
@@ -484,14 +483,14 @@ Public Class MstPost
            "VALUES (" & _
            clsFunctions.GetQuote(PostName, False) & "," & _
            clsFunctions.GetQuote(PostShortName, False) & "," & _
-           ParentID & ",'" & _
-           FormationDate & "'," & _
-           clsFunctions.GetQuote(OrderRef, False) & ",'" & _
-           OrderDate & "'," & _
+           ParentID & "," & _
+           clsFunctions.GetQuote(FormationDate) & "," & _
+           clsFunctions.GetQuote(OrderRef, False) & "," & _
+           clsFunctions.GetQuote(OrderDate) & "," & _
            OrgID & "," & _
-           Status & ",'" & _
-           CreatedOn & "','" & _
-           ModifiedOn & "'," & _
+           Status & "," & _
+           clsFunctions.GetQuote(CreatedOn) & "," & _
+           clsFunctions.GetQuote(ModifiedOn) & "," & _
            OfficeId & "," & _
            DesignationId & "," & _
            SequenceNo & ")"
@@ -511,18 +510,18 @@ Public Class MstPost
                 clsFunctions.GetQuote(PostShortName, False) & "," & _
                 "ParentId=" & _
                 ParentID & "," & _
-                "FormationDate='" & _
-                FormationDate & "'," & _
+                "FormationDate=" & _
+                clsFunctions.GetQuote(FormationDate) & "," & _
                 "OrderReferance=" & _
                 clsFunctions.GetQuote(OrderRef, False) & "," & _
-                "OrderDate='" & _
-                OrderDate & "'," & _
+                "OrderDate=" & _
+                clsFunctions.GetQuote(OrderDate) & "," & _
                 "OrgId=" & _
                 OrgID & "," & _
                 "Status=" & _
                 Status & "," & _
-                "ModifiedOn='" & _
-                ModifiedOn & "'," & _
+                "ModifiedOn=" & _
+                clsFunctions.GetQuote(ModifiedOn) & "," & _
                 "DesignationId=" & _
                 DesignationId & "," & _
                 "SequenceNo=" & _
@@ -542,15 +541,17 @@ Public Class MstPost
 
             'To save the multilevel fields.
             UpdateData(SaveData("Mst_Post", "DataSource"), "DataSource")
-
-        Catch ex As Exception
-            RollBackTrans(lbOpenTrans, "DataSource")
-        Finally
-            ldtblMstPost = Nothing
             ' Child rows are written after the post row and before CommitTrans, so a new post
             ' already has its ID here.
             SaveDetails()
             SaveReportTo()
+
+        Catch ex As Exception
+            RollBackTrans(lbOpenTrans, "DataSource")
+            VErr = New VError
+            VErr.SetErrorMsg(1, GetErrorMessage(1))
+        Finally
+            ldtblMstPost = Nothing
             CommitTrans(lbOpenTrans, "DataSource")
         End Try
 
@@ -858,7 +859,7 @@ Public Class MstPost
         Catch ex As Exception
             clsFunctions.ErrorLog(Now, "Coserver", "MStPost", "GetPosts", ex.Message)
         Finally
-            ldsPost.Dispose()
+            If Not ldsPost Is Nothing Then ldsPost.Dispose()
         End Try
     End Function
 
@@ -894,9 +895,10 @@ Public Class MstPost
     End Function
 
     ''' <summary>
-    ''' Deletes the Mst_Post row for ID inside a transaction. Errors are caught and not raised.
+    ''' Deletes the Mst_Post row for ID inside a transaction. An error is reported through VErr.
     ''' </summary>
     Public Function DeletePost()
+        VErr = Nothing
 
         Dim lbOpenTrans As Boolean
         Try
@@ -907,6 +909,8 @@ Public Class MstPost
 
         Catch ex As Exception
             RollBackTrans(lbOpenTrans, "DataSource")
+            VErr = New VError
+            VErr.SetErrorMsg(1, GetErrorMessage(1))
 
         Finally
             CommitTrans(lbOpenTrans, "DataSource")
