@@ -970,11 +970,12 @@ Public Class VRecordLocation
     ''' Runs the duplicate checks, the location insert, the first history row and the
     ''' constituency mappings in one transaction. It never throws: any failure rolls back and
     ''' sets VErr with a code, which is 5 for a duplicate name, 6 for a duplicate short name, 2
-    ''' or 3 for the named foreign keys and 1 otherwise. VErr is only assigned on failure and is
-    ''' not cleared on success.
+    ''' or 3 for the named foreign keys and 1 otherwise. VErr is cleared at the start, so it is
+    ''' Nothing after a success.
     ''' </summary>
     Public Sub CreateLocation()
         Dim liRetValue As Boolean
+        VErr = Nothing
         Try
             liRetValue = BeginTransaction()
             'Check for duplication of LocationName 
@@ -1130,6 +1131,7 @@ Public Class VRecordLocation
         Dim lsConstituencyIds() As String
         Dim lsConstituencyIds1() As String
         Dim lbRetValue As Boolean
+        VErr = Nothing
         Try
             lbRetValue = BeginTransaction()
             If PropertyChanged() Then
@@ -1171,7 +1173,7 @@ Public Class VRecordLocation
                 Case "ERROR_DUPLICATE_LOCATIONSHORTNAME"
                     llErrorCode = 6
                 Case Else
-
+                    llErrorCode = 1
             End Select
             lsMessage = GetErrorMessage(llErrorCode)
             VErr.SetErrorMsg(llErrorCode, lsMessage)
@@ -1258,7 +1260,7 @@ Public Class VRecordLocation
             'UPDATE
             lsSQL = "UPDATE Record$LocationHist " _
             & "SET LocationName = " & GetQuote(LocationName) & " , " _
-            & "LocMapID = " & LocationMappingID _
+            & "LocMapID = " & IIf(CDbl(LocationMappingID) = 0, "NULL", LocationMappingID) _
             & " , ParentLocationID = " & ParentLocationID _
             & ",  FormationDate = " & GetQuote(FormationDate) _
             & " , FormationOrderRef = " & GetQuote(FormationOrderRef) _
@@ -1371,6 +1373,7 @@ Public Class VRecordLocation
         Dim lbRetValue As Boolean
         Dim liParentID As Integer
 
+        VErr = Nothing
         Try
             lbRetValue = BeginTransaction()
 
@@ -1511,7 +1514,7 @@ Public Class VRecordLocation
     ''' </history>
     Public Sub GetLocationById(ByVal plLocationID As Long, Optional ByVal psDataSource As String = "DataSource")
         ' Only the first returned row is used. When no row is found the properties are left
-        ' unchanged. Errors are logged, not thrown.
+        ' unchanged. Errors are logged and raised again.
         Dim lsSql As String
         Dim ldtLocation As DataTable
         Try
@@ -1545,6 +1548,7 @@ Public Class VRecordLocation
         Catch ex As Exception
 
             ErrorLog(DateTime.Now, "CoServer", "VRecLoc", "GetLocationById", ex.Message)
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
             ' ldtLocation is still Nothing if GetData threw, hence the check before Dispose.
             If (Not ldtLocation Is Nothing) Then
@@ -1555,8 +1559,8 @@ Public Class VRecordLocation
 
     ''' <summary>
     ''' Only LocMapID, CreatedOfficeId and DesignationID are checked for DBNull; every other
-    ''' column is cast directly. A NULL in one of them throws, the stack trace is logged, and
-    ''' the properties after that column keep their previous values.
+    ''' column is cast directly. A NULL in one of them throws; the stack trace is logged and the
+    ''' error raised again, so a partly filled object is not taken as loaded.
     ''' </summary>
     Private Sub Initialise_Location(ByVal pdtLocation As DataTable)
         Try
@@ -1616,6 +1620,7 @@ Public Class VRecordLocation
             End With
         Catch ex As Exception
             ErrorLog(DateTime.Now, "CoServer", "VRecLoc", "Initialise_Location", ex.StackTrace)
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         End Try
     End Sub
 
@@ -1745,8 +1750,8 @@ Public Class VRecordLocation
     Public Function GetLocationMappingID(ByVal psStateIDName As String, ByVal psDistrictIDName As String, ByVal psTalukaIDName As String, ByVal psCityIDName As String, ByVal psVillageIDName As String, ByVal psBlockIDName As String, ByVal psPostOfficeIDName As String, ByVal psPanchayatIDName As String, ByVal psCountryIDName As String, ByVal psISDCode As String, ByVal psSTDCode As String, ByVal psPinCode As String) As Long
         ' All twelve fields must match for an existing ID to be reused, so a difference in any
         ' one name, code or ID inserts a new mapping row. The "L" part of each IDName argument
-        ' goes to the ID column and the "R" part to the name column. Returns 0 if the lookup
-        ' or the insert fails.
+        ' goes to the ID column as a number and the "R" part to the name column. Returns 0 if
+        ' the lookup or the insert fails, or an "L" part is not a number.
         Dim lsSql As String
         Dim llMappingID As Long
         Dim lsMapping As Object
@@ -1757,39 +1762,39 @@ Public Class VRecordLocation
                     & "WHERE " _
                     & " StateName = " & GetQuote(GetSplit(psStateIDName, "R")) _
                     & " AND " _
-                    & " StateID = " & GetSplit(psStateIDName, "L") & "" _
+                    & " StateID = " & CLng(GetSplit(psStateIDName, "L")) & "" _
                     & " AND " _
                     & " DistrictName = " & GetQuote(GetSplit(psDistrictIDName, "R")) _
                     & " AND " _
-                    & " DistrictID = " & GetSplit(psDistrictIDName, "L") & "" _
+                    & " DistrictID = " & CLng(GetSplit(psDistrictIDName, "L")) & "" _
                     & " AND " _
                     & " TalukaName = " & GetQuote(GetSplit(psTalukaIDName, "R")) _
                     & " AND " _
-                    & " TalukaID = " & GetSplit(psTalukaIDName, "L") & "" _
+                    & " TalukaID = " & CLng(GetSplit(psTalukaIDName, "L")) & "" _
                     & " AND " _
                     & " CityName = " & GetQuote(GetSplit(psCityIDName, "R")) _
                     & " AND " _
-                    & " CityID = " & GetSplit(psCityIDName, "L") & "" _
+                    & " CityID = " & CLng(GetSplit(psCityIDName, "L")) & "" _
                     & " AND " _
                     & " VillageName = " & GetQuote(GetSplit(psVillageIDName, "R")) _
                     & " AND " _
-                    & " VillageID = " & GetSplit(psVillageIDName, "L") & "" _
+                    & " VillageID = " & CLng(GetSplit(psVillageIDName, "L")) & "" _
                     & " AND " _
                     & " BlockName = " & GetQuote(GetSplit(psBlockIDName, "R")) _
                     & " AND " _
-                    & " BlockID = " & GetSplit(psBlockIDName, "L") & "" _
+                    & " BlockID = " & CLng(GetSplit(psBlockIDName, "L")) & "" _
                     & " AND " _
                     & " PostOfficeName = " & GetQuote(GetSplit(psPostOfficeIDName, "R")) _
                     & " AND " _
-                    & " PostOfficeID = " & GetSplit(psPostOfficeIDName, "L") & "" _
+                    & " PostOfficeID = " & CLng(GetSplit(psPostOfficeIDName, "L")) & "" _
                     & " AND " _
                     & " PanchayatName = " & GetQuote(GetSplit(psPanchayatIDName, "R")) _
                     & " AND " _
-                    & " PanchayatID = " & GetSplit(psPanchayatIDName, "L") & "" _
+                    & " PanchayatID = " & CLng(GetSplit(psPanchayatIDName, "L")) & "" _
                     & " AND " _
                     & " CountryName = " & GetQuote(GetSplit(psCountryIDName, "R")) _
                     & " AND " _
-                    & " CountryID = " & GetSplit(psCountryIDName, "L") & "" _
+                    & " CountryID = " & CLng(GetSplit(psCountryIDName, "L")) & "" _
                     & " AND " _
                     & " ISDCode = " & GetQuote(psISDCode) _
                     & " AND " _
@@ -1837,16 +1842,16 @@ Public Class VRecordLocation
                     & "PostOfficeName,PostOfficeID, " _
                     & "PanchayatName,PanchayatID,ISDCode,STDCode,PinCode)  " _
                     & "VALUES (" _
-                    & GetQuote(GetSplit(psCountryIDName, "R")) & "," & GetSplit(psCountryIDName, "L") & "" _
+                    & GetQuote(GetSplit(psCountryIDName, "R")) & "," & CLng(GetSplit(psCountryIDName, "L")) & "" _
                     & ", " _
-                    & GetQuote(GetSplit(psStateIDName, "R")) & ", " & GetSplit(psStateIDName, "L") & " , " _
-                    & GetQuote(GetSplit(psDistrictIDName, "R")) & " , " & GetSplit(psDistrictIDName, "L") & " , " _
-                    & GetQuote(GetSplit(psCityIDName, "R")) & " , " & GetSplit(psCityIDName, "L") & " , " _
-                    & GetQuote(GetSplit(psTalukaIDName, "R")) & " , " & GetSplit(psTalukaIDName, "L") & " , " _
-                    & GetQuote(GetSplit(psBlockIDName, "R")) & " , " & GetSplit(psBlockIDName, "L") & ", " _
-                    & GetQuote(GetSplit(psVillageIDName, "R")) & " , " & GetSplit(psVillageIDName, "L") & ", " _
-                    & GetQuote(GetSplit(psPostOfficeIDName, "R")) & " , " & GetSplit(psPostOfficeIDName, "L") & ", " _
-                    & GetQuote(GetSplit(psPanchayatIDName, "R")) & " ," & GetSplit(psPanchayatIDName, "L") & " ," _
+                    & GetQuote(GetSplit(psStateIDName, "R")) & ", " & CLng(GetSplit(psStateIDName, "L")) & " , " _
+                    & GetQuote(GetSplit(psDistrictIDName, "R")) & " , " & CLng(GetSplit(psDistrictIDName, "L")) & " , " _
+                    & GetQuote(GetSplit(psCityIDName, "R")) & " , " & CLng(GetSplit(psCityIDName, "L")) & " , " _
+                    & GetQuote(GetSplit(psTalukaIDName, "R")) & " , " & CLng(GetSplit(psTalukaIDName, "L")) & " , " _
+                    & GetQuote(GetSplit(psBlockIDName, "R")) & " , " & CLng(GetSplit(psBlockIDName, "L")) & ", " _
+                    & GetQuote(GetSplit(psVillageIDName, "R")) & " , " & CLng(GetSplit(psVillageIDName, "L")) & ", " _
+                    & GetQuote(GetSplit(psPostOfficeIDName, "R")) & " , " & CLng(GetSplit(psPostOfficeIDName, "L")) & ", " _
+                    & GetQuote(GetSplit(psPanchayatIDName, "R")) & " ," & CLng(GetSplit(psPanchayatIDName, "L")) & " ," _
                     & GetQuote(psISDCode) & ", " & GetQuote(psSTDCode) & ", " & GetQuote(psPinCode) _
                     & ")"
 

@@ -60,11 +60,20 @@ Public Class LocationTests
         lLoc.Status = VRecordLocation.STATUS_TYPE.ACTUAL_UPDATE
         lLoc.UpdateLocation()
         Assert.Equal({lsName, lsName & " West"}, HistoryNames(lLoc.LocationID))
+        Assert.Equal(0L, clsDataAccessFunctions.GetValue("SELECT COUNT(*) FROM Record$LocationHist WHERE LocMapID IS NOT NULL AND LocationID = " & lLoc.LocationID))
         Assert.Equal(lsName & " West", Load(lLoc.LocationID).LocationName)
         lLoc = Load(lLoc.LocationID)
+        ' A constituency entry without its "$type" part rolls the update back.
+        lLoc.AddConstituency = "12"
+        lLoc.UpdateLocation()
+        Assert.Equal(1, lLoc.VErr.Code)
+        lLoc.AddConstituency = ""
         lLoc.Jurisdiction = "901,902"
         lLoc.UpdateLocation()
+        Assert.Null(lLoc.VErr)
         Assert.Equal("901,902", Load(lLoc.LocationID).Jurisdiction)
+        clsDataAccessFunctions.UpdateData("UPDATE Record$Location SET FormationOrderRef = NULL WHERE LocationID = " & lLoc.LocationID)
+        Assert.ThrowsAny(Of Exception)(Function() Load(lLoc.LocationID))
 
         lLoc.DeleteLocation()
         Assert.Null(lLoc.VErr)
