@@ -136,6 +136,7 @@ Public Class VRBudgetBudgetType
         Dim lsMessage As String = ""
         Dim lsErrorSource As String = ""
 
+        VErr = Nothing
         Try
             ' The flag returned here is passed to both CommitTransaction and RollBackTransaction,
             ' so every path must hand over the same value.
@@ -170,8 +171,7 @@ Public Class VRBudgetBudgetType
         Catch oExp As Exception
             ErrorLog(Today, "BudgetType", "VRBudgetBudgetType", "CreateBudgetType", oExp.Message)
             RollBackTransaction(lbTrasacationPending)
-            ' VErr is only replaced when a call fails. On success it keeps whatever it held
-            ' before, so a caller reading it must know which call set it.
+            ' VErr is cleared at the start of each call and set here only when it fails.
             VErr = New VError
             lsErrorSource = oExp.Message
             ' The exception message is compared exactly with constraint names and one custom text.
@@ -293,7 +293,7 @@ Public Class VRBudgetBudgetType
 
     ''' <summary>
     ''' Fills this instance in place and returns Me. If no row matches, the fields keep their
-    ''' previous values.
+    ''' previous values. A failed query or load is raised.
     ''' </summary>
     Public Function GetBudgetTypeByID(ByVal plBudgetTypeID As Long) As VRBudgetBudgetType
         Dim lsSQL As String
@@ -312,6 +312,7 @@ Public Class VRBudgetBudgetType
             End If
             Return Me
         Catch oExp As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         End Try
     End Function
 
@@ -323,6 +324,7 @@ Public Class VRBudgetBudgetType
         Dim lsMessage As String
         Dim lsErrorSource As String
 
+        VErr = Nothing
         Try
             lbTrasacationPending = BeginTransaction()
             If DuplicateName(BudgetTypeNumber) Then Throw New Exception("ERROR_DUPLICATE_BUDGETNAME")
@@ -377,6 +379,7 @@ Public Class VRBudgetBudgetType
         Dim lsMessage As String
         Dim lsErrorSource As String
 
+        VErr = Nothing
         Try
             lbTrasacationPending = BeginTransaction()
             ' The check for child heads and the delete run inside the same transaction. A child
@@ -426,7 +429,7 @@ Public Class VRBudgetBudgetType
                 .BudgetTypeName = pdtBudgetType.Rows(0)("BudgetHeadName")
                 .ParentID = pdtBudgetType.Rows(0)("ParentHeadID")
                 .BudgetType = pdtBudgetType.Rows(0)("BudgetType")
-                .Remarks = pdtBudgetType.Rows(0)("Remarks")
+                .Remarks = IIf(IsDBNull(pdtBudgetType.Rows(0)("Remarks")), "", pdtBudgetType.Rows(0)("Remarks"))
                 .OrgID = pdtBudgetType.Rows(0)("OrgID")
                 .CreatedOn = pdtBudgetType.Rows(0)("CreatedOn")
                 .ModifiedOn = pdtBudgetType.Rows(0)("ModifiedOn")
@@ -443,7 +446,8 @@ Public Class VRBudgetBudgetType
     ''' <summary>
     ''' Finds a head by number plus whichever optional filters are non-zero or non-empty, and
     ''' returns the BudgetHeadID of the first match. When nothing matches, it creates the head from
-    ''' the same arguments and returns the new ID.
+    ''' the same arguments and returns the new ID. A failed create, which leaves no row to read
+    ''' back, is raised.
     ''' </summary>
     Public Function GetBudgetTypeByNumber(ByVal psBudgetHeadNumber As String, _
                                           Optional ByVal piCreatedOfficeId As Integer = 0, _
@@ -484,11 +488,13 @@ Public Class VRBudgetBudgetType
                 loBudgetType.OrgID = 1
                 loBudgetType.CreateBudgetType()
                 ' The parent ID goes in as a string, and Val of "0" is 0, so a zero parent adds no
-                ' parent filter to the read-back. Only the first row returned is used.
-                ldtBugetInfo = loBudgetType.GetBudgetType(1, "", psBudgetHeadNumber, psBudgetHeadName, piParentBudgetHeadID, 0, pbtBudgetType, "BudgetHeadNumber", True)
+                ' parent filter to the read-back. The new head's own ID picks the row just created,
+                ' whichever office the lookup asked for.
+                ldtBugetInfo = loBudgetType.GetBudgetType(1, CStr(loBudgetType.BudgetHeadID), psBudgetHeadNumber, psBudgetHeadName, piParentBudgetHeadID, 0, pbtBudgetType, "BudgetHeadNumber", True)
                 GetBudgetTypeByNumber = ldtBugetInfo.Rows(0)(0)
             End If
         Catch oExp As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         End Try
     End Function
 

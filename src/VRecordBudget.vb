@@ -66,6 +66,7 @@ Public MustInherit Class VRecordBudget
     Dim llErrNum As Long
     Dim lsErrDesc As String
     Dim ls As String
+    Me.VErr = Nothing
     Try
       msTransactionID = BeginTransaction()
       Call Me.UpdaeRecord()
@@ -102,6 +103,7 @@ Public MustInherit Class VRecordBudget
     Dim lsErrDesc As String
     Dim lbAllDeletesOK As Boolean
     Dim ls As String
+    Me.VErr = Nothing
     Try
       lbAllDeletesOK = BeginTransaction()
       '' Delete Budget Data

@@ -37,6 +37,8 @@ Public Class BudgetConstituencyTests
         lRead.UpdateBudgetType()
         Assert.Null(lRead.VErr)
         Assert.Equal("Renamed", CStr(lType.GetBudgetType(liOrg, , lsNumber).Rows(0)("BudgetHeadName")))
+        clsDataAccessFunctions.UpdateData("UPDATE Record$Budget_BudgetTypes SET Remarks = NULL WHERE BudgetHeadID = " & lType.BudgetHeadID)
+        Assert.Equal("Renamed", New VRBudgetBudgetType().GetBudgetTypeByID(lType.BudgetHeadID).BudgetTypeName)
         Assert.Equal(CStr(lType.BudgetHeadID), lType.GetBudgetTypeByNumber(lsNumber))
         lRead.DeleteBudgetType()
         Assert.Null(lRead.VErr)
@@ -69,6 +71,13 @@ Public Class BudgetConstituencyTests
         Dim lsNew As String = Unique("N")
         Dim lsId As String = lParent.GetBudgetTypeByNumber(lsNew, , VRBudgetBudgetType.enBudgetType.MinorHeadNo, "Minor")
         Assert.Equal(lsNew, New VRBudgetBudgetType().GetBudgetTypeByID(CLng(lsId)).BudgetTypeNumber)
+        ' A number that another office holds under another type: the new head of this office is answered.
+        Dim lOther As New VRBudgetBudgetType With {.OrgID = 1, .BudgetTypeNumber = Unique("H"), .BudgetTypeName = "", .BudgetType = VRBudgetBudgetType.enBudgetType.GrantNo, .CreatedOfficeId = NewOffice()}
+        lOther.CreateBudgetType()
+        Dim liOffice As Integer = NewOffice()
+        lsId = lParent.GetBudgetTypeByNumber(lOther.BudgetTypeNumber, liOffice)
+        Assert.Equal(liOffice, New VRBudgetBudgetType().GetBudgetTypeByID(CLng(lsId)).CreatedOfficeId)
+        Assert.ThrowsAny(Of Exception)(Function() lParent.GetBudgetTypeByNumber(Unique("N"), , , , 999999))
     End Sub
 
     <Fact>
