@@ -124,6 +124,7 @@ Public Class VRConstituencyConstituencyMember
         Dim lbMark As Boolean
         Dim llErrNo As Long
         Dim lsErrorDescription As String
+        VErr = Nothing
         Try
             ' Commit and rollback must be given this same flag.
             lbMark = BeginTransaction()
@@ -168,7 +169,8 @@ Public Class VRConstituencyConstituencyMember
     ''' <summary>
     ''' Lists one organisation's members. The inner join leaves out members whose ConstituencyTypeID
     ''' has no type row. Each filter is a comma list, and an empty string means no filter. A
-    ''' rejected filter ends in the Catch, so the caller gets Nothing instead of a table.
+    ''' rejected filter ends in the Catch, so the caller gets Nothing instead of a table; any other
+    ''' failure is raised.
     ''' </summary>
     Public Function GetConstituencyMember(ByVal plOrgID As Long, Optional ByVal psConstituencyMemberID As String = "", Optional ByVal psConstituencyTypeID As String = "", Optional ByVal psConstituencyMemberName As String = "", Optional ByVal psConstituencyMemberCode As String = "", Optional ByVal psConstituencyType As String = "", Optional ByVal psSortOn As String = "CM.MemberName", Optional ByVal pbSortOrder As Boolean = True) As DataTable
         Dim lsSQL As String
@@ -208,19 +210,20 @@ Public Class VRConstituencyConstituencyMember
             RequireMatch(psSortOn, "^\s*[\w\.\$\[\]]+(\s+(ASC|DESC))?\s*(,\s*[\w\.\$\[\]]+(\s+(ASC|DESC))?\s*)*$")
             ' The direction is added after the whole list, so it applies to the last key only.
             ' "CM.MemberName, CM.MemberCode" with False sorts codes descending but names
-            ' ascending.
+            ' ascending. A last key that carries its own direction keeps it.
             lsSQL &= " Order by " & psSortOn & "  "
-            lsSQL &= IIf(pbSortOrder = True, "Asc", "DESC")
+            If Not Regex.IsMatch(psSortOn, "\s(ASC|DESC)\s*$", RegexOptions.IgnoreCase) Then lsSQL &= IIf(pbSortOrder = True, "Asc", "DESC")
             ldtConstituencyMemberList = GetData(lsSQL).Tables(0)
             Return ldtConstituencyMemberList
         Catch ex As Exception
+            If Not TypeOf ex Is ArgumentException Then Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
         End Try
     End Function
 
     ''' <summary>
-    ''' Returns Nothing when no row has this MemberID. Otherwise it returns a new instance, and Me
-    ''' is left unchanged.
+    ''' Returns Nothing when no row has this MemberID; a failed query or load is raised. Otherwise it
+    ''' returns a new instance, and Me is left unchanged.
     ''' </summary>
     Public Function GetConstituencyMemberByID(ByVal plConstituencyMemberID As Long) As Object
         Dim lsSQL As String
@@ -239,6 +242,7 @@ Public Class VRConstituencyConstituencyMember
             End If
             Return lyConstituencyMember
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
         End Try
     End Function
@@ -248,6 +252,7 @@ Public Class VRConstituencyConstituencyMember
         Dim lbMark As Boolean
         Dim llErrNo As Long
         Dim lsErrorDescription As String
+        VErr = Nothing
         Try
 
             lbMark = BeginTransaction()
@@ -296,6 +301,7 @@ Public Class VRConstituencyConstituencyMember
         Dim lbMark As Boolean
         Dim llErrNo As Long
         Dim lsErrorDescription As String
+        VErr = Nothing
         Try
             lbMark = BeginTransaction()
             ' The member row is deleted before the base record, and both are undone together on

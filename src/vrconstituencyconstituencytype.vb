@@ -146,6 +146,7 @@ Public Class VRConstituencyConstituencyType : Inherits VRecordConstituency : Imp
         Dim lsSQL As String
         Dim bBeginTransactionCalled As Boolean
 
+        VErr = Nothing
         Try
 
 
@@ -264,8 +265,8 @@ Public Class VRConstituencyConstituencyType : Inherits VRecordConstituency : Imp
         End Try
     End Function
     ''' <summary>
-    ''' No As clause, so the return type is Object. Returns Nothing when no row matches or the query
-    ''' fails. District is not selected, so DistrictNames stays unset on the result.
+    ''' No As clause, so the return type is Object. Returns Nothing when no row matches; a failed
+    ''' query or load is raised. District is not selected, so DistrictNames stays unset on the result.
     ''' </summary>
     Public Function GetConstituencytypeByID(ByVal plConstituencyTypeID As Long)
 
@@ -292,7 +293,7 @@ Public Class VRConstituencyConstituencyType : Inherits VRecordConstituency : Imp
             Return lyConstituencyType
 
         Catch ex As Exception
-
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
 
 
@@ -302,6 +303,7 @@ Public Class VRConstituencyConstituencyType : Inherits VRecordConstituency : Imp
         Dim lsSQL As String
         Dim bBeginTransactionCalled As String
 
+        VErr = Nothing
         Try
 
             bBeginTransactionCalled = BeginTransaction()
@@ -357,6 +359,7 @@ Public Class VRConstituencyConstituencyType : Inherits VRecordConstituency : Imp
         Dim lsSQL As String
         Dim bBeginTransactionCalled As Boolean
 
+        VErr = Nothing
         Try
             bBeginTransactionCalled = BeginTransaction()
             lsSQL = "DELETE FROM Record$Constituency_Types " & _
@@ -416,7 +419,7 @@ Public Class VRConstituencyConstituencyType : Inherits VRecordConstituency : Imp
                 .OrgID = CInt(pdtConstituencyType.Rows(0)("OrgID"))
                 .ConstituencyTypeID = CInt(pdtConstituencyType.Rows(0)("ConstituencyTypeID"))
 
-                FillLocation()
+                .FillLocation()
             End With
 
         Catch ex As Exception
@@ -488,7 +491,7 @@ Public Class VRConstituencyConstituencyType : Inherits VRecordConstituency : Imp
     ''' <summary>
     ''' Find or create. An existing match returns its ID as text. Otherwise a type with number 0 and
     ''' OrgID 1 is created and read back by name under OrgID 1. The lookup itself ignores OrgID. Any
-    ''' failure, including a create that left no row to read back, returns Nothing.
+    ''' failure, including a create that left no row to read back, is raised.
     ''' </summary>
     Public Function GetConstituencyTypeByName(ByVal psConstituencyTypeName As String, _
                                          ByVal pbtconstituencyType As Byte, _
@@ -521,7 +524,7 @@ Public Class VRConstituencyConstituencyType : Inherits VRecordConstituency : Imp
             End If
 
         Catch ex As Exception
-
+            Err.Raise(Err.Number, Err.Source, Err.Description)
 
         Finally
 

@@ -126,8 +126,11 @@ Public Class BudgetConstituencyTests
         Assert.Equal(lsName, lRead.ConstituencyTypeName)
         lRead.DistrictNames = "Pune"
         lRead.ConstituencyTypeNo = 8
+        Dim liOffice As Integer = NewOffice()
+        lRead.ParentID = liOffice
         lRead.UpdateConstituencyType()
         Assert.Null(lRead.VErr)
+        Assert.Equal(liOffice, CType(lType.GetConstituencytypeByID(lType.ConstituencyTypeID), VRConstituencyConstituencyType).ParentID)
         Dim ldt As DataTable = lType.GetConstituencyType(liOrg, , , lsName)
         Assert.Equal("Pune", CStr(ldt.Rows(0)("District")))
         Assert.Equal(8, CInt(ldt.Rows(0)("ConstituencyNo")))
@@ -153,6 +156,8 @@ Public Class BudgetConstituencyTests
         Dim lRead As VRConstituencyConstituencyMember = lMember.GetConstituencyMemberByID(lMember.ConstituencyMemberID)
         Assert.Equal("M2", lRead.ConstituencyMemberCode)
         Assert.Equal(New Date(2029, 1, 1), lRead.EndDate)
+        clsDataAccessFunctions.UpdateData("UPDATE Record$Constituency_Member SET MemberCode = NULL WHERE MemberID = " & lRead.ConstituencyMemberID)
+        Assert.ThrowsAny(Of Exception)(Function() lMember.GetConstituencyMemberByID(lMember.ConstituencyMemberID))
         lRead.DeleteConstituencyMember()
         Assert.Null(lRead.VErr)
         Assert.Null(lMember.GetConstituencyMemberByID(lMember.ConstituencyMemberID))
