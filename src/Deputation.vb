@@ -123,6 +123,7 @@ Public Class Deputation
         Dim lTrans As Boolean
         Dim lErrDesc As String
 
+        VErr = Nothing
         Try
 
             lTrans = BeginTransaction
@@ -139,8 +140,7 @@ Public Class Deputation
 
             RollBackTransaction(lTrans)
 
-            ' VErr is only assigned here in the Catch block. A value left from an earlier failed
-            ' call therefore stays in place after a later call succeeds.
+            ' VErr is cleared at the start of each call and assigned here only on failure.
             VErr = New VError
 
             lErrDesc = ex.Message
@@ -306,6 +306,7 @@ Public Class Deputation
         Dim lErrNum As Long
         Dim lErrDesc As String
 
+        VErr = Nothing
         Try
 
             lTrans = BeginTransaction
@@ -366,6 +367,7 @@ Public Class Deputation
         Dim lErrNum As Long
         Dim lErrDesc As String
 
+        VErr = Nothing
         Try
 
             lTrans = BeginTransaction

@@ -45,6 +45,9 @@ Public Class DeputationTests
         lDep.OrgID = liOrgId + 100000
         lDep.UpdateDeputation()
         Assert.Equal(3L, lDep.VErr.Code)
+        lDep.OrgID = liOrgId
+        lDep.UpdateDeputation()
+        Assert.Null(lDep.VErr)
         NewPerson(Unique("deputed"), "pw", ", DeputationID", ", " & liId)
         Dim lInUse As New Deputation With {.DeputationID = liId}
         lInUse.DeleteDeputation()
