@@ -37,6 +37,8 @@ Public Class BudgetConstituencyTests
         lRead.UpdateBudgetType()
         Assert.Null(lRead.VErr)
         Assert.Equal("Renamed", CStr(lType.GetBudgetType(liOrg, , lsNumber).Rows(0)("BudgetHeadName")))
+        clsDataAccessFunctions.UpdateData("UPDATE Record$Budget_BudgetTypes SET Remarks = NULL WHERE BudgetHeadID = " & lType.BudgetHeadID)
+        Assert.Equal("Renamed", New VRBudgetBudgetType().GetBudgetTypeByID(lType.BudgetHeadID).BudgetTypeName)
         Assert.Equal(CStr(lType.BudgetHeadID), lType.GetBudgetTypeByNumber(lsNumber))
         lRead.DeleteBudgetType()
         Assert.Null(lRead.VErr)
@@ -69,6 +71,13 @@ Public Class BudgetConstituencyTests
         Dim lsNew As String = Unique("N")
         Dim lsId As String = lParent.GetBudgetTypeByNumber(lsNew, , VRBudgetBudgetType.enBudgetType.MinorHeadNo, "Minor")
         Assert.Equal(lsNew, New VRBudgetBudgetType().GetBudgetTypeByID(CLng(lsId)).BudgetTypeNumber)
+        ' A number that another office holds under another type: the new head of this office is answered.
+        Dim lOther As New VRBudgetBudgetType With {.OrgID = 1, .BudgetTypeNumber = Unique("H"), .BudgetTypeName = "", .BudgetType = VRBudgetBudgetType.enBudgetType.GrantNo, .CreatedOfficeId = NewOffice()}
+        lOther.CreateBudgetType()
+        Dim liOffice As Integer = NewOffice()
+        lsId = lParent.GetBudgetTypeByNumber(lOther.BudgetTypeNumber, liOffice)
+        Assert.Equal(liOffice, New VRBudgetBudgetType().GetBudgetTypeByID(CLng(lsId)).CreatedOfficeId)
+        Assert.ThrowsAny(Of Exception)(Function() lParent.GetBudgetTypeByNumber(Unique("N"), , , , 999999))
     End Sub
 
     <Fact>
@@ -117,8 +126,11 @@ Public Class BudgetConstituencyTests
         Assert.Equal(lsName, lRead.ConstituencyTypeName)
         lRead.DistrictNames = "Pune"
         lRead.ConstituencyTypeNo = 8
+        Dim liOffice As Integer = NewOffice()
+        lRead.ParentID = liOffice
         lRead.UpdateConstituencyType()
         Assert.Null(lRead.VErr)
+        Assert.Equal(liOffice, CType(lType.GetConstituencytypeByID(lType.ConstituencyTypeID), VRConstituencyConstituencyType).ParentID)
         Dim ldt As DataTable = lType.GetConstituencyType(liOrg, , , lsName)
         Assert.Equal("Pune", CStr(ldt.Rows(0)("District")))
         Assert.Equal(8, CInt(ldt.Rows(0)("ConstituencyNo")))
@@ -144,6 +156,8 @@ Public Class BudgetConstituencyTests
         Dim lRead As VRConstituencyConstituencyMember = lMember.GetConstituencyMemberByID(lMember.ConstituencyMemberID)
         Assert.Equal("M2", lRead.ConstituencyMemberCode)
         Assert.Equal(New Date(2029, 1, 1), lRead.EndDate)
+        clsDataAccessFunctions.UpdateData("UPDATE Record$Constituency_Member SET MemberCode = NULL WHERE MemberID = " & lRead.ConstituencyMemberID)
+        Assert.ThrowsAny(Of Exception)(Function() lMember.GetConstituencyMemberByID(lMember.ConstituencyMemberID))
         lRead.DeleteConstituencyMember()
         Assert.Null(lRead.VErr)
         Assert.Null(lMember.GetConstituencyMemberByID(lMember.ConstituencyMemberID))
