@@ -57,8 +57,8 @@ Public Class VRecordHoliday
     Private _msDescription As String
     Private _miOrgID As Integer
     ''' <summary>
-    ''' Stays Nothing until a failure is caught. A later success does not clear it, so a reused
-    ''' instance keeps the earlier error.
+    ''' Cleared when a create, update or delete starts and set when it fails, so a reused instance
+    ''' holds Nothing after a success.
     ''' </summary>
     Public VErr As VError
 
@@ -229,7 +229,7 @@ Public Class VRecordHoliday
     ''' </summary>
     Public Sub CreateHoliday()
         Dim lbFuncResult As Boolean
-
+        VErr = Nothing
         Try
             ' The same flag goes to CommitTransaction or RollBackTransaction so both act on the
             ' transaction begun here.
@@ -307,7 +307,7 @@ Public Class VRecordHoliday
     ''' </summary>
     Public Sub UpdateHoliday()
         Dim lbFuncResult As Boolean
-
+        VErr = Nothing
         Try
             lbFuncResult = BeginTransaction()
             UpdateHoliday_Table()
@@ -375,7 +375,7 @@ Public Class VRecordHoliday
 
     ''' <summary>
     ''' Fills and returns a new instance and leaves this one unchanged. It returns Nothing when no
-    ''' row matches and also when the query throws.
+    ''' row matches and raises the error when the query throws.
     ''' </summary>
     Public Function GetHolidayById(ByVal piHolidayID As Integer) As VRecordHoliday
         Dim lsSql As String
@@ -396,15 +396,14 @@ Public Class VRecordHoliday
             End If
             Return plyHoliday
         Catch ex As Exception
-
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
 
         End Try
     End Function
 
     ''' <summary>
-    ''' Only the first row is read. A failed conversion stops filling partway without any error, and
-    ''' fields already set keep their values.
+    ''' Only the first row is read. A failed conversion stops filling and is raised to the caller.
     ''' </summary>
     Private Sub Initialise_Holiday(ByRef pyHoliday As VRecordHoliday, ByVal pdtHoliday As Object)
         Try
@@ -420,7 +419,7 @@ Public Class VRecordHoliday
                 .CreatedByClsID = pdtHoliday.Rows(0).Item("CreatedByClsID")
                 .CreatedByID = pdtHoliday.Rows(0).Item("CreatedByID")
                 .CreatedOn = pdtHoliday.Rows(0).Item("CreatedOn")
-                .LastAccessedDate = pdtHoliday.Rows(0).Item("ModifiedOn")
+                .ModifiedOn = pdtHoliday.Rows(0).Item("ModifiedOn")
                 .ModifiedByClsID = pdtHoliday.Rows(0).Item("ModifiedByClsID")
                 .ModifiedByID = pdtHoliday.Rows(0).Item("ModifiedByID")
                 .Status = pdtHoliday.Rows(0).Item("Status")
@@ -431,6 +430,7 @@ Public Class VRecordHoliday
                 .LeafID = pdtHoliday.Rows(0).Item("HolidayID")
             End With
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
         End Try
     End Sub
@@ -441,6 +441,7 @@ Public Class VRecordHoliday
     ''' </summary>
     Public Sub DeleteHoliday()
         Dim lbFuncResult As Boolean
+        VErr = Nothing
         Try
             lbFuncResult = BeginTransaction()
             DeleteHoliday_Table()
@@ -501,7 +502,7 @@ Public Class VRecordHoliday
     ''' <summary>
     ''' OrgId is always filtered, and each non-empty option adds one AND clause. List options are
     ''' comma-separated, so psHolidayType "1,3" gives HolidayType IN (1,3). Any error, including a
-    ''' rejected filter, returns Nothing.
+    ''' rejected filter, is raised to the caller.
     ''' </summary>
     Public Function GetHoliday(ByVal piOrgID As Long, Optional ByVal psHolidayID As String = "", Optional ByVal psFromHolidayDate As String = "", Optional ByVal psToHolidayDate As String = "", Optional ByVal psLocationCriteria As String = "", Optional ByVal psLocationID As String = "", Optional ByVal psLocationName As String = "", Optional ByVal psHolidayType As String = "", Optional ByVal psCityName As String = "", Optional ByVal psStatus As String = "", Optional ByVal psSortOn As String = "HolidayDate", Optional ByVal pbSortOrder As Boolean = True, Optional ByVal psMonth As String = "", Optional ByVal psYear As String = "") As DataTable
         Dim lsSql As String
@@ -555,7 +556,7 @@ Public Class VRecordHoliday
             ldtHoliday = clsDataAccessFunctions.GetData(lsSql, "", Nothing, "DataSource").Tables(0)
             Return ldtHoliday
         Catch ex As Exception
-
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
 
         End Try
@@ -588,13 +589,12 @@ Public Class VRecordHoliday
                     ' returns, then checked by isWorkingDay. For example, 1 Mar + 5 = 6 Mar, and a
                     ' count of 2 gives 8 Mar.
                     ldtSDate = DateAdd(DateInterval.Day, NoofDays, startDate)
-                    ' Dates go into the SQL through the current culture's Date text, so the
-                    ' database must accept that format. Oracle needs FROM dual for a table-less
-                    ' SELECT, which is why Case Else leaves it out.
-                    lsSQL = " select " & DBUser & "getHoliday('" & startDate & "','" & ldtSDate & "') FROM dual"
+                    ' Dates go into the SQL as 'yyyy-MM-dd HH:mm:ss'. Oracle needs FROM dual for a
+                    ' table-less SELECT, which is why Case Else leaves it out.
+                    lsSQL = " select " & DBUser & "getHoliday(" & GetQuote(startDate, False) & "," & GetQuote(ldtSDate, False) & ") FROM dual"
                     liAdjDays = GetValue(lsSQL, "DataSource")
                     ldtSDate = DateAdd(DateInterval.Day, liAdjDays, ldtSDate)
-                    lsSQL = " select " & DBUser & "isWorkingDay('" & ldtSDate & "') FROM dual "
+                    lsSQL = " select " & DBUser & "isWorkingDay(" & GetQuote(ldtSDate, False) & ") FROM dual "
                     ldtDueDate = GetValue(lsSQL, "DataSource")
                 Case "DB2"
                     ldtSDate = DateAdd(DateInterval.Day, NoofDays, startDate)
@@ -604,12 +604,11 @@ Public Class VRecordHoliday
                     ' For example, a start of 1 Mar 14:00 with NoofDays 5 counts up to 7 Mar 14:00
                     ' instead of 6 Mar.
                     If liHour > 12 And liHour < 21 Then
-                        ' The TO_DATE mask reads month first, while the Date is turned into text
-                        ' with the current culture's format, so both must agree for the comparison
-                        ' to hold.
-                        lsSQL1 = "Select count(HolidayDate) as TotalCount From Record$Holiday where BpamsLorretorDate(Replace(HolidayDate,'1/1/1900 12:00:00','1/1/1900 12:00:00 PM'))>= " & " TO_DATE('" & startDate & "','mm/dd/yyyy HH24:MI:SS AM') " & " and BpamsLorretorDate(Replace(HolidayDate,'1/1/1900 12:00:00','1/1/1900 12:00:00 PM'))<= " & " TO_DATE('" & ldtNewDate & "','mm/dd/yyyy HH24:MI:SS AM') "
+                        ' The dates are written as 'yyyy-MM-dd HH:mm:ss', which the TO_DATE mask
+                        ' reads.
+                        lsSQL1 = "Select count(HolidayDate) as TotalCount From Record$Holiday where BpamsLorretorDate(Replace(HolidayDate,'1/1/1900 12:00:00','1/1/1900 12:00:00 PM'))>= " & " TO_DATE(" & GetQuote(startDate, False) & ",'YYYY-MM-DD HH24:MI:SS') " & " and BpamsLorretorDate(Replace(HolidayDate,'1/1/1900 12:00:00','1/1/1900 12:00:00 PM'))<= " & " TO_DATE(" & GetQuote(ldtNewDate, False) & ",'YYYY-MM-DD HH24:MI:SS') "
                     Else
-                        lsSQL1 = "Select count(HolidayDate) as TotalCount From Record$Holiday where BpamsLorretorDate(Replace(HolidayDate,'1/1/1900 12:00:00','1/1/1900 12:00:00 PM'))>= " & " TO_DATE('" & startDate & "','mm/dd/yyyy HH24:MI:SS AM') " & " and BpamsLorretorDate(Replace(HolidayDate,'1/1/1900 12:00:00','1/1/1900 12:00:00 PM'))<= " & " TO_DATE('" & ldtSDate & "','mm/dd/yyyy HH24:MI:SS AM') "
+                        lsSQL1 = "Select count(HolidayDate) as TotalCount From Record$Holiday where BpamsLorretorDate(Replace(HolidayDate,'1/1/1900 12:00:00','1/1/1900 12:00:00 PM'))>= " & " TO_DATE(" & GetQuote(startDate, False) & ",'YYYY-MM-DD HH24:MI:SS') " & " and BpamsLorretorDate(Replace(HolidayDate,'1/1/1900 12:00:00','1/1/1900 12:00:00 PM'))<= " & " TO_DATE(" & GetQuote(ldtSDate, False) & ",'YYYY-MM-DD HH24:MI:SS') "
 
                     End If
                     loDs = GetData(lsSQL1, "", Nothing, "DataSource")
@@ -627,12 +626,13 @@ Public Class VRecordHoliday
                             ldtNewDate = DateAdd(DateInterval.Day, llTotCount, ldtSDate)
                         End If
                         liNoofDays = 1
-                        ' Each pass counts holidays in the stretch just added and pushes the end
-                        ' date forward by that many days, repeating until a stretch holds none.
+                        ' Each pass counts holidays in the stretch just added, after the end of the
+                        ' window counted before, and pushes the end date forward by that many days,
+                        ' repeating until a stretch holds none.
                         ' For example, 2 holidays extend by 2 days, 1 more in those extends by 1,
                         ' and 0 stops the loop.
                         While liNoofDays <> 0
-                            lsSQL1 = "Select count(HolidayDate) as TotalCount From Record$Holiday where BpamsLorretorDate(Replace(HolidayDate,'1/1/1900 12:00:00','1/1/1900 12:00:00 PM'))>= " & " TO_DATE('" & ldtSDate1 & "','mm/dd/yyyy HH24:MI:SS AM') " & " and BpamsLorretorDate(Replace(HolidayDate,'1/1/1900 12:00:00','1/1/1900 12:00:00 PM'))<= " & " TO_DATE('" & ldtNewDate & "','mm/dd/yyyy HH24:MI:SS AM') "
+                            lsSQL1 = "Select count(HolidayDate) as TotalCount From Record$Holiday where BpamsLorretorDate(Replace(HolidayDate,'1/1/1900 12:00:00','1/1/1900 12:00:00 PM'))> " & " TO_DATE(" & GetQuote(ldtSDate1, False) & ",'YYYY-MM-DD HH24:MI:SS') " & " and BpamsLorretorDate(Replace(HolidayDate,'1/1/1900 12:00:00','1/1/1900 12:00:00 PM'))<= " & " TO_DATE(" & GetQuote(ldtNewDate, False) & ",'YYYY-MM-DD HH24:MI:SS') "
 
                             loDs1 = GetData(lsSQL1, "", Nothing, "DataSource")
                             ' llrows adds up every extension's count and is only added to
@@ -660,10 +660,10 @@ Public Class VRecordHoliday
                     Return ldtDueDate
                 Case Else
                     ldtSDate = DateAdd(DateInterval.Day, NoofDays, startDate)
-                    lsSQL = " select " & DBUser & "getHoliday('" & startDate & "','" & ldtSDate & "')"
+                    lsSQL = " select " & DBUser & "getHoliday(" & GetQuote(startDate, False) & "," & GetQuote(ldtSDate, False) & ")"
                     liAdjDays = GetValue(lsSQL, "DataSource")
                     ldtSDate = DateAdd(DateInterval.Day, liAdjDays, ldtSDate)
-                    lsSQL = " select " & DBUser & "isWorkingDay('" & ldtSDate & "') "
+                    lsSQL = " select " & DBUser & "isWorkingDay(" & GetQuote(ldtSDate, False) & ") "
                     ldtDueDate = GetValue(lsSQL, "DataSource")
             End Select
             Return ldtDueDate

@@ -216,7 +216,7 @@ Public Class RecordTests
         Dim liOrg As Integer = NewOrganisation()
         Dim liPune As Integer = NewOffice()
         Dim lAugust As New VRecordHoliday With {.OrgID = liOrg, .HolidayDate = #8/15/2037#, .LocationCriteria = 1, .LocationID = liPune, .LocationName = "Pune",
-                                                 .HolidayType = 1, .CityName = "Pune", .Description = "Independence Day", .Status = 1}
+                                                 .HolidayType = 1, .CityName = "Pune", .Description = "Independence Day", .Status = 1, .ModifiedOn = #1/15/2037#}
         lAugust.CreateHoliday()
         Assert.Null(lAugust.VErr)
         Dim lOctober As New VRecordHoliday With {.OrgID = liOrg, .HolidayDate = #10/2/2037#, .LocationCriteria = 1, .LocationName = "",
@@ -224,6 +224,7 @@ Public Class RecordTests
         lOctober.CreateHoliday()
         Dim lRead As VRecordHoliday = lAugust.GetHolidayById(lAugust.LeafID)
         Assert.Equal(liPune, lRead.LocationID)
+        Assert.Equal(#1/15/2037#, lRead.ModifiedOn)
         Assert.Equal(0, lAugust.GetHolidayById(lOctober.LeafID).LocationID)
         lRead.Description = "Swatantrata Diwas"
         lRead.UpdateHoliday()
@@ -408,6 +409,21 @@ Public Class RecordTests
         Assert.Equal(#3/9/2041#, lCalendar.GetNextWorkingDay(#3/1/2041#, 5))
         Assert.Equal(#3/5/2041#, lCalendar.GetNextWorkingDay(#3/2/2041#, 1))
         Assert.Equal(#4/4/2041 2:30:00 PM#, lCalendar.GetNextWorkingDay(#4/1/2041 2:30:00 PM#, 3))
+    End Sub
+
+    <Fact>
+    Sub NextWorkingDayCountsAHolidayOnTheWindowsLastDayOnceUnderADayFirstCulture()
+        Dim lHoliday As New VRecordHoliday With {.OrgID = NewOrganisation(), .HolidayDate = #3/15/2043#, .LocationName = "", .CityName = "", .Description = ""}
+        lHoliday.CreateHoliday()
+        Assert.Null(lHoliday.VErr)
+        Dim lOldCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Try
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+            ' 2 working days after 13 March: 14 and 16 March (15 March is a holiday).
+            Assert.Equal(#3/16/2043#, New VRecordHoliday().GetNextWorkingDay(#3/13/2043#, 2))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = lOldCulture
+        End Try
     End Sub
 
     <Fact>
