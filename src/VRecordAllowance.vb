@@ -174,6 +174,7 @@ Public Class VRecordAllowance
     End Property
     Public Sub CreateAllowance()
         Dim lbTran As Boolean
+        VErr = Nothing
         Try
             lbTran = BeginTransaction()
             CreateRecord()
@@ -260,6 +261,7 @@ Public Class VRecordAllowance
     End Sub
     Public Sub UpdateAllowance()
         Dim lbTran As Boolean
+        VErr = Nothing
         Try
             lbTran = BeginTransaction()
             UpdateAllowance_Table()
@@ -357,6 +359,7 @@ Public Class VRecordAllowance
             Return loAllowance
 
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
 
         End Try
@@ -376,7 +379,7 @@ Public Class VRecordAllowance
                 .CreatedByClsID = pdtAllowance.Rows(0).Item("CreatedByClsID")
                 .CreatedByID = pdtAllowance.Rows(0).Item("CreatedByID")
                 .CreatedOn = pdtAllowance.Rows(0).Item("CreatedOn")
-                .LastAccessedDate = pdtAllowance.Rows(0).Item("ModifiedOn")
+                .ModifiedOn = pdtAllowance.Rows(0).Item("ModifiedOn")
                 .ModifiedByClsID = pdtAllowance.Rows(0).Item("ModifiedByClsID")
                 .ModifiedByID = pdtAllowance.Rows(0).Item("ModifiedByID")
                 .Flag = pdtAllowance.Rows(0).Item("Flag")
@@ -387,12 +390,14 @@ Public Class VRecordAllowance
             End With
 
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
 
         End Try
     End Sub
     Public Sub DeleteAllowance()
         Dim lbTran As Boolean
+        VErr = Nothing
         Try
             lbTran = BeginTransaction()
             DeleteAllowance_Table()
@@ -490,6 +495,7 @@ Public Class VRecordAllowance
 
             Return ldttAllowance
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
 
         End Try

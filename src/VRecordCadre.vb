@@ -193,6 +193,7 @@ Public Class VRecordCadre
         Dim lngError As Long
         Dim strErrMesg, strErrcase As String
         Dim mbFromTransaction As Boolean
+        VErr = Nothing
         Try
             mbFromTransaction = BeginTransaction()
             CreateRecord()
@@ -249,6 +250,7 @@ Public Class VRecordCadre
         Dim lngError As Long
         Dim strErrMesg, strErrcase As String
         Dim mbFromTransaction As Boolean
+        VErr = Nothing
         Try
             mbFromTransaction = BeginTransaction()
             UpdateCadre_Table()
@@ -335,6 +337,7 @@ Public Class VRecordCadre
             ' Return the Cadre object
             GetCadreByID = yCadre
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
 
         Finally
 
@@ -353,7 +356,7 @@ Public Class VRecordCadre
                 .CreatedByClsID = pdtCadre.Rows(0).Item("CreatedByClsID")
                 .CreatedByID = pdtCadre.Rows(0).Item("CreatedByID")
                 .CreatedOn = pdtCadre.Rows(0).Item("CreatedOn")
-                .LastAccessedDate = pdtCadre.Rows(0).Item("ModifiedOn")
+                .ModifiedOn = pdtCadre.Rows(0).Item("ModifiedOn")
                 .ModifiedByClsID = pdtCadre.Rows(0).Item("ModifiedByClsID")
                 .ModifiedByID = pdtCadre.Rows(0).Item("ModifiedByID")
                 .Status = pdtCadre.Rows(0).Item("Status")
@@ -362,6 +365,7 @@ Public Class VRecordCadre
                 .LeafID = pdtCadre.Rows(0).Item("CadreId")
             End With
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
 
         End Try
     End Sub
@@ -369,6 +373,7 @@ Public Class VRecordCadre
         Dim lngError As Long
         Dim strErrMesg, strErrcase As String
         Dim mbFromTransaction As Boolean
+        VErr = Nothing
         Try
             mbFromTransaction = BeginTransaction()
             DeleteCadre_Table()
@@ -461,6 +466,7 @@ Public Class VRecordCadre
 
 
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
 
         Finally
 

@@ -194,6 +194,7 @@ Public Class VRecordDepartmentExam
         Dim mlErrNumber As Long
         Dim msErrMsg As String
         Dim mstrError As String
+        VErr = Nothing
         Try
             ' The flag from BeginTransaction is handed unchanged to both CommitTransaction and
             ' RollBackTransaction, so keep it in this local.
@@ -301,6 +302,7 @@ Public Class VRecordDepartmentExam
         Dim mlErrNumber As Long
         Dim msErrMsg As String
         Dim mstrError As String
+        VErr = Nothing
         Try
             mblnBeginTran = BeginTransaction()
             ' Table row first, then the base record, in one transaction. A failure in either
@@ -369,8 +371,7 @@ Public Class VRecordDepartmentExam
     End Sub
 
     ''' <summary>
-    ''' Returns Nothing when no row has this id. It also returns Nothing on any error, since the
-    ''' Catch swallows it.
+    ''' Returns Nothing when no row has this id. Any error is raised to the caller.
     ''' </summary>
     Public Function GetDepartmentExamById(ByVal piDepartmentExamID As Integer) As VRecordDepartmentExam
         Dim mobjValue As VRecordDepartmentExam
@@ -389,12 +390,12 @@ Public Class VRecordDepartmentExam
             End If
             Return mobjValue
         Catch e
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
         End Try
     End Function
     ''' <summary>
-    ''' Reads row 0 only. If one field fails to convert, the copy stops there and the error is
-    ''' swallowed, so the remaining properties keep their defaults.
+    ''' Reads row 0 only. If one field fails to convert, the error is raised to the caller.
     ''' </summary>
     Private Sub Initialise_DepartmentExam(ByRef pyDeptExam As VRecordDepartmentExam, ByVal pdtDeptExam As Object)
         Dim e As Exception
@@ -411,7 +412,7 @@ Public Class VRecordDepartmentExam
                 .CreatedByClsID = pdtDeptExam.Rows(0).Item("CreatedByClsID")
                 .CreatedByID = pdtDeptExam.Rows(0).Item("CreatedByID")
                 .CreatedOn = pdtDeptExam.Rows(0).Item("CreatedOn")
-                .LastAccessedDate = pdtDeptExam.Rows(0).Item("ModifiedOn")
+                .ModifiedOn = pdtDeptExam.Rows(0).Item("ModifiedOn")
                 .ModifiedByClsID = pdtDeptExam.Rows(0).Item("ModifiedByClsID")
                 .ModifiedByID = pdtDeptExam.Rows(0).Item("ModifiedByID")
                 .Status = pdtDeptExam.Rows(0).Item("Status")
@@ -421,6 +422,7 @@ Public Class VRecordDepartmentExam
                 .LeafID = pdtDeptExam.Rows(0).Item("DeptExamID")
             End With
         Catch e
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
         End Try
     End Sub
@@ -434,6 +436,7 @@ Public Class VRecordDepartmentExam
         Dim mlErrNumber As Long
         Dim msErrMsg As String
         Dim mstrError As String
+        VErr = Nothing
         Try
             mblnBeginTran = BeginTransaction()
             DeleteDepartmentExam_Table()
@@ -463,8 +466,8 @@ Public Class VRecordDepartmentExam
     End Sub
 
     ''' <summary>
-    ''' Each optional filter is skipped when empty. The rows come back as a DataTable, or Nothing on
-    ''' error. pbSortOrder True sorts ascending.
+    ''' Each optional filter is skipped when empty. The rows come back as a DataTable; an error is
+    ''' raised to the caller. pbSortOrder True sorts ascending.
     ''' </summary>
     Public Function GetDepartmentExam(ByVal piOrgID As Long, Optional ByVal psDeptExamID As String = "", Optional ByVal psDeptExamName As String = "", Optional ByVal psDesignationID As String = "", Optional ByVal psFromDate As String = "", Optional ByVal psToDate As String = "", Optional ByVal psStatus As String = "", Optional ByVal psSortOn As String = "DeptExamName", Optional ByVal pbSortOrder As Boolean = True) As DataTable
         Dim mobjValue As VRecordDepartmentExam
@@ -515,6 +518,7 @@ Public Class VRecordDepartmentExam
             mdt = clsDataAccessFunctions.GetData(mstrCommand, "", Nothing, "DataSource").Tables(0)
             Return mdt
         Catch e
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
         End Try
     End Function

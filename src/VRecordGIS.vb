@@ -3,8 +3,8 @@ Imports RALNETEC.DataAccess.clsFunctions
 Imports RALNETEC.DataAccess.clsDataAccessFunctions
 
 ''' <summary>
-''' Data record for one group insurance rate row in Record$GIS. Public methods never throw on
-''' database failure; they roll back and leave the outcome in VErr.
+''' Data record for one group insurance rate row in Record$GIS. Create, update and delete never
+''' throw on database failure; they roll back and leave the outcome in VErr.
 ''' </summary>
 Public Class VRecordGIS
     Inherits VRecord
@@ -215,11 +215,11 @@ Public Class VRecordGIS
 #Region "Create"
     ''' <summary>
     ''' CreateRecord runs first and InsertGIS second, in one transaction, so a failure in either
-    ''' rolls back both. On success VErr is left untouched, so a VErr from an earlier failure on
-    ''' this instance remains.
+    ''' rolls back both. VErr is cleared first, so on success it is Nothing.
     ''' </summary>
     Public Sub CreateGIS()
         Dim lbTransact As Boolean
+        VErr = Nothing
         Try
             lbTransact = BeginTransaction()
             CreateRecord()
@@ -299,6 +299,7 @@ Public Class VRecordGIS
 
     Public Sub UpdateGIS()
         Dim lbTransact As Boolean
+        VErr = Nothing
         Try
             lbTransact = BeginTransaction()
             ' The GIS row is written before the base record; both changes commit or roll back
@@ -372,8 +373,7 @@ Public Class VRecordGIS
 
 #Region "Get"
     ''' <summary>
-    ''' Returns Nothing when no row matches and also when the query throws, so a missing row and a
-    ''' database failure look the same to the caller.
+    ''' Returns Nothing when no row matches; a database failure is raised to the caller.
     ''' </summary>
     Public Function GetGISByID(ByVal piGISID As Integer) As VRecordGIS
         Dim lsSQL As String
@@ -395,15 +395,14 @@ Public Class VRecordGIS
             End If
 
         Catch Exp As Exception
-
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
         End Try
     End Function
 
 
     ''' <summary>
-    ''' A DBNull in any column makes its cast throw. The empty Catch then stops filling, so the
-    ''' properties after that column keep their defaults while the object is still returned.
+    ''' A DBNull in any column makes its cast throw, and the error is raised to the caller.
     ''' </summary>
     Private Sub Initialise_GIS(ByRef pyGIS As VRecordGIS, ByVal pdtGIS As Object)
         Try
@@ -418,7 +417,7 @@ Public Class VRecordGIS
                 .Remarks = CStr(pdtGIS.Rows(0).Item("Remarks"))
                 .CreatedByID = CInt(pdtGIS.Rows(0).Item("CreatedByID"))
                 .CreatedOn = CDate(pdtGIS.Rows(0).Item("CreatedOn"))
-                .LastAccessedDate = CDate(pdtGIS.Rows(0).Item("ModifiedOn"))
+                .ModifiedOn = CDate(pdtGIS.Rows(0).Item("ModifiedOn"))
                 .ModifiedByClsID = CByte(pdtGIS.Rows(0).Item("ModifiedByClsID"))
                 .ModifiedByID = CInt(pdtGIS.Rows(0).Item("ModifiedByID"))
                 .Status = CByte(pdtGIS.Rows(0).Item("Status"))
@@ -428,6 +427,7 @@ Public Class VRecordGIS
                 .LeafID = CInt(pdtGIS.Rows(0).Item("GISID"))
             End With
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         End Try
     End Sub
 
@@ -441,6 +441,7 @@ Public Class VRecordGIS
     ''' </summary>
     Public Sub DeleteGIS()
         Dim lbTransact As Boolean
+        VErr = Nothing
         Try
             lbTransact = BeginTransaction()
             DeleteGIS_Table()
@@ -529,7 +530,7 @@ Public Class VRecordGIS
             End If
 
             ' An empty psSortOn passes the check but leaves ORDER BY without a column. The query
-            ' then fails, and the empty Catch makes the function return Nothing.
+            ' then fails, and the error is raised to the caller.
             lsSQL += " Order by " & psSortOn & "  "
             lsSQL &= IIf(pbSortOrder, "Asc", "DESC")
 
@@ -537,6 +538,7 @@ Public Class VRecordGIS
             Return ldtGIS
 
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
         End Try
     End Function

@@ -32,8 +32,8 @@ Public Class VRecordGPFSeries
     Dim _mbtStatus As Byte
     Private _miOrgID As Integer
     ''' <summary>
-    ''' Assigned only when a create, update or delete fails, so it stays Nothing until the first
-    ''' failure and keeps the last error after a later success.
+    ''' Cleared when a create, update or delete starts and assigned when it fails, so it is Nothing
+    ''' after a success.
     ''' </summary>
     Public VErr As VError
     Sub New()
@@ -167,6 +167,7 @@ Public Class VRecordGPFSeries
         Dim llRetVal As Long
         Dim lsErrorMessage As String
         Dim Ex As Exception
+        VErr = Nothing
         Try
 
             ' The same flag goes to both commit and rollback, so a call nested inside an outer
@@ -283,6 +284,7 @@ Public Class VRecordGPFSeries
         Dim lsErrorMessage As String
         Dim llRetVal As Long
         Dim Ex As Exception
+        VErr = Nothing
         Try
 
             ' The series row is updated first, then the record table, both in one transaction.
@@ -393,7 +395,7 @@ Public Class VRecordGPFSeries
 
             ldtGPFSeries = clsDataAccessFunctions.GetData(lsSql).Tables(0)
 
-            ' Returns Nothing when no row matches; any exception is caught and also gives Nothing.
+            ' Returns Nothing when no row matches; any exception is raised to the caller.
             If ldtGPFSeries.Rows.Count <> 0 Then
                 ' A new object is filled and returned; the current instance is left unchanged.
                 lyGPFSeries = New VRecordGPFSeries
@@ -403,6 +405,7 @@ Public Class VRecordGPFSeries
             Return lyGPFSeries
 
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
         End Try
     End Function
@@ -412,8 +415,8 @@ Public Class VRecordGPFSeries
     Private Sub Initialise_GPFSeries(ByRef pyGPFSeries As VRecordGPFSeries, ByVal pdtGPFSeries As DataTable)
         Try
             With pyGPFSeries
-                ' Only the first row is read. A DBNull in any column stops the copy at that point,
-                ' the exception is caught, and the later properties keep their defaults.
+                ' Only the first row is read. A DBNull in any column other than LocationID stops
+                ' the copy at that point and the exception is raised to the caller.
                 .CreatedOfficeID = pdtGPFSeries.Rows(0).Item("CreatedOfficeID")
                 .GPFSeriesName = pdtGPFSeries.Rows(0).Item("GPFSeriesName")
                 .LocationID = IIf(IsDBNull(pdtGPFSeries.Rows(0).Item("LocationID")), 0, pdtGPFSeries.Rows(0).Item("LocationID"))
@@ -421,9 +424,7 @@ Public Class VRecordGPFSeries
                 .CreatedByClsID = pdtGPFSeries.Rows(0).Item("CreatedByClsID")
                 .CreatedByID = pdtGPFSeries.Rows(0).Item("CreatedByID")
                 .CreatedOn = pdtGPFSeries.Rows(0).Item("CreatedOn")
-                ' The stored ModifiedOn goes to LastAccessedDate, so the ModifiedOn property stays
-                ' at its default.
-                .LastAccessedDate = pdtGPFSeries.Rows(0).Item("ModifiedOn")
+                .ModifiedOn = pdtGPFSeries.Rows(0).Item("ModifiedOn")
                 .ModifiedByClsID = pdtGPFSeries.Rows(0).Item("ModifiedByClsID")
                 .ModifiedByID = pdtGPFSeries.Rows(0).Item("ModifiedByID")
                 .Status = pdtGPFSeries.Rows(0).Item("Status")
@@ -436,6 +437,7 @@ Public Class VRecordGPFSeries
 
             End With
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
         End Try
     End Sub
@@ -449,6 +451,7 @@ Public Class VRecordGPFSeries
         Dim lsErrorMessage As String
         Dim llRetVal As Long
         Dim Ex As Exception
+        VErr = Nothing
         Try
 
             lisInitFailed = BeginTransaction()
@@ -508,8 +511,7 @@ Public Class VRecordGPFSeries
                                 Optional ByVal psGPFSeriesName As String = "", Optional ByVal psLocationID As String = "", _
                                Optional ByVal psStatus As String = "", Optional ByVal psSortOn As String = "GS.GPFSeriesName", _
                                Optional ByVal pbSortOrder As Boolean = True) As DataTable
-        ' The caller gets Nothing, not this empty table, when the query fails, because the catch
-        ' block returns nothing.
+        ' When the query fails the error is raised to the caller.
         Dim ldtblGPFSeries As New DataTable
 
 
@@ -548,7 +550,7 @@ Public Class VRecordGPFSeries
             Return ldtblGPFSeries
 
         Catch ex As Exception
-
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
         End Try
     End Function

@@ -142,6 +142,7 @@ Public Class VRecordMisc
 
     Public Sub CreateMisc()
         Dim lbTransStarted As Boolean
+        VErr = Nothing
         Try
 
             ' The flag from BeginTransaction is passed to both commit and rollback, so they act on
@@ -182,8 +183,8 @@ Public Class VRecordMisc
             Dim lsErr As String
             VErr = New VError()
             ' Errors are matched on the exact message text; anything unmatched becomes code 1. The
-            ' exception is not rethrown, so callers must read VErr, which is only assigned on
-            ' failure and keeps its earlier value after a success.
+            ' exception is not rethrown, so callers must read VErr, which is cleared when the call
+            ' starts and assigned on failure.
             Select Case ex.Message
                 Case "FK_Record$Misc_Organisation"
                     lErr = 3
@@ -217,8 +218,7 @@ Public Class VRecordMisc
                             Optional ByVal psFlag As String = "",
                             Optional ByVal psSortOn As String = "MC.MiscName",
                             Optional ByVal pbSortOrder As Boolean = True) As DataTable
-        ' Any exception, including the ArgumentExceptions below, is swallowed, and the function
-        ' then returns Nothing instead of a table.
+        ' Any exception, including the ArgumentExceptions below, is raised to the caller.
         Try
             Dim lsSql As String
 
@@ -273,6 +273,7 @@ Public Class VRecordMisc
             lsSql &= IIf(pbSortOrder, "Asc", "DESC")
             GetMisc = GetData(lsSql, "", Nothing, "DataSource").Tables(0)
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
 
         Finally
 
@@ -372,8 +373,8 @@ Public Class VRecordMisc
             Dim ldtMisc As DataTable
             ldtMisc = GetData(lsSql, "", Nothing, "DataSource").Tables(0)
 
-            ' No matching row, or any error, returns Nothing, so callers must test the result
-            ' before using it.
+            ' No matching row returns Nothing, so callers must test the result before using it;
+            ' an error is raised to the caller.
             If ldtMisc.Rows.Count <> 0 Then
                 Dim lMisc As New VRecordMisc
                 Initialise_Misc(lMisc, ldtMisc)
@@ -381,6 +382,7 @@ Public Class VRecordMisc
             End If
 
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
 
         Finally
 
@@ -388,6 +390,7 @@ Public Class VRecordMisc
     End Function
     Public Sub UpdateMisc()
         Dim lbTransReqd As Boolean
+        VErr = Nothing
         Try
             lbTransReqd = BeginTransaction()
             If DuplicateName(MiscName, -1) = True Then Throw New Exception("ERROR_DUPLICATE_MISCNAME")
@@ -440,7 +443,7 @@ Public Class VRecordMisc
 
     Public Sub DeleteMisc()
         Dim lbTransStarted As Boolean
-
+        VErr = Nothing
         Try
             lbTransStarted = BeginTransaction()
 

@@ -98,11 +98,12 @@ Public Class RecordTests
     Sub AllowanceIsCreatedReadUpdatedListedAndDeleted()
         Dim liOrg As Integer = NewOrganisation()
         Dim lAllowance As New VRecordAllowance With {.OrgID = liOrg, .Amount = 1250.5, .PayMode = 2, .CityClass = 1, .Remarks = "HRA",
-                                                      .ValidFromDate = #1/1/2026#, .ValidTillDate = #12/31/2026#, .Flag = 1}
+                                                      .ValidFromDate = #1/1/2026#, .ValidTillDate = #12/31/2026#, .Flag = 1, .ModifiedOn = #1/15/2026#}
         lAllowance.CreateAllowance()
         Assert.Null(lAllowance.VErr)
         Dim lRead As VRecordAllowance = lAllowance.GetAllowanceByID(lAllowance.LeafID)
         Assert.Equal(1250.5, lRead.Amount)
+        Assert.Equal(#1/15/2026#, lRead.ModifiedOn)
         Assert.Equal("HRA", lRead.Remarks)
         lRead.Amount = 900
         lRead.UpdateAllowance()
@@ -110,6 +111,10 @@ Public Class RecordTests
         Assert.Equal(900.0, lAllowance.GetAllowanceByID(lAllowance.LeafID).Amount)
         Assert.Equal({lAllowance.LeafID}, Ids(lAllowance.GetAllowance(liOrg, psPayMode:="2", psValidFromDate:="2025-12-31"), "AllowanceID"))
         Assert.Empty(lAllowance.GetAllowance(liOrg, psPayMode:="3").Rows)
+        ' A failing list or a row that cannot be read raises; neither reads as "no data".
+        Assert.ThrowsAny(Of Exception)(Function() lAllowance.GetAllowance(liOrg, psPayMode:="x"))
+        clsDataAccessFunctions.UpdateData("UPDATE Record$Allowance SET Remarks = NULL WHERE AllowanceID = " & lAllowance.LeafID)
+        Assert.ThrowsAny(Of Exception)(Function() lAllowance.GetAllowanceByID(lAllowance.LeafID))
         lRead.DeleteAllowance()
         Assert.Null(lRead.VErr)
         Assert.Null(lAllowance.GetAllowanceByID(lAllowance.LeafID))
@@ -120,15 +125,19 @@ Public Class RecordTests
     <Fact>
     Sub CadreIsCreatedReadUpdatedListedAndDeleted()
         Dim liOrg As Integer = NewOrganisation()
-        Dim lCadre As New VRecordCadre With {.OrgID = liOrg, .CadreName = Unique("Engineering"), .CadreShortName = "ENG", .Status = 1}
+        Dim lCadre As New VRecordCadre With {.OrgID = liOrg, .CadreName = Unique("Engineering"), .CadreShortName = "ENG", .Status = 1, .ModifiedOn = #1/15/2026#}
         lCadre.CreateCadre()
         Assert.Null(lCadre.VErr)
         Dim lRead As VRecordCadre = lCadre.GetCadreByID(lCadre.LeafID)
         Assert.Equal(lCadre.CadreName, lRead.CadreName)
+        Assert.Equal(#1/15/2026#, lRead.ModifiedOn)
         lRead.CadreShortName = "ENGG"
         lRead.UpdateCadre()
         Assert.Null(lRead.VErr)
         Assert.Equal({lCadre.LeafID}, Ids(lCadre.GetCadre(liOrg, psCadreShortName:="engg"), "CadreID"))
+        Assert.ThrowsAny(Of Exception)(Function() lCadre.GetCadre(liOrg, psSortOn:="NoSuchColumn"))
+        clsDataAccessFunctions.UpdateData("UPDATE Record$Cadre SET CadreShortName = NULL WHERE CadreID = " & lCadre.LeafID)
+        Assert.ThrowsAny(Of Exception)(Function() lCadre.GetCadreByID(lCadre.LeafID))
         lRead.DeleteCadre()
         Assert.Null(lRead.VErr)
         Assert.Null(lCadre.GetCadreByID(lCadre.LeafID))
@@ -140,11 +149,12 @@ Public Class RecordTests
     Sub DepartmentExamIsCreatedReadUpdatedListedAndDeleted()
         Dim liOrg As Integer = NewOrganisation()
         Dim lExam As New VRecordDepartmentExam With {.OrgID = liOrg, .DeptExamName = Unique("Accounts"), .ExamType = 2, .IsGazetted = True,
-                                                      .Subjects = "Audit", .FromDate = #2/1/2026#, .ToDate = #2/10/2026#, .Status = 1}
+                                                      .Subjects = "Audit", .FromDate = #2/1/2026#, .ToDate = #2/10/2026#, .Status = 1, .ModifiedOn = #1/15/2026#}
         lExam.CreateDepartmentExam()
         Assert.Null(lExam.VErr)
         Dim lRead As VRecordDepartmentExam = lExam.GetDepartmentExamById(lExam.LeafID)
         Assert.True(lRead.IsGazetted)
+        Assert.Equal(#1/15/2026#, lRead.ModifiedOn)
         Assert.Equal(0, lRead.DesignationID)
         lRead.Subjects = "Audit, Budget"
         lRead.UpdateDepartmemtExam()
@@ -163,11 +173,12 @@ Public Class RecordTests
         Dim liOrg As Integer = NewOrganisation()
         Dim lClass As VRecordMisc = NewMisc(liOrg)
         Dim lGIS As New VRecordGIS With {.OrgID = liOrg, .EmpClassID = lClass.LeafID, .CompRate = "60", .PremiumRate = "40", .Remarks = "",
-                                          .ValidFromDate = #4/1/2026#, .ValidTillDate = #3/31/2027#, .Status = 1}
+                                          .ValidFromDate = #4/1/2026#, .ValidTillDate = #3/31/2027#, .Status = 1, .ModifiedOn = #1/15/2026#}
         lGIS.CreateGIS()
         Assert.Null(lGIS.VErr)
         Dim lRead As VRecordGIS = lGIS.GetGISByID(lGIS.LeafID)
         Assert.Equal("60", lRead.CompRate)
+        Assert.Equal(#1/15/2026#, lRead.ModifiedOn)
         lRead.PremiumRate = "45"
         lRead.UpdateGIS()
         Assert.Null(lRead.VErr)
@@ -175,6 +186,8 @@ Public Class RecordTests
         Assert.Equal({lGIS.LeafID}, Ids(ldt, "GISID"))
         Assert.Equal("45", CStr(ldt.Rows(0)("PremiumRate")))
         Assert.Equal(lClass.MiscName, CStr(ldt.Rows(0)("ClassName")))
+        clsDataAccessFunctions.UpdateData("UPDATE Record$GIS SET Remarks = NULL WHERE GISID = " & lGIS.LeafID)
+        Assert.ThrowsAny(Of Exception)(Function() lGIS.GetGISByID(lGIS.LeafID))
         lRead.DeleteGIS()
         Assert.Null(lRead.VErr)
         Assert.Null(lGIS.GetGISByID(lGIS.LeafID))
@@ -184,11 +197,12 @@ Public Class RecordTests
     <Fact>
     Sub GPFSeriesWithoutLocationIsCreatedReadUpdatedListedAndDeleted()
         Dim liOrg As Integer = NewOrganisation()
-        Dim lSeries As New VRecordGPFSeries With {.OrgID = liOrg, .GPFSeriesName = Unique("PWD"), .Remarks = "", .Status = 1}
+        Dim lSeries As New VRecordGPFSeries With {.OrgID = liOrg, .GPFSeriesName = Unique("PWD"), .Remarks = "", .Status = 1, .ModifiedOn = #1/15/2026#}
         lSeries.CreateGPFSeries()
         Assert.Null(lSeries.VErr)
         Dim lRead As VRecordGPFSeries = lSeries.GetGPFSeriesByID(lSeries.LeafID)
         Assert.Equal(0, lRead.LocationID)
+        Assert.Equal(#1/15/2026#, lRead.ModifiedOn)
         Assert.Equal(lSeries.LeafID, lRead.GPFSeriesID)
         lRead.Remarks = "Public works"
         lRead.UpdateGPFSeries()
@@ -509,6 +523,9 @@ Public Class RecordTests
         lCadre.CreateCadre()
         Assert.Equal(3, lCadre.VErr.Code)
         Assert.Equal(0, VidyaRows(lCadre.LeafID))
+        lCadre.OrgID = liOrg
+        lCadre.CreateCadre()
+        Assert.Null(lCadre.VErr)
         Dim lHoliday As New VRecordHoliday With {.OrgID = liOrg, .HolidayDate = #1/26/2038#, .LocationID = 987654, .LocationName = "", .CityName = "", .Description = ""}
         lHoliday.CreateHoliday()
         Assert.Equal(20, lHoliday.VErr.Code)
