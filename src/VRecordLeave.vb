@@ -279,6 +279,7 @@ Public Class VRecordLeave
     Public Sub CreateLeave()
         Dim lblnTransaction As Boolean
 
+        VErr = Nothing
         Try
             lblnTransaction = BeginTransaction()
 
@@ -357,6 +358,7 @@ Public Class VRecordLeave
 
     Public Sub UpdateLeave()
         Dim lblnTransaction As Boolean
+        VErr = Nothing
         Try
             lblnTransaction = BeginTransaction()
 
@@ -461,6 +463,7 @@ Public Class VRecordLeave
             GetLeaveByID = lReligion
 
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
 
         Finally
         End Try
@@ -485,7 +488,7 @@ Public Class VRecordLeave
                 .CreatedByClsID = pdtLeave.Rows(0).Item("CreatedByClsID")
                 .CreatedByID = pdtLeave.Rows(0).Item("CreatedByID")
                 .CreatedOn = pdtLeave.Rows(0).Item("CreatedOn")
-                .LastAccessedDate = pdtLeave.Rows(0).Item("ModifiedOn")
+                .ModifiedOn = pdtLeave.Rows(0).Item("ModifiedOn")
                 .ModifiedByClsID = pdtLeave.Rows(0).Item("ModifiedByClsID")
                 .ModifiedByID = pdtLeave.Rows(0).Item("ModifiedByID")
                 .Status = pdtLeave.Rows(0).Item("Status")
@@ -507,6 +510,7 @@ Public Class VRecordLeave
             End With
 
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
 
         Finally
 
@@ -516,6 +520,7 @@ Public Class VRecordLeave
     Public Sub DeleteLeave()
         Dim lblnTransaction As Boolean
 
+        VErr = Nothing
         Try
             'Begin the transaction
             lblnTransaction = BeginTransaction()
@@ -613,6 +618,7 @@ Public Class VRecordLeave
             GetLeave = ldTable
 
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
 
         Finally
         End Try

@@ -172,6 +172,7 @@ Public Class VRecordPayCommission : Inherits VRecord : Implements IDisposable
         Dim lbFlag As Boolean
         Dim lsErrString As String
         Dim lsErrNumber As String
+        VErr = Nothing
         Try
             lbFlag = BeginTransaction()
             ' InsertPayCommission stores LeafID as PayCommissionID, not the PayCommissionID
@@ -208,8 +209,8 @@ Public Class VRecordPayCommission : Inherits VRecord : Implements IDisposable
                     llErrorNo = 1
                     lsErrorMessage = GetErrorMessage(llErrorNo)
             End Select
-            ' VErr is assigned only on failure, so after a successful call it still holds whatever
-            ' it held before. Callers must check it, because no exception reaches them.
+            ' VErr is cleared at the start of each call and assigned only on failure. Callers must
+            ' check it, because no exception reaches them.
             VErr.SetErrorMsg(llErrorNo, lsErrorMessage)
 
         End Try
@@ -257,6 +258,7 @@ Public Class VRecordPayCommission : Inherits VRecord : Implements IDisposable
         Dim lbFlag As Boolean
         Dim lsErrString As String
         Dim lsErrNumber As String
+        VErr = Nothing
         Try
 
             lbFlag = BeginTransaction()
@@ -346,6 +348,7 @@ Public Class VRecordPayCommission : Inherits VRecord : Implements IDisposable
             GetPayCommissionByID = lPayCommission
 
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
 
         End Try
 
@@ -353,9 +356,8 @@ Public Class VRecordPayCommission : Inherits VRecord : Implements IDisposable
 
 #Region "Initialise"
     ''' <summary>
-    ''' Copies only the first row. The stored ModifiedOn goes into LastAccessedDate, and the
-    ''' ModifiedOn property is left unset. LeafID and PayCommissionID both come from the same
-    ''' column, and the delete path relies on both.
+    ''' Copies only the first row. LeafID and PayCommissionID both come from the same column, and
+    ''' the delete path relies on both.
     ''' </summary>
     Private Sub Initialise_PayCommssion(ByRef pyPayCommission As VRecordPayCommission, ByVal pdtPayCommission As Object)
         Try
@@ -367,7 +369,7 @@ Public Class VRecordPayCommission : Inherits VRecord : Implements IDisposable
                 .CreatedByClsID = pdtPayCommission.Rows(0).Item("CreatedByClsID")
                 .CreatedByID = pdtPayCommission.Rows(0).Item("CreatedByID")
                 .CreatedOn = pdtPayCommission.Rows(0).Item("CreatedOn")
-                .LastAccessedDate = pdtPayCommission.Rows(0).Item("ModifiedOn")
+                .ModifiedOn = pdtPayCommission.Rows(0).Item("ModifiedOn")
                 .ModifiedByClsID = pdtPayCommission.Rows(0).Item("ModifiedByClsID")
                 .ModifiedByID = pdtPayCommission.Rows(0).Item("ModifiedByID")
                 .Status = pdtPayCommission.Rows(0).Item("Status")
@@ -376,6 +378,7 @@ Public Class VRecordPayCommission : Inherits VRecord : Implements IDisposable
                 .LeafID = pdtPayCommission.Rows(0).Item("PayCommissionID")
             End With
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
 
         Finally
 
@@ -392,6 +395,7 @@ Public Class VRecordPayCommission : Inherits VRecord : Implements IDisposable
         Dim lsErrNumber As String
         Dim lsMessage As String
 
+        VErr = Nothing
         Try
             lbFlag = BeginTransaction()
             ' The reference check runs before the delete, so a referring scale row gives error 42.
@@ -511,6 +515,7 @@ Public Class VRecordPayCommission : Inherits VRecord : Implements IDisposable
             ldtTable = GetData(lsSQL, "", Nothing, "DataSource").Tables(0)
             Return ldtTable
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
 
         End Try
 
