@@ -142,11 +142,12 @@ Public Class VRecordQualification
 
     End Sub
     ''' <summary>
-    ''' Failures are not rethrown. The caller must check VErr, which is assigned only on failure, so
-    ''' a value from an earlier failed call remains after a later success.
+    ''' Failures are not rethrown. The caller must check VErr, which is cleared at the start of each
+    ''' call and assigned only on failure.
     ''' </summary>
     Public Sub CreateQualification()
         Dim pblnIsTransOn As Boolean
+        VErr = Nothing
         Try
             ' The flag returned here is passed to both commit and rollback, so they act on the
             ' same transaction state.
@@ -214,6 +215,7 @@ Public Class VRecordQualification
     ''' </summary>
     Public Sub UpdateQualification()
         Dim pblnIsTransOn As Boolean
+        VErr = Nothing
         Try
             pblnIsTransOn = BeginTransaction()
             UpdateQualification_Table()
@@ -272,8 +274,7 @@ Public Class VRecordQualification
         End Try
     End Sub
     ''' <summary>
-    ''' Returns Nothing when no row matches or when any error occurs, because the exception is
-    ''' swallowed.
+    ''' Returns Nothing when no row matches. Any error is raised again to the caller.
     ''' </summary>
     Public Function GetQualificationByID(ByVal piQualificationID As Integer) As VRecordQualification
         Dim psSql As String
@@ -290,6 +291,7 @@ Public Class VRecordQualification
                 Return pyQualification
             End If
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
 
         Finally
 
@@ -298,8 +300,7 @@ Public Class VRecordQualification
     End Function
 
     ''' <summary>
-    ''' Only the first row is read. An error part way through is swallowed and leaves the fields
-    ''' that were already copied in place.
+    ''' Only the first row is read. An error part way through is raised again to the caller.
     ''' </summary>
     Private Sub Initialise_Qualification(ByRef pyQualification As VRecordQualification, ByVal pdtQualification As Object)
         Try
@@ -311,9 +312,7 @@ Public Class VRecordQualification
                 .CreatedByClsID = pdtQualification.Rows(0).Item("CreatedByClsID")
                 .CreatedByID = pdtQualification.Rows(0).Item("CreatedByID")
                 .CreatedOn = pdtQualification.Rows(0).Item("CreatedOn")
-                ' The ModifiedOn column fills LastAccessedDate, and the ModifiedOn property keeps
-                ' its default.
-                .LastAccessedDate = pdtQualification.Rows(0).Item("ModifiedOn")
+                .ModifiedOn = pdtQualification.Rows(0).Item("ModifiedOn")
                 .ModifiedByClsID = pdtQualification.Rows(0).Item("ModifiedByClsID")
                 .ModifiedByID = pdtQualification.Rows(0).Item("ModifiedByID")
                 .Status = pdtQualification.Rows(0).Item("Status")
@@ -325,6 +324,7 @@ Public Class VRecordQualification
                 .LeafID = pdtQualification.Rows(0).Item("QualificationID")
             End With
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
 
         Finally
 
@@ -338,6 +338,7 @@ Public Class VRecordQualification
     ''' </summary>
     Public Sub DeleteQualification()
         Dim pblnIsTransOn As Boolean
+        VErr = Nothing
         Try
             pblnIsTransOn = BeginTransaction()
             DeleteQualification_Table()
@@ -378,7 +379,7 @@ Public Class VRecordQualification
     ''' <summary>
     ''' Rows are always limited to piOrgID. Each optional list is comma separated, and an empty
     ''' string adds no filter. For example, psStreamID "3,5" adds " AND StreamID IN (3,5)". Any
-    ''' failure, including the ArgumentExceptions below, returns Nothing.
+    ''' failure, including the ArgumentExceptions below, is raised again to the caller.
     ''' </summary>
     Public Function GetQualification(ByVal piOrgID As Long, Optional ByVal psQualificationID As String = "", Optional ByVal psQualificationType As String = "", Optional ByVal psStreamID As String = "", Optional ByVal psStatus As String = "", Optional ByVal psSortOn As String = "QualificationType", Optional ByVal pbSortOrder As Boolean = True) As DataTable
         Dim psSql As String
@@ -417,6 +418,7 @@ Public Class VRecordQualification
             pdtbQualification = GetData(psSql, "", Nothing, "DataSource").Tables(0)
             Return pdtbQualification
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
 
         Finally
 

@@ -142,8 +142,7 @@ Public Class VRecordStream
         End Set
 	End Property
 	''' <summary>
-	''' Assigned only when a create, update or delete fails, and never cleared on success. An
-	''' instance reused after a failure still carries the earlier error.
+	''' Cleared at the start of each create, update or delete, and assigned only when it fails.
 	''' </summary>
 	Public VErr As VError
     Public Sub CreateStream()
@@ -151,6 +150,7 @@ Public Class VRecordStream
         ' Stays False if BeginTransaction throws, and commit and rollback both receive it.
         Dim lbIsTransactionOpen As Boolean
 
+        VErr = Nothing
         Try
 
             lbIsTransactionOpen = BeginTransaction()
@@ -234,6 +234,7 @@ GetQuote(ModifiedOn) & " , " & Status & "," & OrgID & " )"
 
         Dim lbIsTransactionOpen As Boolean
 
+        VErr = Nothing
         Try
             lbIsTransactionOpen = BeginTransaction()
 
@@ -317,7 +318,7 @@ GetQuote(ModifiedOn) & " , " & Status & "," & OrgID & " )"
         End Try
     End Sub
     ''' <summary>
-    ''' Returns Nothing both when no row matches and when the query fails.
+    ''' Returns Nothing when no row matches. A failed query is raised again to the caller.
     ''' </summary>
     Public Function GetStreamByID(ByVal piStreamID As Integer) As VRecordStream
 
@@ -349,12 +350,13 @@ GetQuote(ModifiedOn) & " , " & Status & "," & OrgID & " )"
 
 
         Catch lobjErr
+            Err.Raise(Err.Number, Err.Source, Err.Description)
 
         End Try
     End Function
     ''' <summary>
     ''' Reads only the first row and binds late, which needs Option Strict Off. If a column fails to
-    ''' convert, fields set before it are kept and the error is dropped.
+    ''' convert, the error is raised again to the caller.
     ''' </summary>
     Private Sub Initialise_Stream(ByRef pyStream As VRecordStream, ByVal pdtStream As Object)
 
@@ -379,7 +381,7 @@ GetQuote(ModifiedOn) & " , " & Status & "," & OrgID & " )"
 
                 .CreatedOn = pdtStream.Rows(0).Item("CreatedOn")
 
-                .LastAccessedDate = pdtStream.Rows(0).Item("ModifiedOn")
+                .ModifiedOn = pdtStream.Rows(0).Item("ModifiedOn")
 
                 .ModifiedByClsID = pdtStream.Rows(0).Item("ModifiedByClsID")
 
@@ -395,6 +397,7 @@ GetQuote(ModifiedOn) & " , " & Status & "," & OrgID & " )"
             End With
 
         Catch lobjErr
+            Err.Raise(Err.Number, Err.Source, Err.Description)
 
         Finally
             'Do Nothing
@@ -405,6 +408,7 @@ GetQuote(ModifiedOn) & " , " & Status & "," & OrgID & " )"
         Dim lsSql As String
         Dim lbIsTransactionOpen As Boolean
 
+        VErr = Nothing
         Try
 
             lbIsTransactionOpen = BeginTransaction()
@@ -479,8 +483,8 @@ GetQuote(ModifiedOn) & " , " & Status & "," & OrgID & " )"
     End Sub
     ''' <summary>
     ''' Each filter is a comma-separated list, and an empty string means no filter. For example,
-    ''' psStreamID "4, 7" adds "StreamID IN (4, 7)". Returns Nothing if building or running the
-    ''' query fails.
+    ''' psStreamID "4, 7" adds "StreamID IN (4, 7)". A failure in building or running the query
+    ''' is raised again to the caller.
     ''' </summary>
     Public Function GetStream(ByVal piOrgID As Long, Optional ByVal psStreamID As String = "", Optional ByVal psStreamName As String = "", Optional ByVal psParentID As String = "", Optional ByVal psStreamType As String = "", Optional ByVal psStatus As String = "", Optional ByVal psSortOn As String = "StreamName", Optional ByVal pbSortOrder As Boolean = True) As DataTable
 
@@ -498,7 +502,7 @@ GetQuote(ModifiedOn) & " , " & Status & "," & OrgID & " )"
             If psStreamID <> "" Then
 
                 ' Numeric lists may hold only digits, spaces, commas and hyphens. Anything else
-                ' raises, and the Catch swallows it.
+                ' raises.
                 lsSql = lsSql & " AND " & _
                   " StreamID IN (" & CheckSqlPart(psStreamID, "^[\s\d,\-]*$") & ")"
 
@@ -542,6 +546,7 @@ GetQuote(ModifiedOn) & " , " & Status & "," & OrgID & " )"
             GetStream = GetData(lsSql).Tables(0)
 
         Catch lobjErr
+            Err.Raise(Err.Number, Err.Source, Err.Description)
 
         Finally
             'Do nothing
