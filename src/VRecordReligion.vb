@@ -302,6 +302,7 @@ Public Class VRecordReligion
     '*****************************************************************
     Public Sub CreateReligion()
         Dim lbBeginTransaction As Boolean
+        VErr = Nothing
         Try
             'Begin Transaction
             lbBeginTransaction = BeginTransaction()
@@ -326,8 +327,7 @@ Public Class VRecordReligion
             Dim llErrorCode As Long
             Dim lsMessage As String
             RollBackTransaction(lbBeginTransaction)
-            ' VErr is assigned only on failure. After a successful call it keeps whatever it held
-            ' before, which is Nothing on a new object.
+            ' VErr is cleared at the start of each call and assigned only on failure.
             VErr = New VError
             ' The whole message is matched, so these strings must equal the thrown text exactly.
             ' Codes: 18 duplicate name, 3 organisation, 19 role, 12 person info, 2 location, 1
@@ -455,6 +455,7 @@ Public Class VRecordReligion
     '*****************************************************************
     Public Sub UpdateReligion()
         Dim lbBeginTransaction As Boolean
+        VErr = Nothing
         Try
             lbBeginTransaction = BeginTransaction()
             If DuplicateName(ReligionName) Then Throw New Exception("ERROR_DUPLICATE_RELIGIONNAME")
@@ -608,6 +609,7 @@ Public Class VRecordReligion
             ldaReligion = GetData(lsSQL).Tables(0)
             Return ldaReligion
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
         End Try
     End Function
@@ -656,7 +658,7 @@ Public Class VRecordReligion
                         " CreatedOn,ModifiedOn,Status,Remark FROM Record$Religion" &
                         " WHERE(ReligionID = " & plReligionID & ")"
             Dim ldaReligion As DataTable = GetData(lsSQL).Tables(0)
-            ' When no row matches, or the query fails, the function returns Nothing.
+            ' When no row matches, the function returns Nothing.
             If (ldaReligion.Rows.Count <> 0) Then
                 llyReligion = New VRecordReligion
                 Initialise_Religion(llyReligion, ldaReligion)
@@ -665,6 +667,7 @@ Public Class VRecordReligion
 
             Return llyReligion
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         Finally
 
         End Try
@@ -690,7 +693,7 @@ Public Class VRecordReligion
                 .CreatedByClsID = pdtReligion.Rows(0).Item("CreatedByClsID")
                 .CreatedByID = pdtReligion.Rows(0).Item("CreatedByID")
                 .CreatedOn = pdtReligion.Rows(0).Item("CreatedOn")
-                .LastAccessedDate = pdtReligion.Rows(0).Item("ModifiedOn")
+                .ModifiedOn = pdtReligion.Rows(0).Item("ModifiedOn")
                 .ModifiedByClsID = pdtReligion.Rows(0).Item("ModifiedByClsID")
                 .ModifiedByID = pdtReligion.Rows(0).Item("ModifiedByID")
                 .Remark = pdtReligion.Rows(0).Item("Remark")
@@ -703,6 +706,7 @@ Public Class VRecordReligion
             End With
 
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         End Try
     End Sub
 
@@ -761,6 +765,7 @@ Public Class VRecordReligion
     '*****************************************************************
     Public Sub DeleteReligion()
         Dim lbBeginTransaction As Boolean
+        VErr = Nothing
         Try
             ' The reference checks run before the transaction starts, so a referenced record fails
             ' with lbBeginTransaction still False. Any matching row stops the delete.

@@ -259,14 +259,15 @@ Public Class VRecordScale
 	End Sub
 	''' <summary>
 	''' Runs the base record insert and the scale insert in one transaction. Failures are not
-	''' rethrown: callers must check VErr, which is only assigned when something fails, so a value
-	''' from an earlier failure stays on a later success.
+	''' rethrown: callers must check VErr, which is cleared at the start of each call and only
+	''' assigned when something fails.
 	''' </summary>
 	Public Sub CreateScale()
 		Dim lblnTransactionBegun As Boolean
 		Dim llErrNumber As Long
 		Dim lsMessage As String
 		Dim lsError As String
+		VErr = Nothing
 		Try
 			'Begin Transaction
 			lblnTransactionBegun = BeginTransaction()
@@ -368,6 +369,7 @@ Public Class VRecordScale
 		Dim llErrNumber As Long
 		Dim lsMessage As String
 		Dim lsError As String
+		VErr = Nothing
 		Try
 			'Begin Transaction
 			lblnTransactionBegun = BeginTransaction()
@@ -446,8 +448,7 @@ Public Class VRecordScale
 	End Sub
 
 	''' <summary>
-	''' Returns Nothing when no row has this ID, and also when any exception occurs, because the
-	''' catch swallows it.
+	''' Returns Nothing when no row has this ID. Any exception is raised again to the caller.
 	''' </summary>
 	Public Function GetScaleByID(ByVal piScaleID As Integer) As VRecordScale
 		Dim ldtbScale As DataTable
@@ -474,13 +475,14 @@ Public Class VRecordScale
 			End With
 
 		Catch excep As Exception
+			Err.Raise(Err.Number, Err.Source, Err.Description)
 		Finally
 		End Try
 	End Function
 
 	''' <summary>
 	''' Any failure, such as a database null that cannot convert to a String or Integer property,
-	''' stops the copy at that field. The object comes back partly filled and no error is raised.
+	''' stops the copy at that field and is raised again to the caller.
 	''' </summary>
 	Private Sub Initialise_Scale(ByRef pyScale As VRecordScale, _
 	  ByVal pdtScale As Object)
@@ -503,9 +505,7 @@ Public Class VRecordScale
 				.CreatedByClsID = pdtScale.Rows(0).Item("CreatedByClsID")
 				.CreatedByID = pdtScale.Rows(0).Item("CreatedByID")
 				.CreatedOn = pdtScale.Rows(0).Item("CreatedOn")
-				' The stored ModifiedOn value is copied into LastAccessedDate. The ModifiedOn
-				' property of the result keeps its default.
-				.LastAccessedDate = pdtScale.Rows(0).Item("ModifiedOn")
+				.ModifiedOn = pdtScale.Rows(0).Item("ModifiedOn")
 				.ModifiedByClsID = pdtScale.Rows(0).Item("ModifiedByClsID")
 				.ModifiedByID = pdtScale.Rows(0).Item("ModifiedByID")
 				.Status = pdtScale.Rows(0).Item("Status")
@@ -517,6 +517,7 @@ Public Class VRecordScale
 			End With
 
 		Catch excep As Exception
+			Err.Raise(Err.Number, Err.Source, Err.Description)
 
 		Finally
 
@@ -533,6 +534,7 @@ Public Class VRecordScale
 		Dim lsMessage As String
 		Dim lblnTransactionBegun As Boolean
 		Dim lsError As String
+		VErr = Nothing
 		Try
 			lblnTransactionBegun = BeginTransaction()
 			DeleteScale_Table()
@@ -568,8 +570,8 @@ Public Class VRecordScale
 
 	''' <summary>
 	''' An empty string means "no filter" for every optional argument. The result is always limited
-	''' to one organisation. Any failure, including a rejected ID list or sort column, returns
-	''' Nothing rather than an empty table.
+	''' to one organisation. Any failure, including a rejected ID list or sort column, is raised
+	''' again to the caller.
 	''' </summary>
 	Public Function GetScale(ByVal piOrgID As Long, _
 							Optional ByVal psScaleID As String = "", _
@@ -627,6 +629,7 @@ Public Class VRecordScale
 			ldtbScale = GetData(lsSql, "", Nothing, "DataSource").Tables(0)
 			GetScale = ldtbScale
 		Catch excep As Exception
+			Err.Raise(Err.Number, Err.Source, Err.Description)
 		Finally
 		End Try
 	End Function
