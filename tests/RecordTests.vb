@@ -44,7 +44,7 @@ Public Class RecordTests
     End Function
 
     Private Shared Function NewStream(ByVal piOrg As Integer, Optional ByVal piParent As Integer = 0) As VRecordStream
-        Dim lStream As New VRecordStream With {.OrgID = piOrg, .StreamName = Unique("Science"), .StreamType = "UG"}
+        Dim lStream As New VRecordStream With {.OrgID = piOrg, .StreamName = Unique("Science"), .StreamType = "UG", .ModifiedOn = #3/15/2026#}
         lStream.ParentID = piParent
         lStream.CreateStream()
         Assert.Null(lStream.VErr)
@@ -255,6 +255,9 @@ Public Class RecordTests
         Assert.Null(lRead.VErr)
         Assert.Equal({lLeave.LeafID}, Ids(lLeave.GetLeave(liOrg, psEntitlement:="45, 46"), "LeaveID"))
         Assert.Empty(lLeave.GetLeave(liOrg, psEntitlement:="30").Rows)
+        Assert.ThrowsAny(Of Exception)(Function() lLeave.GetLeave(liOrg, psEntitlement:="30 days"))
+        clsDataAccessFunctions.UpdateData("UPDATE Record$Leave SET Remarks = NULL WHERE LeaveID = " & lLeave.LeafID)
+        Assert.ThrowsAny(Of Exception)(Function() lLeave.GetLeaveByID(lLeave.LeafID))
         lRead.DeleteLeave()
         Assert.Null(lRead.VErr)
         Assert.Null(lLeave.GetLeaveByID(lLeave.LeafID))
@@ -293,6 +296,9 @@ Public Class RecordTests
         Assert.Null(lRead.VErr)
         Assert.Equal({lPc.LeafID}, Ids(lPc.GetPayCommssion(liOrg, psTillDate:="2016-06-01"), "PayCommissionID"))
         Assert.Empty(lPc.GetPayCommssion(liOrg, psTillDate:="2017-01-01").Rows)
+        Assert.ThrowsAny(Of Exception)(Function() lPc.GetPayCommssion(liOrg, psSortOn:="PayCommissionName DESC"))
+        clsDataAccessFunctions.UpdateData("UPDATE Record$PayCommission SET TillDate = NULL WHERE PayCommissionID = " & lPc.LeafID)
+        Assert.ThrowsAny(Of Exception)(Function() lPc.GetPayCommissionByID(lPc.LeafID))
         lRead.DeletePayCommission()
         Assert.Null(lRead.VErr)
         Assert.Null(lPc.GetPayCommissionByID(lPc.LeafID))
@@ -304,7 +310,10 @@ Public Class RecordTests
         Dim liOrg As Integer = NewOrganisation()
         Dim lArts As VRecordStream = NewStream(liOrg)
         Dim lScience As VRecordStream = NewStream(liOrg)
-        Dim lQualification As New VRecordQualification With {.OrgID = liOrg, .QualificationType = "Graduate", .StreamID = lArts.LeafID, .Status = 1}
+        Dim lQualification As New VRecordQualification With {.OrgID = 987654, .QualificationType = "Graduate", .StreamID = lArts.LeafID, .Status = 1, .ModifiedOn = #3/15/2026#}
+        lQualification.CreateQualification()
+        Assert.Equal(3, lQualification.VErr.Code)
+        lQualification.OrgID = liOrg
         lQualification.CreateQualification()
         Assert.Null(lQualification.VErr)
         Dim lRead As VRecordQualification = lQualification.GetQualificationByID(lQualification.LeafID)
@@ -312,6 +321,7 @@ Public Class RecordTests
         lRead.StreamID = lScience.LeafID
         lRead.UpdateQualification()
         Assert.Null(lRead.VErr)
+        Assert.Equal(#3/15/2026#, CDate(clsDataAccessFunctions.GetValue("SELECT ModifiedOn FROM Record$Qualification WHERE QualificationID = " & lRead.LeafID)))
         Assert.Equal({lQualification.LeafID}, Ids(lQualification.GetQualification(liOrg, psStreamID:=CStr(lScience.LeafID)), "QualificationID"))
         Assert.Empty(lQualification.GetQualification(liOrg, psStreamID:=CStr(lArts.LeafID)).Rows)
         lRead.DeleteQualification()
@@ -343,6 +353,9 @@ Public Class RecordTests
         Assert.Equal(2, Count(lsHistory))
         Assert.Equal("JAIN", CStr(clsDataAccessFunctions.GetValue("SELECT ShortName FROM Record$ReligionHist WHERE ReligionID = " & lReligion.LeafID & " ORDER BY ID DESC")))
         Assert.Equal({lReligion.LeafID}, Ids(lReligion.GetReligion(liOrg, psShortName:="jain", psReligionType:="1"), "ReligionID"))
+        Dim lBlank As VRecordReligion = NewReligion(liOrg, Unique("Parsi"))
+        clsDataAccessFunctions.UpdateData("UPDATE Record$Religion SET Remark = NULL WHERE ReligionID = " & lBlank.LeafID)
+        Assert.ThrowsAny(Of Exception)(Function() lReligion.GetReligionById(lBlank.LeafID))
 
         Dim liPerson As Integer = NewPerson(Unique("devotee"), "pw", ", ReleigionId", ", " & lReligion.LeafID)
         lRead.DeleteReligion()
@@ -372,6 +385,8 @@ Public Class RecordTests
         Dim ldt As DataTable = lScale.GetScale(liOrg, psPayCommissionID:=CStr(lPc.LeafID))
         Assert.Equal({lScale.LeafID}, Ids(ldt, "ScaleID"))
         Assert.Equal("20300", CStr(ldt.Rows(0)("EndBasic")))
+        clsDataAccessFunctions.UpdateData("UPDATE Record$Scale SET Basic4 = NULL WHERE ScaleID = " & lScale.LeafID)
+        Assert.ThrowsAny(Of Exception)(Function() lScale.GetScaleByID(lScale.LeafID))
         lRead.DeleteScale()
         Assert.Null(lRead.VErr)
         Assert.Null(lScale.GetScaleByID(lScale.LeafID))
@@ -388,6 +403,7 @@ Public Class RecordTests
         lRead.StreamType = "PG"
         lRead.UpdateStream()
         Assert.Null(lRead.VErr)
+        Assert.Equal(#3/15/2026#, CDate(clsDataAccessFunctions.GetValue("SELECT ModifiedOn FROM Record$Stream WHERE StreamID = " & lStream.LeafID)))
         Assert.Equal({lStream.LeafID}, Ids(lStream.GetStream(liOrg, psParentID:=CStr(lParent.LeafID), psStreamType:="pg"), "StreamID"))
         lRead.DeleteStream()
         Assert.Null(lRead.VErr)
@@ -486,6 +502,9 @@ Public Class RecordTests
         lScale.CreateScale()
         Assert.Equal(22, lScale.VErr.Code)
         Assert.Equal(0, VidyaRows(lScale.LeafID))
+        lScale.PayCommissionID = NewPayCommission(liOrg).LeafID
+        lScale.CreateScale()
+        Assert.Null(lScale.VErr)
         Dim lGIS As New VRecordGIS With {.OrgID = liOrg, .EmpClassID = Integer.MaxValue}
         lGIS.CreateGIS()
         Assert.Equal(21, lGIS.VErr.Code)
