@@ -321,12 +321,24 @@ CREATE FUNCTION dbo.getDATEPART(pPart text, pDate timestamp) RETURNS integer
     LANGUAGE sql IMMUTABLE AS $$
 SELECT date_part(CASE lower(pPart) WHEN 'm' THEN 'month' WHEN 'yy' THEN 'year' ELSE pPart END, pDate)::integer
 $$;
--- The number of holiday dates after pFrom up to pTo (GetNextWorkingDay adds them to its target).
+-- The number of days GetNextWorkingDay adds to its target: the holiday dates after pFrom up to pTo,
+-- then those in each stretch that the count before added, until a stretch holds none.
 CREATE FUNCTION dbo.getHoliday(pFrom timestamp, pTo timestamp) RETURNS integer
-    LANGUAGE sql STABLE AS $$
-SELECT count(DISTINCT HolidayDate::date)::integer FROM Record$Holiday
-WHERE HolidayDate::date > pFrom::date AND HolidayDate::date <= pTo::date
-$$;
+    LANGUAGE plpgsql STABLE AS $$
+DECLARE
+    lTotal integer := 0;
+    lCount integer;
+BEGIN
+    LOOP
+        SELECT count(DISTINCT HolidayDate::date) INTO lCount FROM Record$Holiday
+        WHERE HolidayDate::date > pFrom::date AND HolidayDate::date <= pTo::date;
+        EXIT WHEN lCount = 0;
+        lTotal := lTotal + lCount;
+        pFrom := pTo;
+        pTo := pTo + lCount * interval '1 day';
+    END LOOP;
+    RETURN lTotal;
+END $$;
 -- The day itself when it is no holiday, else the first day after it that is none.
 CREATE FUNCTION dbo.isWorkingDay(pDay timestamp) RETURNS timestamp
     LANGUAGE plpgsql STABLE AS $$

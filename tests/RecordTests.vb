@@ -429,7 +429,7 @@ Public Class RecordTests
     <Fact>
     Sub NextWorkingDayStepsOverTheStoredHolidays()
         Dim liOrg As Integer = NewOrganisation()
-        For Each ldtDay As Date In {#3/3/2041#, #3/4/2041#, #3/8/2041#}
+        For Each ldtDay As Date In {#3/3/2041#, #3/4/2041#, #3/8/2041#, #3/2/2042#, #3/3/2042#, #3/4/2042#}
             Dim lHoliday As New VRecordHoliday With {.OrgID = liOrg, .HolidayDate = ldtDay, .LocationName = "", .CityName = "", .Description = ""}
             lHoliday.CreateHoliday()
             Assert.Null(lHoliday.VErr)
@@ -439,6 +439,8 @@ Public Class RecordTests
         Assert.Equal(#3/9/2041#, lCalendar.GetNextWorkingDay(#3/1/2041#, 5))
         Assert.Equal(#3/5/2041#, lCalendar.GetNextWorkingDay(#3/2/2041#, 1))
         Assert.Equal(#4/4/2041 2:30:00 PM#, lCalendar.GetNextWorkingDay(#4/1/2041 2:30:00 PM#, 3))
+        ' 2 working days after 1 March 2042: 5 and 6 March; 4 March lies past the first stretch counted.
+        Assert.Equal(#3/6/2042#, lCalendar.GetNextWorkingDay(#3/1/2042#, 2))
     End Sub
 
     <Fact>
