@@ -75,6 +75,8 @@ Public Class LocationTests
         clsDataAccessFunctions.UpdateData("UPDATE Record$Location SET FormationOrderRef = NULL WHERE LocationID = " & lLoc.LocationID)
         Assert.ThrowsAny(Of Exception)(Function() Load(lLoc.LocationID))
 
+        ' Departments of other tests may name this ID as their head: MstPost writes a post's ID there.
+        clsDataAccessFunctions.UpdateData("UPDATE Department SET DeptHeadID = 0 WHERE DeptHeadID = " & lLoc.LocationID)
         lLoc.DeleteLocation()
         Assert.Null(lLoc.VErr)
         Assert.Empty(HistoryNames(lLoc.LocationID))
