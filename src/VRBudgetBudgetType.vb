@@ -288,6 +288,7 @@ Public Class VRBudgetBudgetType
                 Return False
             End If
         Catch oExp As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         End Try
     End Function
 

@@ -955,7 +955,7 @@ Public Class VRecordLocation
 
 #Region "Create Location"
     ''' <summary>
-    ''' Delegates to the base check on Record$location; any exception makes it return False.
+    ''' Delegates to the base check on Record$location; a failed check is raised.
     ''' </summary>
     Public Function ChkCyclicRef(ByVal piID As Integer, ByVal piNewParentId As Integer) As Boolean
         Try
@@ -963,6 +963,7 @@ Public Class VRecordLocation
 
 
         Catch Ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
 
         End Try
     End Function
@@ -1874,7 +1875,7 @@ Public Class VRecordLocation
     ''' </history>
     Private Function DuplicateName(ByVal psLocationName As String) As Boolean
         ' When LocationID is above 0 the row itself is excluded, so an existing location
-        ' keeping its own name is not a duplicate. A failed query counts as no duplicate.
+        ' keeping its own name is not a duplicate. A failed query is raised.
         Dim lsSQL As String
         Dim lsDuplicateID As Object
         Try
@@ -1897,6 +1898,7 @@ Public Class VRecordLocation
                 DuplicateName = False
             End If
         Catch Ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
 
         End Try
 
@@ -1935,6 +1937,7 @@ Public Class VRecordLocation
                 DuplicateShortName = False
             End If
         Catch Ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
 
         End Try
 

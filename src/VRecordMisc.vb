@@ -320,14 +320,14 @@ Public Class VRecordMisc
             End If
 
             liMiscID = GetValue(lsSql, "DataSource")
-            ' Any returned MiscID counts as a duplicate. An exception falls through to the default
-            ' False, which reads as "not a duplicate".
+            ' Any returned MiscID counts as a duplicate. A failed lookup is raised.
             If Not liMiscID Is Nothing Then
                 Return True
             Else
                 Return False
             End If
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
 
         End Try
     End Function
@@ -355,6 +355,7 @@ Public Class VRecordMisc
                 Return False
             End If
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
 
         End Try
     End Function

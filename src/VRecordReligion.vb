@@ -737,6 +737,7 @@ Public Class VRecordReligion
                 Return False
             End If
         Catch ex As Exception
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         End Try
     End Function
 

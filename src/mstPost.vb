@@ -1016,10 +1016,9 @@ Public Class MstPost
     Public Function ChkCyclicRef(ByVal piID As Int32, ByVal piNewParentId As Int32) As Boolean
         Dim LbCyclicRef As Boolean
         Try
-            ' If the base check throws, the result stays False, the Boolean default.
             LbCyclicRef = MyBase.ChkCyclicRef("mst_post", piID, piNewParentId)
         Catch ex As Exception
-            'no handling
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         End Try
         Return LbCyclicRef
     End Function

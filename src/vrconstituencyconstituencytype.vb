@@ -482,6 +482,7 @@ Public Class VRConstituencyConstituencyType : Inherits VRecordConstituency : Imp
 
         Catch ex As Exception
             ErrorLog(Today, "Get Connetion", "ModConnection", "DuplicateName", ex.Message)
+            Err.Raise(Err.Number, Err.Source, Err.Description)
 
         Finally
 
