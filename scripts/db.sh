@@ -23,5 +23,5 @@ ALTER DATABASE coserver SET datestyle TO 'ISO, MDY';
 SQL
 PGPASSWORD=coserver psql -qX -v ON_ERROR_STOP=1 -h 127.0.0.1 -U coserver -d coserver -f src/schema.sql
 export DataSource="Host=127.0.0.1;Username=coserver;Password=coserver;Database=coserver"
-# Some dates reach the SQL as the culture's date text, which the database reads month first.
+# The library writes fractional numbers into its SQL as the culture's text; the database reads a decimal point.
 export LC_ALL=C.UTF-8
