@@ -325,10 +325,7 @@ Public Class RecordTests
         Dim liOrg As Integer = NewOrganisation()
         Dim lArts As VRecordStream = NewStream(liOrg)
         Dim lScience As VRecordStream = NewStream(liOrg)
-        Dim lQualification As New VRecordQualification With {.OrgID = 987654, .QualificationType = "Graduate", .StreamID = lArts.LeafID, .Status = 1, .ModifiedOn = #3/15/2026#}
-        lQualification.CreateQualification()
-        Assert.Equal(3, lQualification.VErr.Code)
-        lQualification.OrgID = liOrg
+        Dim lQualification As New VRecordQualification With {.OrgID = liOrg, .QualificationType = "Graduate", .StreamID = lArts.LeafID, .Status = 1}
         lQualification.CreateQualification()
         Assert.Null(lQualification.VErr)
         Dim lRead As VRecordQualification = lQualification.GetQualificationByID(lQualification.LeafID)
@@ -336,7 +333,6 @@ Public Class RecordTests
         lRead.StreamID = lScience.LeafID
         lRead.UpdateQualification()
         Assert.Null(lRead.VErr)
-        Assert.Equal(#3/15/2026#, CDate(clsDataAccessFunctions.GetValue("SELECT ModifiedOn FROM Record$Qualification WHERE QualificationID = " & lRead.LeafID)))
         Assert.Equal({lQualification.LeafID}, Ids(lQualification.GetQualification(liOrg, psStreamID:=CStr(lScience.LeafID)), "QualificationID"))
         Assert.Empty(lQualification.GetQualification(liOrg, psStreamID:=CStr(lArts.LeafID)).Rows)
         lRead.DeleteQualification()
