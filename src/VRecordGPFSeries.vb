@@ -533,9 +533,7 @@ Public Class VRecordGPFSeries
             End If
 
             If psLocationID <> "" Then
-                ' LocationID is passed to GetQuote as a single value, unlike the ID lists, which
-                ' go through CleanIDList.
-                lsSql = lsSql & " AND  GS.LocationID IN (" & clsFunctions.GetQuote(psLocationID) & ")"
+                lsSql = lsSql & " AND  GS.LocationID IN (" & CleanIDList(psLocationID) & ")"
             End If
             If psStatus <> "" Then
                 lsSql = lsSql & " AND  GS.Status IN (" & CleanIDList(psStatus) & ")"

@@ -222,6 +222,10 @@ Public Class RecordTests
         Dim lSeries As New VRecordGPFSeries With {.OrgID = liOrg, .GPFSeriesName = Unique("PWD"), .LocationID = liOffice, .Remarks = "", .Status = 1}
         lSeries.CreateGPFSeries()
         Assert.Equal({lSeries.LeafID}, Ids(lSeries.GetGPFSeries(liOrg, psLocationID:=CStr(liOffice), psStatus:="1"), "GPFSeriesID"))
+        Dim liOtherOffice As Integer = NewOffice()
+        Dim lOther As New VRecordGPFSeries With {.OrgID = liOrg, .GPFSeriesName = Unique("PWD"), .LocationID = liOtherOffice, .Remarks = "", .Status = 1}
+        lOther.CreateGPFSeries()
+        Assert.Equal({lSeries.LeafID, lOther.LeafID}, Ids(lSeries.GetGPFSeries(liOrg, psLocationID:=liOffice & "," & liOtherOffice, psSortOn:="GS.GPFSeriesID"), "GPFSeriesID"))
     End Sub
 
     ' J21
