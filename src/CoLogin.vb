@@ -62,15 +62,15 @@ Public Class CoLogin
             Dim sError As String = ex.Message
             Select Case sError
                 Case "ERROR_WRONG_PASSWORD"
-                    lErrNo = 17
+                    lErrNo = ERROR_WRONG_PASSWORD
                     sErrDesc = ModVariables.GetErrorMessage(lErrNo)
                     Exit Select
                 Case "ERROR_WRONG_USERNAME"
-                    lErrNo = 16
+                    lErrNo = ERROR_WRONG_USERNAME
                     sErrDesc = ModVariables.GetErrorMessage(lErrNo)
                     Exit Select
                 Case Else
-                    lErrNo = 1
+                    lErrNo = ERROR_UNKNOWN
                     sErrDesc = ModVariables.GetErrorMessage(lErrNo)
             End Select
             VErr.SetErrorMsg(lErrNo, sErrDesc)

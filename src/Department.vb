@@ -284,21 +284,21 @@ Public Class Department
             lsErrorDescription = Trim(Replace(lsErrorDescription, "'", ""))
             Select Case lsErrorDescription
                 Case "FK_Department_Organisation"
-                    llErrNo = 3
+                    llErrNo = ERROR_NO_SUCH_ORGANISATION
                 Case "FK_Department_OrgPerson__Info_Created"
-                    llErrNo = 5
+                    llErrNo = ERROR_DUPLICATE_NAME
                 Case "FK_Department_OrgPerson__Info_Modified"
-                    llErrNo = 5
+                    llErrNo = ERROR_DUPLICATE_NAME
                 Case "FK_Department_Record$Location_Created"
-                    llErrNo = 5
+                    llErrNo = ERROR_DUPLICATE_NAME
                 Case "ERROR_DUPLICATE_DEPARTMENTNAME"
-                    llErrNo = 5
+                    llErrNo = ERROR_DUPLICATE_NAME
                 Case "ERROR_DUPLICATE_DEPARTMENTSHORTNAME"
-                    llErrNo = 6
+                    llErrNo = ERROR_DUPLICATE_SHORTNAME
                 Case "ERROR_DUPLICATE_DEPARTMENTCODE"
-                    llErrNo = 46
+                    llErrNo = ERROR_DUPLICATE_CODE
                 Case Else
-                    llErrNo = 1
+                    llErrNo = ERROR_UNKNOWN
             End Select
             ' The text shown to the user comes from GetErrorMessage for the chosen number, not
             ' from the exception.
@@ -533,21 +533,21 @@ Public Class Department
             lsErrorDescription = Trim(Replace(lsErrorDescription, "'", ""))
             Select Case lsErrorDescription
                 Case "FK_Department_Organisation"
-                    llErrNo = 3
+                    llErrNo = ERROR_NO_SUCH_ORGANISATION
                 Case "FK_Department_OrgPerson__Info_Created"
-                    llErrNo = 5
+                    llErrNo = ERROR_DUPLICATE_NAME
                 Case "FK_Department_OrgPerson__Info_Modified"
-                    llErrNo = 5
+                    llErrNo = ERROR_DUPLICATE_NAME
                 Case "FK_Department_Record$Location_Created"
-                    llErrNo = 5
+                    llErrNo = ERROR_DUPLICATE_NAME
                 Case "ERROR_DUPLICATE_DEPARTMENTNAME"
-                    llErrNo = 5
+                    llErrNo = ERROR_DUPLICATE_NAME
                 Case "ERROR_DUPLICATE_DEPARTMENTSHORTNAME"
-                    llErrNo = 6
+                    llErrNo = ERROR_DUPLICATE_SHORTNAME
                 Case "ERROR_DUPLICATE_DEPARTMENTCODE"
-                    llErrNo = 46
+                    llErrNo = ERROR_DUPLICATE_CODE
                 Case Else
-                    llErrNo = 1
+                    llErrNo = ERROR_UNKNOWN
             End Select
             lsMessage = GetErrorMessage(llErrNo)
             VErr.SetErrorMsg(llErrNo, lsMessage)
@@ -590,25 +590,25 @@ Public Class Department
             lsErrorDescription = Trim(Replace(lsErrorDescription, "'", ""))
             Select Case lsErrorDescription
                 Case "FK_Department_Department"
-                    llErrNo = 13
+                    llErrNo = ERROR_REFERENCE_WITH_EXISTING_DEPARTMENT
                 Case "FK_Department_OrgPerson__Info_Created"
-                    llErrNo = 5
+                    llErrNo = ERROR_DUPLICATE_NAME
                 Case "FK_Department_OrgPerson__Info_Modified"
-                    llErrNo = 5
+                    llErrNo = ERROR_DUPLICATE_NAME
                 Case "FK_Department_Record$Location_Created"
-                    llErrNo = 5
+                    llErrNo = ERROR_DUPLICATE_NAME
                 Case "ERROR_DUPLICATE_DEPARTMENTNAME"
-                    llErrNo = 5
+                    llErrNo = ERROR_DUPLICATE_NAME
                 Case "ERROR_DUPLICATE_DEPARTMENTSHORTNAME"
-                    llErrNo = 6
+                    llErrNo = ERROR_DUPLICATE_SHORTNAME
                 ' Other constraints that block the delete map to their own numbers: 14 for persons
                 ' and 26 for deputations.
                 Case "FK_Person_Department"
-                    llErrNo = 14
+                    llErrNo = ERROR_REFERENCE_WITH_EXISTING_PERSON
                 Case "FK_Deputation_Department"
-                    llErrNo = 26
+                    llErrNo = ERROR_REFERENCE_WITH_DEPUTATION
                 Case Else
-                    llErrNo = 1
+                    llErrNo = ERROR_UNKNOWN
             End Select
             lsMessage = GetErrorMessage(llErrNo)
             VErr.SetErrorMsg(llErrNo, lsMessage)

@@ -151,10 +151,10 @@ Public Class Deputation
             Select Case lErrDesc
                 Case "FK_Deputation_Organisation"
                     'Foreign Key violation
-                    lErrNum = 3
+                    lErrNum = ERROR_NO_SUCH_ORGANISATION
                     lError = GetErrorMessage(lErrNum)
                 Case Else
-                    lErrNum = 1
+                    lErrNum = ERROR_UNKNOWN
                     lError = GetErrorMessage(lErrNum)
             End Select
             'SetErrorMsg method of vError Class
@@ -334,10 +334,10 @@ Public Class Deputation
 
             Select Case lErrDesc
                 Case "FK_Deputation_Organisation"
-                    lErrNum = 3
+                    lErrNum = ERROR_NO_SUCH_ORGANISATION
                     lError = GetErrorMessage(lErrNum)
                 Case Else
-                    lErrNum = 1
+                    lErrNum = ERROR_UNKNOWN
                     lError = GetErrorMessage(lErrNum)
             End Select
             VErr.SetErrorMsg(lErrNum, lError)
@@ -388,15 +388,15 @@ Public Class Deputation
 
             Select Case lErrDesc
                 Case "FK_Deputation_Organisation"
-                    lErrNum = 3
+                    lErrNum = ERROR_NO_SUCH_ORGANISATION
                     lError = GetErrorMessage(lErrNum)
                 ' This constraint name means a person row still refers to this deputation. It maps
                 ' to code 14.
                 Case "FK_Person_Deputation"
-                    lErrNum = 14
+                    lErrNum = ERROR_REFERENCE_WITH_EXISTING_PERSON
                     lError = GetErrorMessage(lErrNum)
                 Case Else
-                    lErrNum = 1
+                    lErrNum = ERROR_UNKNOWN
                     lError = GetErrorMessage(lErrNum)
             End Select
             'SetErrorMsg method of vError Class

@@ -234,19 +234,19 @@ Public Class Designation
             Dim sErrMsg As String
             Select Case lsMessage
                 Case "FK_Designation_Designation"
-                    llErrCode = 10
+                    llErrCode = ERROR_NO_SUCH_DESIGNATION_EXIST
                     sErrMsg = GetErrorMessage(llErrCode)
                 Case "FK_Designation_Organisation"
-                    llErrCode = 3
+                    llErrCode = ERROR_NO_SUCH_ORGANISATION
                     sErrMsg = GetErrorMessage(llErrCode)
                 Case "UK_DesignationName"
-                    llErrCode = 5
+                    llErrCode = ERROR_DUPLICATE_NAME
                     sErrMsg = GetErrorMessage(llErrCode)
                 Case "UK_DesignationShortName"
-                    llErrCode = 6
+                    llErrCode = ERROR_DUPLICATE_SHORTNAME
                     sErrMsg = GetErrorMessage(llErrCode)
                 Case Else
-                    llErrCode = 1
+                    llErrCode = ERROR_UNKNOWN
                     sErrMsg = GetErrorMessage(llErrCode)
             End Select
             VErr.SetErrorMsg(llErrCode, sErrMsg)
@@ -424,19 +424,19 @@ Public Class Designation
             Dim lsMessage As String = ex.Message
             Select Case lsMessage
                 Case "FK_Designation_Designation"
-                    llErrCode = 10
+                    llErrCode = ERROR_NO_SUCH_DESIGNATION_EXIST
                     sErrMsg = GetErrorMessage(llErrCode)
                 Case "FK_Designation_Organisation"
-                    llErrCode = 3
+                    llErrCode = ERROR_NO_SUCH_ORGANISATION
                     sErrMsg = GetErrorMessage(llErrCode)
                 Case "UK_DesignationName"
-                    llErrCode = 5
+                    llErrCode = ERROR_DUPLICATE_NAME
                     sErrMsg = GetErrorMessage(llErrCode)
                 Case "UK_DesignationShortName"
-                    llErrCode = 6
+                    llErrCode = ERROR_DUPLICATE_SHORTNAME
                     sErrMsg = GetErrorMessage(llErrCode)
                 Case Else
-                    llErrCode = 1
+                    llErrCode = ERROR_UNKNOWN
                     sErrMsg = GetErrorMessage(llErrCode)
             End Select
             VErr.SetErrorMsg(llErrCode, sErrMsg)
@@ -468,26 +468,26 @@ Public Class Designation
             Dim lsMessage As String = ex.Message
             Select Case lsMessage
                 Case "FK_Designation_Designation"
-                    llErrCode = 24
+                    llErrCode = ERROR_REFERENCE_WITH_DESIGNATION
                     sErrMsg = GetErrorMessage(llErrCode)
                 Case "FK_Person_Designation"
-                    llErrCode = 14
+                    llErrCode = ERROR_REFERENCE_WITH_EXISTING_PERSON
                     sErrMsg = GetErrorMessage(llErrCode)
                 Case "FK_Record$DepartmentExam_Designation"
-                    llErrCode = 23
+                    llErrCode = ERROR_REFERENCE_WITH_DEPARTMENTEXAM
                     sErrMsg = GetErrorMessage(llErrCode)
                 Case "FK_Designation_Record$Location"
-                    llErrCode = 38
+                    llErrCode = ERROR_REFERENCE_WITH_EXISTING_LOCATION
                     sErrMsg = GetErrorMessage(llErrCode)
                 Case "FK_Exp_ExamDetails_Record$Location"
-                    llErrCode = 39
+                    llErrCode = ERROR_REFERENCE_WITH_EXAMDETAILS
                     sErrMsg = GetErrorMessage(llErrCode)
                 Case Else
                     If Left(lsMessage, 34) = "This Designation Id is referred in" Then
-                        llErrCode = 1
+                        llErrCode = ERROR_UNKNOWN
                         sErrMsg = lsMessage
                     Else
-                        llErrCode = 1
+                        llErrCode = ERROR_UNKNOWN
                         sErrMsg = GetErrorMessage(llErrCode)
                     End If
             End Select

@@ -446,7 +446,7 @@ Public Class Organisation
             VErr = New VError
             lserror = lException.Message
             Dim _sViol = lserror
-            llErrNo = 1
+            llErrNo = ERROR_UNKNOWN
             lsMsg = GetErrorMessage(llErrNo)
             VErr.SetErrorMsg(llErrNo, lsMsg)
         End Try
@@ -493,7 +493,7 @@ Public Class Organisation
             VErr = New VError
             lserror = lException.Message
             Dim _sViol = lserror
-            llErrNo = 1
+            llErrNo = ERROR_UNKNOWN
             lsMsg = GetErrorMessage(llErrNo)
             VErr.SetErrorMsg(llErrNo, lsMsg)
         End Try
@@ -527,7 +527,7 @@ Public Class Organisation
             VErr = New VError
             lserror = lException.Message
             Dim _sViol = lserror
-            llErrNo = 1
+            llErrNo = ERROR_UNKNOWN
             lsMsg = GetErrorMessage(llErrNo)
             VErr.SetErrorMsg(llErrNo, lsMsg)
         End Try

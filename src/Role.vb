@@ -151,16 +151,16 @@ Public Class Role
             ' For example, "UK_RoleName" gives code 5 and any other message gives code 1.
             Select Case ex.Message
                 Case "FK_Role_Organisation"
-                    llErrNo = 3
+                    llErrNo = ERROR_NO_SUCH_ORGANISATION
                     lsErrMessage = GetErrorMessage(llErrNo)
                 Case "UK_RoleName"
-                    llErrNo = 5
+                    llErrNo = ERROR_DUPLICATE_NAME
                     lsErrMessage = GetErrorMessage(llErrNo)
                 Case "FK_Role_Record$Location"
-                    llErrNo = 2
+                    llErrNo = ERROR_NO_SUCH_LOCATION_EXIST
                     lsErrMessage = GetErrorMessage(llErrNo)
                 Case Else
-                    llErrNo = 1
+                    llErrNo = ERROR_UNKNOWN
                     lsErrMessage = GetErrorMessage(llErrNo)
             End Select
             VErr.SetErrorMsg(llErrNo, lsErrMessage)
@@ -240,16 +240,16 @@ Public Class Role
             VErr = New VError
             Select Case ex.Message
                 Case "FK_Role_Organisation"
-                    llErrNo = 3
+                    llErrNo = ERROR_NO_SUCH_ORGANISATION
                     lsErrMessage = GetErrorMessage(llErrNo)
                 Case "UK_RoleName"
-                    llErrNo = 5
+                    llErrNo = ERROR_DUPLICATE_NAME
                     lsErrMessage = GetErrorMessage(llErrNo)
                 Case "FK_Role_Record$Location"
-                    llErrNo = 2
+                    llErrNo = ERROR_NO_SUCH_LOCATION_EXIST
                     lsErrMessage = GetErrorMessage(llErrNo)
                 Case Else
-                    llErrNo = 1
+                    llErrNo = ERROR_UNKNOWN
                     lsErrMessage = GetErrorMessage(llErrNo)
             End Select
             VErr.SetErrorMsg(llErrNo, lsErrMessage)
@@ -282,19 +282,19 @@ Public Class Role
             Select Case ex.Message
 
                 Case "FK_ConsoleGroups_Role"
-                    llErrNo = 36
+                    llErrNo = ERROR_REFERENCE_WITH_CONSOLEGROUP
                     lsErrMessage = GetErrorMessage(llErrNo)
                 ' Both person constraints map to the same code, 14, because the role is still
                 ' referenced by people.
                 Case "FK_Person_Role"
-                    llErrNo = 14
+                    llErrNo = ERROR_REFERENCE_WITH_EXISTING_PERSON
                     lsErrMessage = GetErrorMessage(llErrNo)
                 Case "FK_Person_Role_Mapping_Role"
-                    llErrNo = 14
+                    llErrNo = ERROR_REFERENCE_WITH_EXISTING_PERSON
                     lsErrMessage = GetErrorMessage(llErrNo)
 
                 Case Else
-                    llErrNo = 1
+                    llErrNo = ERROR_UNKNOWN
                     lsErrMessage = GetErrorMessage(llErrNo)
             End Select
             VErr.SetErrorMsg(llErrNo, lsErrMessage)

@@ -131,7 +131,7 @@ Public Class VRBudgetBudgetType
     'Following method is used to create new Budget Type details.
     Public Sub CreateBudgetType()
         Dim lsSQL As String
-        Dim llBudgetTypeID As Long
+        Dim llErrNo As Long
         Dim lbTrasacationPending As Boolean
         Dim lsMessage As String = ""
         Dim lsErrorSource As String = ""
@@ -179,22 +179,22 @@ Public Class VRBudgetBudgetType
             ' other message falls back to code 1.
             Select Case lsErrorSource
                 Case "FK_Record$Constituency_Types_Organisation"
-                    llBudgetTypeID = 3
-                    lsMessage = GetErrorMessage(llBudgetTypeID)
+                    llErrNo = ERROR_NO_SUCH_ORGANISATION
+                    lsMessage = GetErrorMessage(llErrNo)
                 Case "FK_Record$Budget_BudgetTypes_Record$Budget_BudgetTypes"
-                    llBudgetTypeID = 7
-                    lsMessage = GetErrorMessage(llBudgetTypeID)
+                    llErrNo = ERROR_NO_SUCH_BUDGET
+                    lsMessage = GetErrorMessage(llErrNo)
                 Case "FK_Record$Budget_BudgetTypes_Record$Location"
-                    llBudgetTypeID = 2
-                    lsMessage = GetErrorMessage(llBudgetTypeID)
+                    llErrNo = ERROR_NO_SUCH_LOCATION_EXIST
+                    lsMessage = GetErrorMessage(llErrNo)
                 Case "ERROR_DUPLICATE_BUDGETNAME"
-                    llBudgetTypeID = 5
-                    lsMessage = GetErrorMessage(llBudgetTypeID)
+                    llErrNo = ERROR_DUPLICATE_NAME
+                    lsMessage = GetErrorMessage(llErrNo)
                 Case Else
-                    llBudgetTypeID = 1
-                    lsMessage = GetErrorMessage(llBudgetTypeID)
+                    llErrNo = ERROR_UNKNOWN
+                    lsMessage = GetErrorMessage(llErrNo)
             End Select
-            VErr.SetErrorMsg(llBudgetTypeID, lsMessage)
+            VErr.SetErrorMsg(llErrNo, lsMessage)
         End Try
     End Sub
 
@@ -320,7 +320,7 @@ Public Class VRBudgetBudgetType
     'Following method is used to update the Budget Type
     Public Sub UpdateBudgetType()
         Dim lsSQL As String
-        Dim llBudgetTypeID As Long
+        Dim llErrNo As Long
         Dim lbTrasacationPending As Boolean
         Dim lsMessage As String
         Dim lsErrorSource As String
@@ -353,29 +353,29 @@ Public Class VRBudgetBudgetType
             lsErrorSource = oExp.Message
             Select Case lsErrorSource
                 Case "FK_Record$Constituency_Types_Organisation"
-                    llBudgetTypeID = 3
-                    lsMessage = GetErrorMessage(llBudgetTypeID)
+                    llErrNo = ERROR_NO_SUCH_ORGANISATION
+                    lsMessage = GetErrorMessage(llErrNo)
                 Case "FK_Record$Budget_BudgetTypes_Record$Budget_BudgetTypes"
-                    llBudgetTypeID = 7
-                    lsMessage = GetErrorMessage(llBudgetTypeID)
+                    llErrNo = ERROR_NO_SUCH_BUDGET
+                    lsMessage = GetErrorMessage(llErrNo)
                 Case "FK_Record$Budget_BudgetTypes_Record$Location"
-                    llBudgetTypeID = 2
-                    lsMessage = GetErrorMessage(llBudgetTypeID)
+                    llErrNo = ERROR_NO_SUCH_LOCATION_EXIST
+                    lsMessage = GetErrorMessage(llErrNo)
                 Case "ERROR_DUPLICATE_BUDGETNAME"
-                    llBudgetTypeID = 5
-                    lsMessage = GetErrorMessage(llBudgetTypeID)
+                    llErrNo = ERROR_DUPLICATE_NAME
+                    lsMessage = GetErrorMessage(llErrNo)
                 Case Else
-                    llBudgetTypeID = 1
-                    lsMessage = GetErrorMessage(llBudgetTypeID)
+                    llErrNo = ERROR_UNKNOWN
+                    lsMessage = GetErrorMessage(llErrNo)
             End Select
-            VErr.SetErrorMsg(llBudgetTypeID, lsMessage)
+            VErr.SetErrorMsg(llErrNo, lsMessage)
         End Try
     End Sub
 
     'Following method is used to delete Budget Type details.
     Public Sub DeleteBudgetType()
         Dim lsSQL As String
-        Dim llBudgetID As Long
+        Dim llErrNo As Long
         Dim lbTrasacationPending As Boolean
         Dim lsMessage As String
         Dim lsErrorSource As String
@@ -408,13 +408,13 @@ Public Class VRBudgetBudgetType
             lsErrorSource = oExp.Message
             Select Case lsErrorSource
                 Case "FK_Record$Budget_BudgetTypes_Record$Budget_BudgetTypes"
-                    llBudgetID = 7
-                    lsMessage = GetErrorMessage(llBudgetID)
+                    llErrNo = ERROR_NO_SUCH_BUDGET
+                    lsMessage = GetErrorMessage(llErrNo)
                 Case Else
-                    llBudgetID = 1
-                    lsMessage = GetErrorMessage(llBudgetID)
+                    llErrNo = ERROR_UNKNOWN
+                    lsMessage = GetErrorMessage(llErrNo)
             End Select
-            VErr.SetErrorMsg(llBudgetID, lsMessage)
+            VErr.SetErrorMsg(llErrNo, lsMessage)
         End Try
     End Sub
 

@@ -149,16 +149,16 @@ Public Class VRConstituencyConstituencyMember
             ' location.
             Select Case ex.Message
             Case "FK_Record$Constituency_Types_Organisation" 'The OrgID may be incorrect
-                llErrNo = 3
+                llErrNo = ERROR_NO_SUCH_ORGANISATION
                 lsErrorDescription = GetErrorMessage(llErrNo)
             Case "FK_Record$Constituency_Member_Record$Constituency_Types"
-                llErrNo = 4
+                llErrNo = ERROR_NO_SUCH_CONSTITUENCYTYPE
                 lsErrorDescription = GetErrorMessage(llErrNo)
             Case "FK_Record$Constituency_Member_Record$Location"
-                llErrNo = 2
+                llErrNo = ERROR_NO_SUCH_LOCATION_EXIST
                 lsErrorDescription = GetErrorMessage(llErrNo)
             Case Else
-                llErrNo = 1
+                llErrNo = ERROR_UNKNOWN
                 lsErrorDescription = GetErrorMessage(llErrNo)
             End Select
             VErr.SetErrorMsg(llErrNo, lsErrorDescription)
@@ -279,16 +279,16 @@ Public Class VRConstituencyConstituencyMember
             VErr = New VError
             Select Case ex.Message
             Case "FK_Record$Constituency_Types_Organisation" 'The OrgID may be incorrect
-                llErrNo = 3
+                llErrNo = ERROR_NO_SUCH_ORGANISATION
                 lsErrorDescription = GetErrorMessage(llErrNo)
             Case "FK_Record$Constituency_Member_Record$Constituency_Types"
-                llErrNo = 4
+                llErrNo = ERROR_NO_SUCH_CONSTITUENCYTYPE
                 lsErrorDescription = GetErrorMessage(llErrNo)
             Case "FK_Record$Constituency_Member_Record$Location"
-                llErrNo = 2
+                llErrNo = ERROR_NO_SUCH_LOCATION_EXIST
                 lsErrorDescription = GetErrorMessage(llErrNo)
             Case Else
-                llErrNo = 1
+                llErrNo = ERROR_UNKNOWN
                 lsErrorDescription = GetErrorMessage(llErrNo)
             End Select
             VErr.SetErrorMsg(llErrNo, lsErrorDescription)
@@ -315,13 +315,13 @@ Public Class VRConstituencyConstituencyMember
             VErr = New VError
             Select Case ex.Message
             Case "FK_Record$Constituency_Types_Organisation" 'The OrgID may be incorrect
-                llErrNo = 3
+                llErrNo = ERROR_NO_SUCH_ORGANISATION
                 lsErrorDescription = GetErrorMessage(llErrNo)
             Case "FK_Record$Constituency_Member_Record$Constituency_Types"
-                llErrNo = 4
+                llErrNo = ERROR_NO_SUCH_CONSTITUENCYTYPE
                 lsErrorDescription = GetErrorMessage(llErrNo)
             Case Else
-                llErrNo = 1
+                llErrNo = ERROR_UNKNOWN
                 lsErrorDescription = GetErrorMessage(llErrNo)
             End Select
             VErr.SetErrorMsg(llErrNo, lsErrorDescription)

@@ -191,22 +191,22 @@ Public Class VRecordAllowance
             sField = ex.Message
             Select Case sField
                 Case "FK_Record$Allowance_Organisation"
-                    llErrorCode = 3
+                    llErrorCode = ERROR_NO_SUCH_ORGANISATION
                     lsErrorDescription = GetErrorMessage(llErrorCode)
                 Case "FK_Record$Allowance_OrgPerson__Info_Created"
-                    llErrorCode = 12
+                    llErrorCode = ERROR_NO_SUCH_USER
                     lsErrorDescription = GetErrorMessage(llErrorCode)
                 Case "FK_Record$Allowance_OrgPerson__Info_Modified"
-                    llErrorCode = 12
+                    llErrorCode = ERROR_NO_SUCH_USER
                     lsErrorDescription = GetErrorMessage(llErrorCode)
                 Case "FK_Record$Allowance_Record$Location_Created"
-                    llErrorCode = 2
+                    llErrorCode = ERROR_NO_SUCH_LOCATION_EXIST
                     lsErrorDescription = GetErrorMessage(llErrorCode)
                 Case "FK_Record$Allowance_Record$Location_Modified"
-                    llErrorCode = 2
+                    llErrorCode = ERROR_NO_SUCH_LOCATION_EXIST
                     lsErrorDescription = GetErrorMessage(llErrorCode)
                 Case Else
-                    llErrorCode = 1
+                    llErrorCode = ERROR_UNKNOWN
                     lsErrorDescription = GetErrorMessage(llErrorCode)
             End Select
             VErr.SetErrorMsg(llErrorCode, lsErrorDescription)
@@ -278,22 +278,22 @@ Public Class VRecordAllowance
             sField = ex.Message
             Select Case sField
                 Case "FK_Record$Allowance_Organisation"
-                    llErrorCode = 3
+                    llErrorCode = ERROR_NO_SUCH_ORGANISATION
                     lsErrorDescription = GetErrorMessage(llErrorCode)
                 Case "FK_Record$Allowance_OrgPerson__Info_Created"
-                    llErrorCode = 12
+                    llErrorCode = ERROR_NO_SUCH_USER
                     lsErrorDescription = GetErrorMessage(llErrorCode)
                 Case "FK_Record$Allowance_OrgPerson__Info_Modified"
-                    llErrorCode = 12
+                    llErrorCode = ERROR_NO_SUCH_USER
                     lsErrorDescription = GetErrorMessage(llErrorCode)
                 Case "FK_Record$Allowance_Record$Location_Created"
-                    llErrorCode = 2
+                    llErrorCode = ERROR_NO_SUCH_LOCATION_EXIST
                     lsErrorDescription = GetErrorMessage(llErrorCode)
                 Case "FK_Record$Allowance_Record$Location_Modified"
-                    llErrorCode = 2
+                    llErrorCode = ERROR_NO_SUCH_LOCATION_EXIST
                     lsErrorDescription = GetErrorMessage(llErrorCode)
                 Case Else
-                    llErrorCode = 1
+                    llErrorCode = ERROR_UNKNOWN
                     lsErrorDescription = GetErrorMessage(llErrorCode)
             End Select
             VErr.SetErrorMsg(llErrorCode, lsErrorDescription)
@@ -414,7 +414,7 @@ Public Class VRecordAllowance
             sField = ex.Message
             Select Case sField
                 Case Else
-                    llErrorCode = 1
+                    llErrorCode = ERROR_UNKNOWN
                     lsErrorDescription = GetErrorMessage(llErrorCode)
             End Select
             VErr.SetErrorMsg(llErrorCode, lsErrorDescription)

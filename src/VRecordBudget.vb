@@ -79,7 +79,7 @@ Public MustInherit Class VRecordBudget
       ' callers must check VErr.
       Me.VErr = New VError
       lsError = lsMessage
-      llErrNum = 1    '--Un-trapped error encountered in update budget
+      llErrNum = ERROR_UNKNOWN    '--Un-trapped error encountered in update budget
       lsErrDesc = GetErrorMessage(llErrNum)
       Me.VErr.SetErrorMsg(llErrNum, lsErrDesc)
     Finally
@@ -122,7 +122,7 @@ Public MustInherit Class VRecordBudget
       ' Code 1 is used for any untrapped delete failure. The exception text is not passed to VErr.
       Me.VErr = New VError
       lsError = lsMessage
-      llErrNum = 1    ''Un-trapped error In Delete Budget
+      llErrNum = ERROR_UNKNOWN    ''Un-trapped error In Delete Budget
       lsErrDesc = GetErrorMessage(llErrNum)
       Me.VErr.SetErrorMsg(llErrNum, lsErrDesc)
     Finally

@@ -207,23 +207,23 @@ Public Class VRecordCadre
 
             Select Case strErrcase
                 Case "FK_Record$Cadre_Organisation"
-                    lngError = 3
+                    lngError = ERROR_NO_SUCH_ORGANISATION
                     strErrMesg = GetErrorMessage(lngError)
                 Case "FK_Record$Cadre_OrgPerson__Info_Created"
-                    lngError = 12
+                    lngError = ERROR_NO_SUCH_USER
                     strErrMesg = GetErrorMessage(lngError)
                 Case "FK_Record$Cadre_OrgPerson__Info_Modified"
-                    lngError = 12
+                    lngError = ERROR_NO_SUCH_USER
                     strErrMesg = GetErrorMessage(lngError)
                 Case "FK_Record$Cadre_Record$Location_Created"
-                    lngError = 2
+                    lngError = ERROR_NO_SUCH_LOCATION_EXIST
                     strErrMesg = GetErrorMessage(lngError)
                 Case "FK_Record$Cadre_Record$Location_Modified"
-                    lngError = 2
+                    lngError = ERROR_NO_SUCH_LOCATION_EXIST
                     strErrMesg = GetErrorMessage(lngError)
 
                 Case Else
-                    lngError = 1
+                    lngError = ERROR_UNKNOWN
                     strErrMesg = GetErrorMessage(lngError)
             End Select
 
@@ -264,23 +264,23 @@ Public Class VRecordCadre
 
             Select Case strErrcase
                 Case "FK_Record$Cadre_Organisation"
-                    lngError = 3
+                    lngError = ERROR_NO_SUCH_ORGANISATION
                     strErrMesg = GetErrorMessage(lngError)
                 Case "FK_Record$Cadre_OrgPerson__Info_Created"
-                    lngError = 12
+                    lngError = ERROR_NO_SUCH_USER
                     strErrMesg = GetErrorMessage(lngError)
                 Case "FK_Record$Cadre_OrgPerson__Info_Modified"
-                    lngError = 12
+                    lngError = ERROR_NO_SUCH_USER
                     strErrMesg = GetErrorMessage(lngError)
                 Case "FK_Record$Cadre_Record$Location_Created"
-                    lngError = 2
+                    lngError = ERROR_NO_SUCH_LOCATION_EXIST
                     strErrMesg = GetErrorMessage(lngError)
                 Case "FK_Record$Cadre_Record$Location_Modified"
-                    lngError = 2
+                    lngError = ERROR_NO_SUCH_LOCATION_EXIST
                     strErrMesg = GetErrorMessage(lngError)
 
                 Case Else
-                    lngError = 1
+                    lngError = ERROR_UNKNOWN
                     strErrMesg = GetErrorMessage(lngError)
             End Select
 
@@ -388,26 +388,26 @@ Public Class VRecordCadre
             Select Case strErrcase
 
                 Case "FK_Designation_Record$Cadre"
-                    lngError = 24
+                    lngError = ERROR_REFERENCE_WITH_DESIGNATION
                     strErrMesg = GetErrorMessage(lngError)
                 Case "FK_Record$Cadre_Organisation"
-                    lngError = 3
+                    lngError = ERROR_NO_SUCH_ORGANISATION
                     strErrMesg = GetErrorMessage(lngError)
                 Case "FK_Record$Cadre_OrgPerson__Info_Created"
-                    lngError = 12
+                    lngError = ERROR_NO_SUCH_USER
                     strErrMesg = GetErrorMessage(lngError)
                 Case "FK_Record$Cadre_OrgPerson__Info_Modified"
-                    lngError = 12
+                    lngError = ERROR_NO_SUCH_USER
                     strErrMesg = GetErrorMessage(lngError)
                 Case "FK_Record$Cadre_Record$Location_Created"
-                    lngError = 2
+                    lngError = ERROR_NO_SUCH_LOCATION_EXIST
                     strErrMesg = GetErrorMessage(lngError)
                 Case "FK_Record$Cadre_Record$Location_Modified"
-                    lngError = 2
+                    lngError = ERROR_NO_SUCH_LOCATION_EXIST
                     strErrMesg = GetErrorMessage(lngError)
 
                 Case Else
-                    lngError = 1
+                    lngError = ERROR_UNKNOWN
                     strErrMesg = GetErrorMessage(lngError)
             End Select
 

@@ -214,25 +214,25 @@ Public Class VRecordDepartmentExam
             ' merely contains a constraint name, falls to 1.
             Select Case mstrError
                 Case "FK_Record$DepartmentExam_Organisation"
-                    mlErrNumber = 3
+                    mlErrNumber = ERROR_NO_SUCH_ORGANISATION
                     msErrMsg = GetErrorMessage(mlErrNumber)
                 Case "FK_Record$DepartmentExam_Designation"
-                    mlErrNumber = 10
+                    mlErrNumber = ERROR_NO_SUCH_DESIGNATION_EXIST
                     msErrMsg = GetErrorMessage(mlErrNumber)
                 Case "FK_Record$DepartmentExam_OrgPerson__Info_Created"
-                    mlErrNumber = 12
+                    mlErrNumber = ERROR_NO_SUCH_USER
                     msErrMsg = GetErrorMessage(mlErrNumber)
                 Case "FK_Record$DepartmentExam_OrgPerson__Info_Modified"
-                    mlErrNumber = 12
+                    mlErrNumber = ERROR_NO_SUCH_USER
                     msErrMsg = GetErrorMessage(mlErrNumber)
                 Case "FK_Record$DepartmentExam_Record$Location_Modified"
-                    mlErrNumber = 2
+                    mlErrNumber = ERROR_NO_SUCH_LOCATION_EXIST
                     msErrMsg = GetErrorMessage(mlErrNumber)
                 Case "FK_Record$DepartmentExam_Record$Location_Created"
-                    mlErrNumber = 2
+                    mlErrNumber = ERROR_NO_SUCH_LOCATION_EXIST
                     msErrMsg = GetErrorMessage(mlErrNumber)
                 Case Else
-                    mlErrNumber = 1
+                    mlErrNumber = ERROR_UNKNOWN
                     msErrMsg = GetErrorMessage(mlErrNumber)
             End Select
             VErr.SetErrorMsg(mlErrNumber, msErrMsg)
@@ -317,25 +317,25 @@ Public Class VRecordDepartmentExam
             mstrError = ex.Message
             Select Case mstrError
                 Case "FK_Record$DepartmentExam_Organisation"
-                    mlErrNumber = 3
+                    mlErrNumber = ERROR_NO_SUCH_ORGANISATION
                     msErrMsg = GetErrorMessage(mlErrNumber)
                 Case "FK_Record$DepartmentExam_Designation"
-                    mlErrNumber = 10
+                    mlErrNumber = ERROR_NO_SUCH_DESIGNATION_EXIST
                     msErrMsg = GetErrorMessage(mlErrNumber)
                 Case "FK_Record$DepartmentExam_OrgPerson__Info_Created"
-                    mlErrNumber = 12
+                    mlErrNumber = ERROR_NO_SUCH_USER
                     msErrMsg = GetErrorMessage(mlErrNumber)
                 Case "FK_Record$DepartmentExam_OrgPerson__Info_Modified"
-                    mlErrNumber = 12
+                    mlErrNumber = ERROR_NO_SUCH_USER
                     msErrMsg = GetErrorMessage(mlErrNumber)
                 Case "FK_Record$DepartmentExam_Record$Location_Modified"
-                    mlErrNumber = 2
+                    mlErrNumber = ERROR_NO_SUCH_LOCATION_EXIST
                     msErrMsg = GetErrorMessage(mlErrNumber)
                 Case "FK_Record$DepartmentExam_Record$Location_Created"
-                    mlErrNumber = 2
+                    mlErrNumber = ERROR_NO_SUCH_LOCATION_EXIST
                     msErrMsg = GetErrorMessage(mlErrNumber)
                 Case Else
-                    mlErrNumber = 1
+                    mlErrNumber = ERROR_UNKNOWN
                     msErrMsg = GetErrorMessage(mlErrNumber)
             End Select
             VErr.SetErrorMsg(mlErrNumber, msErrMsg)
@@ -447,7 +447,7 @@ Public Class VRecordDepartmentExam
             RollBackTransaction(mblnBeginTran)
             VErr = New VError
             mstrError = ex.Message
-            mlErrNumber = 1
+            mlErrNumber = ERROR_UNKNOWN
             msErrMsg = GetErrorMessage(mlErrNumber)
             VErr.SetErrorMsg(mlErrNumber, msErrMsg)
         Finally

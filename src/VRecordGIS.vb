@@ -236,25 +236,25 @@ Public Class VRecordGIS
             ' falls to error 1.
             Select Case lex.Message
                 Case "FK_Record$GIS_Organisation"
-                    llErrorNo = 3
+                    llErrorNo = ERROR_NO_SUCH_ORGANISATION
                     lsErrorDesc = GetErrorMessage(llErrorNo)
                 Case "FK_Record$GIS_OrgPerson__Info_Created"
-                    llErrorNo = 12
+                    llErrorNo = ERROR_NO_SUCH_USER
                     lsErrorDesc = GetErrorMessage(llErrorNo)
                 Case "FK_Record$GIS_OrgPerson__Info_Modified"
-                    llErrorNo = 12
+                    llErrorNo = ERROR_NO_SUCH_USER
                     lsErrorDesc = GetErrorMessage(llErrorNo)
                 Case "FK_Record$GIS_Record$Location_Created"
-                    llErrorNo = 2
+                    llErrorNo = ERROR_NO_SUCH_LOCATION_EXIST
                     lsErrorDesc = GetErrorMessage(llErrorNo)
                 Case "FK_Record$GIS_Record$Location_Modified"
-                    llErrorNo = 2
+                    llErrorNo = ERROR_NO_SUCH_LOCATION_EXIST
                     lsErrorDesc = GetErrorMessage(llErrorNo)
                 Case "FK_Record$GIS_Record$Misc"
-                    llErrorNo = 21
+                    llErrorNo = ERROR_NO_SUCH_CLASS
                     lsErrorDesc = GetErrorMessage(llErrorNo)
                 Case Else
-                    llErrorNo = 1
+                    llErrorNo = ERROR_UNKNOWN
                     lsErrorDesc = GetErrorMessage(llErrorNo)
             End Select
             VErr.SetErrorMsg(llErrorNo, lsErrorDesc)
@@ -315,25 +315,25 @@ Public Class VRecordGIS
             VErr = New VError
             Select Case lex.Message
                 Case "FK_Record$GIS_Organisation"
-                    llErrorNo = 3
+                    llErrorNo = ERROR_NO_SUCH_ORGANISATION
                     lsErrorDesc = GetErrorMessage(llErrorNo)
                 Case "FK_Record$GIS_OrgPerson__Info_Created"
-                    llErrorNo = 12
+                    llErrorNo = ERROR_NO_SUCH_USER
                     lsErrorDesc = GetErrorMessage(llErrorNo)
                 Case "FK_Record$GIS_OrgPerson__Info_Modified"
-                    llErrorNo = 12
+                    llErrorNo = ERROR_NO_SUCH_USER
                     lsErrorDesc = GetErrorMessage(llErrorNo)
                 Case "FK_Record$GIS_Record$Location_Created"
-                    llErrorNo = 2
+                    llErrorNo = ERROR_NO_SUCH_LOCATION_EXIST
                     lsErrorDesc = GetErrorMessage(llErrorNo)
                 Case "FK_Record$GIS_Record$Location_Modified"
-                    llErrorNo = 2
+                    llErrorNo = ERROR_NO_SUCH_LOCATION_EXIST
                     lsErrorDesc = GetErrorMessage(llErrorNo)
                 Case "FK_Record$GIS_Record$Misc"
-                    llErrorNo = 21
+                    llErrorNo = ERROR_NO_SUCH_CLASS
                     lsErrorDesc = GetErrorMessage(llErrorNo)
                 Case Else
-                    llErrorNo = 1
+                    llErrorNo = ERROR_UNKNOWN
                     lsErrorDesc = GetErrorMessage(llErrorNo)
             End Select
             VErr.SetErrorMsg(llErrorNo, lsErrorDesc)
@@ -455,7 +455,7 @@ Public Class VRecordGIS
 
             Select Case lex.Message
                 Case Else
-                    llErrorNo = 1
+                    llErrorNo = ERROR_UNKNOWN
                     lsErrorDesc = GetErrorMessage(llErrorNo)
             End Select
             VErr.SetErrorMsg(llErrorNo, lsErrorDesc)

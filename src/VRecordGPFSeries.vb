@@ -163,8 +163,8 @@ Public Class VRecordGPFSeries
     ''DateCreated=11/07/2010
     Public Sub CreateGPFSeries()
         Dim lsMsg As String
-        Dim lisInitFailed As Boolean
-        Dim llRetVal As Long
+        Dim lbBeginTransaction As Boolean
+        Dim llErrNo As Long
         Dim lsErrorMessage As String
         Dim Ex As Exception
         VErr = Nothing
@@ -172,7 +172,7 @@ Public Class VRecordGPFSeries
 
             ' The same flag goes to both commit and rollback, so a call nested inside an outer
             ' transaction leaves the outer one to decide.
-            lisInitFailed = BeginTransaction()
+            lbBeginTransaction = BeginTransaction()
 
             ' Runs before the insert so both rows are written in one transaction; the insert takes
             ' its key from LeafID, not from GPFSeriesID.
@@ -180,14 +180,14 @@ Public Class VRecordGPFSeries
 
             InsertGPFSeries()
 
-            CommitTransaction(lisInitFailed)
+            CommitTransaction(lbBeginTransaction)
         Catch Ex
             ErrorLog(Today, "PayCommission", "VRecordPaycommission", "Create PayCommission", Ex.Message)
 
             '   If Initializedfailed value is false and if called from
             '   outside and inside then only Rollback  otherwise not
 
-            RollBackTransaction(lisInitFailed)
+            RollBackTransaction(lbBeginTransaction)
             VErr = New VError
             'This part is important and should be done inall the class modules that are likely to get called as nested
             lsMsg = Ex.Message
@@ -197,36 +197,36 @@ Public Class VRecordGPFSeries
                 ' Ex.Message must equal the constraint name exactly; any other text, including a
                 ' longer message that contains it, falls to code 1.
                 Case "FK_Record$GPFSeries_Organisation"
-                    lsErrorMessage = GetErrorMessage(3)
-                    llRetVal = 3
+                    lsErrorMessage = GetErrorMessage(ERROR_NO_SUCH_ORGANISATION)
+                    llErrNo = ERROR_NO_SUCH_ORGANISATION
 
                 Case "FK_Record$GPFSeries_OrgPerson__Info_Created"
-                    lsErrorMessage = GetErrorMessage(12)
-                    llRetVal = 12
+                    lsErrorMessage = GetErrorMessage(ERROR_NO_SUCH_USER)
+                    llErrNo = ERROR_NO_SUCH_USER
 
                 Case "FK_Record$GPFSeries_OrgPerson__Info_Modified"
-                    lsErrorMessage = GetErrorMessage(12)
-                    llRetVal = 12
+                    lsErrorMessage = GetErrorMessage(ERROR_NO_SUCH_USER)
+                    llErrNo = ERROR_NO_SUCH_USER
 
                 Case "FK_Record$GPFSeries_Record$Location_Created"
-                    lsErrorMessage = GetErrorMessage(2)
-                    llRetVal = 2
+                    lsErrorMessage = GetErrorMessage(ERROR_NO_SUCH_LOCATION_EXIST)
+                    llErrNo = ERROR_NO_SUCH_LOCATION_EXIST
 
                 Case "FK_Record$GPFSeries_Record$Location_Modified"
-                    lsErrorMessage = GetErrorMessage(2)
-                    llRetVal = 2
+                    lsErrorMessage = GetErrorMessage(ERROR_NO_SUCH_LOCATION_EXIST)
+                    llErrNo = ERROR_NO_SUCH_LOCATION_EXIST
 
                 Case "FK_Record$GPFSeries_Record$Location"
-                    lsErrorMessage = GetErrorMessage(2)
-                    llRetVal = 2
+                    lsErrorMessage = GetErrorMessage(ERROR_NO_SUCH_LOCATION_EXIST)
+                    llErrNo = ERROR_NO_SUCH_LOCATION_EXIST
 
                 Case Else
-                    llRetVal = 1
-                    lsErrorMessage = GetErrorMessage(1)
+                    llErrNo = ERROR_UNKNOWN
+                    lsErrorMessage = GetErrorMessage(ERROR_UNKNOWN)
             End Select
 
             ' The exception is not rethrown, so callers must check VErr after calling this method.
-            VErr.SetErrorMsg(llRetVal, lsErrorMessage)
+            VErr.SetErrorMsg(llErrNo, lsErrorMessage)
 
 
         Finally
@@ -280,15 +280,15 @@ Public Class VRecordGPFSeries
 
     Public Sub UpdateGPFSeries()
         Dim lsMsg As String
-        Dim lisInitFailed As Boolean
+        Dim lbBeginTransaction As Boolean
         Dim lsErrorMessage As String
-        Dim llRetVal As Long
+        Dim llErrNo As Long
         Dim Ex As Exception
         VErr = Nothing
         Try
 
             ' The series row is updated first, then the record table, both in one transaction.
-            lisInitFailed = BeginTransaction()
+            lbBeginTransaction = BeginTransaction()
 
             '1) update the data in the GPFSeries table
 
@@ -296,13 +296,13 @@ Public Class VRecordGPFSeries
 
             '2) update the latest modified date in the record table
             UpdaeRecord()
-            CommitTransaction(lisInitFailed)
+            CommitTransaction(lbBeginTransaction)
         Catch Ex
             ErrorLog(Today, "PayCommission", "VRecordPaycommission", "Create PayCommission", Ex.Message)
             '   If Initializedfailed value is false and if called from
             '   outside and inside then only Rollback  otherwise not
 
-            RollBackTransaction(lisInitFailed)
+            RollBackTransaction(lbBeginTransaction)
 
             VErr = New VError
 
@@ -311,35 +311,35 @@ Public Class VRecordGPFSeries
             Select Case lsMsg
 
                 Case "FK_Record$GPFSeries_Organisation"
-                    lsErrorMessage = GetErrorMessage(3)
-                    llRetVal = 3
+                    lsErrorMessage = GetErrorMessage(ERROR_NO_SUCH_ORGANISATION)
+                    llErrNo = ERROR_NO_SUCH_ORGANISATION
 
                 Case "FK_Record$GPFSeries_OrgPerson__Info_Created"
-                    lsErrorMessage = GetErrorMessage(12)
-                    llRetVal = 12
+                    lsErrorMessage = GetErrorMessage(ERROR_NO_SUCH_USER)
+                    llErrNo = ERROR_NO_SUCH_USER
 
                 Case "FK_Record$GPFSeries_OrgPerson__Info_Modified"
-                    lsErrorMessage = GetErrorMessage(12)
-                    llRetVal = 12
+                    lsErrorMessage = GetErrorMessage(ERROR_NO_SUCH_USER)
+                    llErrNo = ERROR_NO_SUCH_USER
 
                 Case "FK_Record$GPFSeries_Record$Location_Created"
-                    lsErrorMessage = GetErrorMessage(2)
-                    llRetVal = 2
+                    lsErrorMessage = GetErrorMessage(ERROR_NO_SUCH_LOCATION_EXIST)
+                    llErrNo = ERROR_NO_SUCH_LOCATION_EXIST
 
                 Case "FK_Record$GPFSeries_Record$Location_Modified"
-                    lsErrorMessage = GetErrorMessage(2)
-                    llRetVal = 2
+                    lsErrorMessage = GetErrorMessage(ERROR_NO_SUCH_LOCATION_EXIST)
+                    llErrNo = ERROR_NO_SUCH_LOCATION_EXIST
 
                 Case "FK_Record$GPFSeries_Record$Location"
-                    lsErrorMessage = GetErrorMessage(2)
-                    llRetVal = 2
+                    lsErrorMessage = GetErrorMessage(ERROR_NO_SUCH_LOCATION_EXIST)
+                    llErrNo = ERROR_NO_SUCH_LOCATION_EXIST
 
                 Case Else
-                    llRetVal = 1
-                    lsErrorMessage = GetErrorMessage(1)
+                    llErrNo = ERROR_UNKNOWN
+                    lsErrorMessage = GetErrorMessage(ERROR_UNKNOWN)
             End Select
 
-            VErr.SetErrorMsg(llRetVal, lsErrorMessage)
+            VErr.SetErrorMsg(llErrNo, lsErrorMessage)
 
 
         Finally
@@ -447,26 +447,26 @@ Public Class VRecordGPFSeries
     ''DateCreated=11/07/2010
     Public Sub DeleteGPFSeries()
         Dim lsMsg As String
-        Dim lisInitFailed As Boolean
+        Dim lbBeginTransaction As Boolean
         Dim lsErrorMessage As String
-        Dim llRetVal As Long
+        Dim llErrNo As Long
         Dim Ex As Exception
         VErr = Nothing
         Try
 
-            lisInitFailed = BeginTransaction()
+            lbBeginTransaction = BeginTransaction()
             ' The series row is deleted before its base record, inside one transaction.
             DeleteGPFSeries_Table()
 
             DeleteRecord()
 
-            CommitTransaction(lisInitFailed)
+            CommitTransaction(lbBeginTransaction)
 
         Catch Ex
             '   If Initializedfailed value is false and if called from
             '   outside and inside then only Rollback  otherwise not
 
-            RollBackTransaction(lisInitFailed)
+            RollBackTransaction(lbBeginTransaction)
             VErr = New VError
 
 
@@ -476,15 +476,15 @@ Public Class VRecordGPFSeries
             Select Case lsMsg
                 ' Raised when another row still refers to this series; it maps to message 14.
                 Case "FK_Person$Expert_Record$GPFSeries"
-                    lsErrorMessage = GetErrorMessage(14)
-                    llRetVal = 14
+                    lsErrorMessage = GetErrorMessage(ERROR_REFERENCE_WITH_EXISTING_PERSON)
+                    llErrNo = ERROR_REFERENCE_WITH_EXISTING_PERSON
 
                 Case Else
-                    llRetVal = 1
-                    lsErrorMessage = GetErrorMessage(1)
+                    llErrNo = ERROR_UNKNOWN
+                    lsErrorMessage = GetErrorMessage(ERROR_UNKNOWN)
             End Select
 
-            VErr.SetErrorMsg(llRetVal, lsErrorMessage)
+            VErr.SetErrorMsg(llErrNo, lsErrorMessage)
 
         Finally
         End Try

@@ -251,25 +251,25 @@ Public Class VRecordHoliday
             ' that contains the name, falls to error 1.
             Select Case lsErrSource
                 Case "FK_Record$Holiday_Organisation"
-                    llErrNum = 3
+                    llErrNum = ERROR_NO_SUCH_ORGANISATION
                     lsErrMsg = GetErrorMessage(llErrNum)
                 Case "FK_Record$Holiday_Record$Location"
-                    llErrNum = 20
+                    llErrNum = ERROR_NO_SUCH_OFFICE
                     lsErrMsg = GetErrorMessage(llErrNum)
                 Case "FK_Record$Holiday_OrgPerson__Info_Created"
-                    llErrNum = 12
+                    llErrNum = ERROR_NO_SUCH_USER
                     lsErrMsg = GetErrorMessage(llErrNum)
                 Case "FK_Record$Holiday_OrgPerson__Info_Modified"
-                    llErrNum = 12
+                    llErrNum = ERROR_NO_SUCH_USER
                     lsErrMsg = GetErrorMessage(llErrNum)
                 Case "FK_Record$Holiday_Record$Location_Created"
-                    llErrNum = 2
+                    llErrNum = ERROR_NO_SUCH_LOCATION_EXIST
                     lsErrMsg = GetErrorMessage(llErrNum)
                 Case "FK_Record$Holiday_Record$Location_Modified"
-                    llErrNum = 2
+                    llErrNum = ERROR_NO_SUCH_LOCATION_EXIST
                     lsErrMsg = GetErrorMessage(llErrNum)
                 Case Else
-                    llErrNum = 1
+                    llErrNum = ERROR_UNKNOWN
                     lsErrMsg = GetErrorMessage(llErrNum)
             End Select
             VErr.SetErrorMsg(llErrNum, lsErrMsg)
@@ -323,25 +323,25 @@ Public Class VRecordHoliday
             Dim llErrNum As Long
             Select Case lsErrSource
                 Case "FK_Record$Holiday_Organisation"
-                    llErrNum = 3
+                    llErrNum = ERROR_NO_SUCH_ORGANISATION
                     lsErrMsg = GetErrorMessage(llErrNum)
                 Case "FK_Record$Holiday_Record$Location"
-                    llErrNum = 20
+                    llErrNum = ERROR_NO_SUCH_OFFICE
                     lsErrMsg = GetErrorMessage(llErrNum)
                 Case "FK_Record$Holiday_OrgPerson__Info_Created"
-                    llErrNum = 12
+                    llErrNum = ERROR_NO_SUCH_USER
                     lsErrMsg = GetErrorMessage(llErrNum)
                 Case "FK_Record$Holiday_OrgPerson__Info_Modified"
-                    llErrNum = 12
+                    llErrNum = ERROR_NO_SUCH_USER
                     lsErrMsg = GetErrorMessage(llErrNum)
                 Case "FK_Record$Holiday_Record$Location_Created"
-                    llErrNum = 2
+                    llErrNum = ERROR_NO_SUCH_LOCATION_EXIST
                     lsErrMsg = GetErrorMessage(llErrNum)
                 Case "FK_Record$Holiday_Record$Location_Modified"
-                    llErrNum = 2
+                    llErrNum = ERROR_NO_SUCH_LOCATION_EXIST
                     lsErrMsg = GetErrorMessage(llErrNum)
                 Case Else
-                    llErrNum = 1
+                    llErrNum = ERROR_UNKNOWN
                     lsErrMsg = GetErrorMessage(llErrNum)
             End Select
             VErr.SetErrorMsg(llErrNum, lsErrMsg)
@@ -454,7 +454,7 @@ Public Class VRecordHoliday
             lsErrSource = ex.Message
             Dim lsErrMsg As String
             Dim llErrNum As Long
-            llErrNum = 1
+            llErrNum = ERROR_UNKNOWN
             lsErrMsg = GetErrorMessage(llErrNum)
             VErr.SetErrorMsg(llErrNum, lsErrMsg)
         Finally

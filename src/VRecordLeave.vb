@@ -305,28 +305,28 @@ Public Class VRecordLeave
 
                 Case "FK_Record$Leave_Organisation"
 
-                    llngErrNo = 3
+                    llngErrNo = ERROR_NO_SUCH_ORGANISATION
                     lsDBErrMsg = GetErrorMessage(llngErrNo)
 
                 Case "FK_Record$Leave_OrgPerson__Info_Created"
-                    llngErrNo = 12
+                    llngErrNo = ERROR_NO_SUCH_USER
                     lsDBErrMsg = GetErrorMessage(llngErrNo)
 
                 Case "FK_Record$Leave_OrgPerson__Info_Modified"
-                    llngErrNo = 12
+                    llngErrNo = ERROR_NO_SUCH_USER
                     lsDBErrMsg = GetErrorMessage(llngErrNo)
 
                 Case "FK_Record$Leave_Record$Location_Created"
-                    llngErrNo = 2
+                    llngErrNo = ERROR_NO_SUCH_LOCATION_EXIST
                     lsDBErrMsg = GetErrorMessage(llngErrNo)
 
                 Case "FK_Record$Leave_Record$Location_Modified"
-                    llngErrNo = 2
+                    llngErrNo = ERROR_NO_SUCH_LOCATION_EXIST
                     lsDBErrMsg = GetErrorMessage(llngErrNo)
 
 
                 Case Else
-                    llngErrNo = 1
+                    llngErrNo = ERROR_UNKNOWN
                     lsDBErrMsg = GetErrorMessage(llngErrNo)
 
 
@@ -384,36 +384,36 @@ Public Class VRecordLeave
 
                 Case "FK_Record$Leave_Organisation"
 
-                    llngErrNo = 3
+                    llngErrNo = ERROR_NO_SUCH_ORGANISATION
                     lsDBErrMsg = GetErrorMessage(llngErrNo)
 
                 Case "FK_Record$Leave_Role_Created"
-                    llngErrNo = 19
+                    llngErrNo = ERROR_NO_SUCH_ROLE
                     lsDBErrMsg = GetErrorMessage(llngErrNo)
 
                 Case "FK_Record$Leave_Role_Modified"
-                    llngErrNo = 19
+                    llngErrNo = ERROR_NO_SUCH_ROLE
                     lsDBErrMsg = GetErrorMessage(llngErrNo)
 
                 Case "FK_Record$Leave_OrgPerson__Info_Created"
-                    llngErrNo = 12
+                    llngErrNo = ERROR_NO_SUCH_USER
                     lsDBErrMsg = GetErrorMessage(llngErrNo)
 
                 Case "FK_Record$Leave_OrgPerson__Info_Modified"
-                    llngErrNo = 12
+                    llngErrNo = ERROR_NO_SUCH_USER
                     lsDBErrMsg = GetErrorMessage(llngErrNo)
 
                 Case "FK_Record$Leave_Record$Location_Created"
-                    llngErrNo = 2
+                    llngErrNo = ERROR_NO_SUCH_LOCATION_EXIST
                     lsDBErrMsg = GetErrorMessage(llngErrNo)
 
                 Case "FK_Record$Leave_Record$Location_Modified"
-                    llngErrNo = 2
+                    llngErrNo = ERROR_NO_SUCH_LOCATION_EXIST
                     lsDBErrMsg = GetErrorMessage(llngErrNo)
 
 
                 Case Else
-                    llngErrNo = 1
+                    llngErrNo = ERROR_UNKNOWN
                     lsDBErrMsg = GetErrorMessage(llngErrNo)
 
 
@@ -542,7 +542,7 @@ Public Class VRecordLeave
             lsDBErrMsg = ex.Message
             Select Case lsDBErrMsg
                 Case Else
-                    llngErrNo = 1
+                    llngErrNo = ERROR_UNKNOWN
                     lsDBErrMsg = GetErrorMessage(llngErrNo)
             End Select
             VErr.SetErrorMsg(llngErrNo, lsDBErrMsg)

@@ -1017,17 +1017,17 @@ Public Class VRecordLocation
             VErr = New VError
             Select Case Ex.Message
                 Case "FK_Record$Location_Record$Location"
-                    llErrorCode = 2
+                    llErrorCode = ERROR_NO_SUCH_LOCATION_EXIST
                 Case "FK_Record$Location_Record$LocationMapping"
-                    llErrorCode = 2
+                    llErrorCode = ERROR_NO_SUCH_LOCATION_EXIST
                 Case "FK_Record$Location_Organisation"
-                    llErrorCode = 3
+                    llErrorCode = ERROR_NO_SUCH_ORGANISATION
                 Case "ERROR_DUPLICATE_LOCATIONNAME"
-                    llErrorCode = 5
+                    llErrorCode = ERROR_DUPLICATE_NAME
                 Case "ERROR_DUPLICATE_LOCATIONSHORTNAME"
-                    llErrorCode = 6
+                    llErrorCode = ERROR_DUPLICATE_SHORTNAME
                 Case Else
-                    llErrorCode = 1
+                    llErrorCode = ERROR_UNKNOWN
             End Select
 
             lsMessage = GetErrorMessage(llErrorCode)
@@ -1166,15 +1166,15 @@ Public Class VRecordLocation
             VErr = New VError
             Select Case Ex.Message
                 Case "FK_Record$Location_Record$Location"
-                    llErrorCode = 2
+                    llErrorCode = ERROR_NO_SUCH_LOCATION_EXIST
                     lsMessage = GetErrorMessage(llErrorCode)
                 Case "FK_Department_Record$Location_Modified", "FK_Department_Record$Location_Created"
                 Case "ERROR_DUPLICATE_LOCATIONNAME"
-                    llErrorCode = 5
+                    llErrorCode = ERROR_DUPLICATE_NAME
                 Case "ERROR_DUPLICATE_LOCATIONSHORTNAME"
-                    llErrorCode = 6
+                    llErrorCode = ERROR_DUPLICATE_SHORTNAME
                 Case Else
-                    llErrorCode = 1
+                    llErrorCode = ERROR_UNKNOWN
             End Select
             lsMessage = GetErrorMessage(llErrorCode)
             VErr.SetErrorMsg(llErrorCode, lsMessage)
@@ -1404,55 +1404,55 @@ Public Class VRecordLocation
             VErr = New VError
             Select Case Ex.Message
                 Case "FK_Record$Location_Record$Location"
-                    llErrorCode = 38
+                    llErrorCode = ERROR_REFERENCE_WITH_EXISTING_LOCATION
                 Case "FK_Department_Record$Location_Created"
-                    llErrorCode = 13
+                    llErrorCode = ERROR_REFERENCE_WITH_EXISTING_DEPARTMENT
                 Case "FK_Department_Record$Location_Modified"
-                    llErrorCode = 13
+                    llErrorCode = ERROR_REFERENCE_WITH_EXISTING_DEPARTMENT
                 Case "FK_Person_Record$Location"
-                    llErrorCode = 14
+                    llErrorCode = ERROR_REFERENCE_WITH_EXISTING_PERSON
                 Case "FK_Record$DepartmentExam_Record$Location_Created"
-                    llErrorCode = 23
+                    llErrorCode = ERROR_REFERENCE_WITH_DEPARTMENTEXAM
                 Case "FK_Record$DepartmentExam_Record$Location_Modified"
-                    llErrorCode = 23
+                    llErrorCode = ERROR_REFERENCE_WITH_DEPARTMENTEXAM
                 Case "FK_Record$GIS_Record$Location_Created"
-                    llErrorCode = 28
+                    llErrorCode = ERROR_REFERENCE_WITH_GIS
                 Case "FK_Record$GIS_Record$Location_Modified"
-                    llErrorCode = 28
+                    llErrorCode = ERROR_REFERENCE_WITH_GIS
                 Case "FK_Record$GPFSeries_Record$Location"
-                    llErrorCode = 29
+                    llErrorCode = ERROR_REFERENCE_WITH_GPFSeries
                 Case "FK_Record$GPFSeries_Record$Location_Modified"
-                    llErrorCode = 29
+                    llErrorCode = ERROR_REFERENCE_WITH_GPFSeries
                 Case "FK_Record$Holiday_Record$Location"
-                    llErrorCode = 30
+                    llErrorCode = ERROR_REFERENCE_WITH_HOLIDAY
                 Case "FK_Record$Holiday_Record$Location_Created"
-                    llErrorCode = 30
+                    llErrorCode = ERROR_REFERENCE_WITH_HOLIDAY
                 Case "FK_Record$PayCommission_Record$Location_Created"
-                    llErrorCode = 31
+                    llErrorCode = ERROR_REFERENCE_WITH_PAYCOMMISSION
                 Case "FK_Record$PayCommission_Record$Location_Modified"
-                    llErrorCode = 31
+                    llErrorCode = ERROR_REFERENCE_WITH_PAYCOMMISSION
                 Case "FK_Record$Qualification_Record$Location_Created"
-                    llErrorCode = 32
+                    llErrorCode = ERROR_REFERENCE_WITH_QUALIFICATION
                 Case "FK_Record$Qualification_Record$Location_Modified"
-                    llErrorCode = 32
+                    llErrorCode = ERROR_REFERENCE_WITH_QUALIFICATION
                 Case "FK_Record$Religion_Record$Location_Created"
-                    llErrorCode = 33
+                    llErrorCode = ERROR_REFERENCE_WITH_RELIGION
                 Case "FK_Record$Religion_Record$Location_Modified"
-                    llErrorCode = 33
+                    llErrorCode = ERROR_REFERENCE_WITH_RELIGION
                 Case "FK_Record$Scale_Record$Location_Created"
-                    llErrorCode = 34
+                    llErrorCode = ERROR_REFERENCE_WITH_SCALE
                 Case "FK_Record$Scale_Record$Location_Modified"
-                    llErrorCode = 34
+                    llErrorCode = ERROR_REFERENCE_WITH_SCALE
                 Case "FK_Deputation_Record$Location_Department"
-                    llErrorCode = 26
+                    llErrorCode = ERROR_REFERENCE_WITH_DEPUTATION
                 Case "FK_Record$Budget_BudgetTypes_Record$Location"
-                    llErrorCode = 40
+                    llErrorCode = ERROR_REFERENCE_WITH_BUDGETTYPE
                 Case "Reffered With Employee"
-                    llErrorCode = 44
+                    llErrorCode = ERROR_REFFERED_WITH_EMPLOYEE
                 Case "Reffered With Department Head"
-                    llErrorCode = 45
+                    llErrorCode = ERROR_REFFERED_WITH_DEPARTMENTHEAD
                 Case Else
-                    llErrorCode = 1
+                    llErrorCode = ERROR_UNKNOWN
             End Select
 
             lsMessage = GetErrorMessage(llErrorCode)

@@ -187,23 +187,23 @@ Public Class VRecordMisc
             ' starts and assigned on failure.
             Select Case ex.Message
                 Case "FK_Record$Misc_Organisation"
-                    lErr = 3
+                    lErr = ERROR_NO_SUCH_ORGANISATION
                     lsErr = GetErrorMessage(lErr)
 
 
                 Case "FK_Record$Misc_Record$Location"
-                    lErr = 2
+                    lErr = ERROR_NO_SUCH_LOCATION_EXIST
                     lsErr = GetErrorMessage(lErr)
 
                 Case "ERROR_DUPLICATE_MISCNAME"
-                    lErr = 5
+                    lErr = ERROR_DUPLICATE_NAME
                     lsErr = GetErrorMessage(lErr)
 
                 Case "ERROR_DUPLICATE_MISCSHORTNAME"
-                    lErr = 6
+                    lErr = ERROR_DUPLICATE_SHORTNAME
                     lsErr = GetErrorMessage(lErr)
                 Case Else
-                    lErr = 1
+                    lErr = ERROR_UNKNOWN
                     lsErr = GetErrorMessage(lErr)
             End Select
             VErr.SetErrorMsg(lErr, lsErr)
@@ -417,23 +417,23 @@ Public Class VRecordMisc
             VErr = New VError()
             Select Case ex.Message
                 Case "FK_Record$Misc_Organisation"
-                    lErr = 3
+                    lErr = ERROR_NO_SUCH_ORGANISATION
                     lsErr = GetErrorMessage(lErr)
 
 
                 Case "FK_Record$Misc_Record$Location"
-                    lErr = 2
+                    lErr = ERROR_NO_SUCH_LOCATION_EXIST
                     lsErr = GetErrorMessage(lErr)
 
                 Case "ERROR_DUPLICATE_MISCNAME"
-                    lErr = 5
+                    lErr = ERROR_DUPLICATE_NAME
                     lsErr = GetErrorMessage(lErr)
 
                 Case "ERROR_DUPLICATE_MISCSHORTNAME"
-                    lErr = 6
+                    lErr = ERROR_DUPLICATE_SHORTNAME
                     lsErr = GetErrorMessage(lErr)
                 Case Else
-                    lErr = 1
+                    lErr = ERROR_UNKNOWN
                     lsErr = GetErrorMessage(lErr)
             End Select
             VErr.SetErrorMsg(lErr, lsErr)
@@ -480,20 +480,20 @@ Public Class VRecordMisc
 
             Select Case ex.Message
                 Case "FK_Record$Misc_Record$Misc"
-                    lErr = 25
+                    lErr = ERROR_REFERENCE_WITH_PARENTRECORD
                     lsErr = GetErrorMessage(lErr)
                 Case "FK_Record$GIS_Record$Misc"
-                    lErr = 28
+                    lErr = ERROR_REFERENCE_WITH_GIS
                     lsErr = GetErrorMessage(lErr)
                 ' Both exam-detail references map to the same code, 39.
                 Case "FK_Exp_ExamDetails_Record$Misc_ExamSubject"
-                    lErr = 39
+                    lErr = ERROR_REFERENCE_WITH_EXAMDETAILS
                     lsErr = GetErrorMessage(lErr)
                 Case "FK_Exp_ExamDetails_Record$Misc_Institute"
-                    lErr = 39
+                    lErr = ERROR_REFERENCE_WITH_EXAMDETAILS
                     lsErr = GetErrorMessage(lErr)
                 Case Else
-                    lErr = 1
+                    lErr = ERROR_UNKNOWN
                     lsErr = GetErrorMessage(lErr)
             End Select
 

@@ -191,22 +191,22 @@ Public Class VRecordPayCommission : Inherits VRecord : Implements IDisposable
             ' match picks a specific code; any other text becomes error 1.
             Select Case lsErrNumber
                 Case "FK_Record$PayCommission_Organisation"
-                    llErrorNo = 3
+                    llErrorNo = ERROR_NO_SUCH_ORGANISATION
                     lsErrorMessage = GetErrorMessage(llErrorNo)
                 Case "FK_Record$PayCommission_OrgPerson__Info_Created"
-                    llErrorNo = 12
+                    llErrorNo = ERROR_NO_SUCH_USER
                     lsErrorMessage = GetErrorMessage(llErrorNo)
                 Case "FK_Record$PayCommission_OrgPerson__Info_Modified"
-                    llErrorNo = 12
+                    llErrorNo = ERROR_NO_SUCH_USER
                     lsErrorMessage = GetErrorMessage(llErrorNo)
                 Case "FK_Record$PayCommission_Record$Location_Created"
-                    llErrorNo = 2
+                    llErrorNo = ERROR_NO_SUCH_LOCATION_EXIST
                     lsErrorMessage = GetErrorMessage(llErrorNo)
                 Case "FK_Record$PayCommission_Record$Location_Modified"
-                    llErrorNo = 2
+                    llErrorNo = ERROR_NO_SUCH_LOCATION_EXIST
                     lsErrorMessage = GetErrorMessage(llErrorNo)
                 Case Else
-                    llErrorNo = 1
+                    llErrorNo = ERROR_UNKNOWN
                     lsErrorMessage = GetErrorMessage(llErrorNo)
             End Select
             ' VErr is cleared at the start of each call and assigned only on failure. Callers must
@@ -275,22 +275,22 @@ Public Class VRecordPayCommission : Inherits VRecord : Implements IDisposable
             lsErrNumber = lsErrString
             Select Case lsErrNumber
                 Case "FK_Record$PayCommission_Organisation"
-                    llErrorNo = 3
+                    llErrorNo = ERROR_NO_SUCH_ORGANISATION
                     lsErrorMessage = GetErrorMessage(llErrorNo)
                 Case "FK_Record$PayCommission_OrgPerson__Info_Created"
-                    llErrorNo = 12
+                    llErrorNo = ERROR_NO_SUCH_USER
                     lsErrorMessage = GetErrorMessage(llErrorNo)
                 Case "FK_Record$PayCommission_OrgPerson__Info_Modified"
-                    llErrorNo = 12
+                    llErrorNo = ERROR_NO_SUCH_USER
                     lsErrorMessage = GetErrorMessage(llErrorNo)
                 Case "FK_Record$PayCommission_Record$Location_Created"
-                    llErrorNo = 2
+                    llErrorNo = ERROR_NO_SUCH_LOCATION_EXIST
                     lsErrorMessage = GetErrorMessage(llErrorNo)
                 Case "FK_Record$PayCommission_Record$Location_Modified"
-                    llErrorNo = 2
+                    llErrorNo = ERROR_NO_SUCH_LOCATION_EXIST
                     lsErrorMessage = GetErrorMessage(llErrorNo)
                 Case Else
-                    llErrorNo = 1
+                    llErrorNo = ERROR_UNKNOWN
                     lsErrorMessage = GetErrorMessage(llErrorNo)
             End Select
             VErr.SetErrorMsg(llErrorNo, lsErrorMessage)
@@ -414,11 +414,11 @@ Public Class VRecordPayCommission : Inherits VRecord : Implements IDisposable
             lsErrNumber = lsMessage
             Select Case lsErrNumber
                 Case "FK_Record$Scale_Record$PayCommission"
-                    llErrorNo = 34 'Me is refered by Scale
+                    llErrorNo = ERROR_REFERENCE_WITH_SCALE 'Me is refered by Scale
                 Case "Reffered With Scale"
-                    llErrorNo = 42  'Scale reffered While deleting
+                    llErrorNo = ERROR_REFFERED_WITH_SCALE  'Scale reffered While deleting
                 Case Else
-                    llErrorNo = 1
+                    llErrorNo = ERROR_UNKNOWN
             End Select
             lsErrorMessage = GetErrorMessage(llErrorNo)
             VErr.SetErrorMsg(llErrorNo, lsErrorMessage)

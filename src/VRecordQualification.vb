@@ -170,22 +170,22 @@ Public Class VRecordQualification
             ' error 1.
             Select Case plngErr
                 Case "FK_Record$Qualification_Organisation"
-                    plngErrNo = 3
+                    plngErrNo = ERROR_NO_SUCH_ORGANISATION
                     psErrMsg = GetErrorMessage(plngErrNo)
                 Case "FK_Record$Qualification_OrgPerson__Info_Created"
-                    plngErrNo = 12
+                    plngErrNo = ERROR_NO_SUCH_USER
                     psErrMsg = GetErrorMessage(plngErrNo)
                 Case "FK_Record$Qualification_OrgPerson__Info_Modified"
-                    plngErrNo = 12
+                    plngErrNo = ERROR_NO_SUCH_USER
                     psErrMsg = GetErrorMessage(plngErrNo)
                 Case "FK_Record$Qualification_Record$Location_Created"
-                    plngErrNo = 2
+                    plngErrNo = ERROR_NO_SUCH_LOCATION_EXIST
                     psErrMsg = GetErrorMessage(plngErrNo)
                 Case "FK_Record$Qualification_Record$Location_Modified"
-                    plngErrNo = 2
+                    plngErrNo = ERROR_NO_SUCH_LOCATION_EXIST
                     psErrMsg = GetErrorMessage(plngErrNo)
                 Case Else
-                    plngErrNo = 1
+                    plngErrNo = ERROR_UNKNOWN
                     psErrMsg = GetErrorMessage(plngErrNo)
             End Select
             VErr.SetErrorMsg(plngErrNo, psErrMsg)
@@ -230,22 +230,22 @@ Public Class VRecordQualification
             Dim plngErr As String = ex.Message.ToString()
             Select Case plngErr
                 Case "FK_Record$Qualification_Organisation"
-                    plngErrNo = 3
+                    plngErrNo = ERROR_NO_SUCH_ORGANISATION
                     psErrMsg = GetErrorMessage(plngErrNo)
                 Case "FK_Record$Qualification_OrgPerson__Info_Created"
-                    plngErrNo = 12
+                    plngErrNo = ERROR_NO_SUCH_USER
                     psErrMsg = GetErrorMessage(plngErrNo)
                 Case "FK_Record$Qualification_OrgPerson__Info_Modified"
-                    plngErrNo = 12
+                    plngErrNo = ERROR_NO_SUCH_USER
                     psErrMsg = GetErrorMessage(plngErrNo)
                 Case "FK_Record$Qualification_Record$Location_Created"
-                    plngErrNo = 2
+                    plngErrNo = ERROR_NO_SUCH_LOCATION_EXIST
                     psErrMsg = GetErrorMessage(plngErrNo)
                 Case "FK_Record$Qualification_Record$Location_Modified"
-                    plngErrNo = 2
+                    plngErrNo = ERROR_NO_SUCH_LOCATION_EXIST
                     psErrMsg = GetErrorMessage(plngErrNo)
                 Case Else
-                    plngErrNo = 1
+                    plngErrNo = ERROR_UNKNOWN
                     psErrMsg = GetErrorMessage(plngErrNo)
             End Select
             VErr.SetErrorMsg(plngErrNo, psErrMsg)
@@ -352,10 +352,10 @@ Public Class VRecordQualification
             Dim plngErr As String = ex.Message.ToString()
             Select Case plngErr
                 Case "FK_Record$Qualification_Record$Stream"
-                    plngErrNo = 35
+                    plngErrNo = ERROR_REFERENCE_WITH_EXISTING_STREAM
                     psErrMsg = GetErrorMessage(plngErrNo)
                 Case Else
-                    plngErrNo = 1
+                    plngErrNo = ERROR_UNKNOWN
                     psErrMsg = GetErrorMessage(plngErrNo)
             End Select
             VErr.SetErrorMsg(plngErrNo, psErrMsg)

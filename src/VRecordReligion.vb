@@ -334,31 +334,31 @@ Public Class VRecordReligion
             ' anything else.
             Select Case ex.Message
                 Case "ERROR_DUPLICATE_RELIGIONNAME"
-                    llErrorCode = 18
+                    llErrorCode = ERROR_DUPLICATE_RELIGIONNAME
                     lsMessage = GetErrorMessage(llErrorCode)
                 Case "FK_Record$Religion_Organisation"
-                    llErrorCode = 3
+                    llErrorCode = ERROR_NO_SUCH_ORGANISATION
                     lsMessage = GetErrorMessage(llErrorCode)
                 Case "FK_Record$Religion_Role_Created"
-                    llErrorCode = 19
+                    llErrorCode = ERROR_NO_SUCH_ROLE
                     lsMessage = GetErrorMessage(llErrorCode)
                 Case "FK_Record$Religion_Role_Modified"
-                    llErrorCode = 19
+                    llErrorCode = ERROR_NO_SUCH_ROLE
                     lsMessage = GetErrorMessage(llErrorCode)
                 Case "FK_Record$Religion_OrgPerson__Info_Created"
-                    llErrorCode = 12
+                    llErrorCode = ERROR_NO_SUCH_USER
                     lsMessage = GetErrorMessage(llErrorCode)
                 Case "FK_Record$Religion_OrgPerson__Info_Modified"
-                    llErrorCode = 12
+                    llErrorCode = ERROR_NO_SUCH_USER
                     lsMessage = GetErrorMessage(llErrorCode)
                 Case "FK_Record$Religion_Record$Location_Created"
-                    llErrorCode = 2
+                    llErrorCode = ERROR_NO_SUCH_LOCATION_EXIST
                     lsMessage = GetErrorMessage(llErrorCode)
                 Case "FK_Record$Religion_Record$Location_Modified"
-                    llErrorCode = 2
+                    llErrorCode = ERROR_NO_SUCH_LOCATION_EXIST
                     lsMessage = GetErrorMessage(llErrorCode)
                 Case Else
-                    llErrorCode = 1
+                    llErrorCode = ERROR_UNKNOWN
                     lsMessage = GetErrorMessage(llErrorCode)
             End Select
 
@@ -485,31 +485,31 @@ Public Class VRecordReligion
             VErr = New VError
             Select Case ex.Message
                 Case "ERROR_DUPLICATE_RELIGIONNAME"
-                    llErrorCode = 18
+                    llErrorCode = ERROR_DUPLICATE_RELIGIONNAME
                     lsMessage = GetErrorMessage(llErrorCode)
                 Case "FK_Record$Religion_Organisation"
-                    llErrorCode = 3
+                    llErrorCode = ERROR_NO_SUCH_ORGANISATION
                     lsMessage = GetErrorMessage(llErrorCode)
                 Case "FK_Record$Religion_Role_Created"
-                    llErrorCode = 19
+                    llErrorCode = ERROR_NO_SUCH_ROLE
                     lsMessage = GetErrorMessage(llErrorCode)
                 Case "FK_Record$Religion_Role_Modified"
-                    llErrorCode = 19
+                    llErrorCode = ERROR_NO_SUCH_ROLE
                     lsMessage = GetErrorMessage(llErrorCode)
                 Case "FK_Record$Religion_OrgPerson__Info_Created"
-                    llErrorCode = 12
+                    llErrorCode = ERROR_NO_SUCH_USER
                     lsMessage = GetErrorMessage(llErrorCode)
                 Case "FK_Record$Religion_OrgPerson__Info_Modified"
-                    llErrorCode = 12
+                    llErrorCode = ERROR_NO_SUCH_USER
                     lsMessage = GetErrorMessage(llErrorCode)
                 Case "FK_Record$Religion_Record$Location_Created"
-                    llErrorCode = 2
+                    llErrorCode = ERROR_NO_SUCH_LOCATION_EXIST
                     lsMessage = GetErrorMessage(llErrorCode)
                 Case "FK_Record$Religion_Record$Location_Modified"
-                    llErrorCode = 2
+                    llErrorCode = ERROR_NO_SUCH_LOCATION_EXIST
                     lsMessage = GetErrorMessage(llErrorCode)
                 Case Else
-                    llErrorCode = 1
+                    llErrorCode = ERROR_UNKNOWN
                     lsMessage = GetErrorMessage(llErrorCode)
             End Select
 
@@ -790,9 +790,9 @@ Public Class VRecordReligion
             ' WITH PERSON" and maps to code 41; everything else maps to 1.
             Select Case ex.Message.ToUpper
                 Case "REFFERED WITH PERSON"
-                    llErrorCode = 41
+                    llErrorCode = ERROR_REFERENCED_EITH_RELEGION_CASTE
                 Case Else
-                    llErrorCode = 1
+                    llErrorCode = ERROR_UNKNOWN
             End Select
             lsMessage = GetErrorMessage(llErrorCode)
             VErr.SetErrorMsg(llErrorCode, lsMessage)

@@ -290,25 +290,25 @@ Public Class VRecordScale
 			' created and the modified foreign keys map to the same number.
 			Select Case lsError
 				Case "FK_Record$Scale_Organisation"
-					llErrNumber = 3
+					llErrNumber = ERROR_NO_SUCH_ORGANISATION
 					lsMessage = GetErrorMessage(llErrNumber)
 				Case "FK_Record$Scale_OrgPerson__Info_Created"
-					llErrNumber = 12
+					llErrNumber = ERROR_NO_SUCH_USER
 					lsMessage = GetErrorMessage(llErrNumber)
 				Case "FK_Record$Scale_OrgPerson__Info_Modified"
-					llErrNumber = 12
+					llErrNumber = ERROR_NO_SUCH_USER
 					lsMessage = GetErrorMessage(llErrNumber)
 				Case "FK_Record$Scale_Record$Location_Created"
-					llErrNumber = 2
+					llErrNumber = ERROR_NO_SUCH_LOCATION_EXIST
 					lsMessage = GetErrorMessage(llErrNumber)
 				Case "FK_Record$Scale_Record$Location_Modified"
-					llErrNumber = 2
+					llErrNumber = ERROR_NO_SUCH_LOCATION_EXIST
 					lsMessage = GetErrorMessage(llErrNumber)
 				Case "FK_Record$Scale_Record$PayCommission"
-					llErrNumber = 22
+					llErrNumber = ERROR_NO_SUCH_PAYCOMMISSION
 					lsMessage = GetErrorMessage(llErrNumber)
 				Case Else
-					llErrNumber = 1
+					llErrNumber = ERROR_UNKNOWN
 					lsMessage = GetErrorMessage(llErrNumber)
 			End Select
 			VErr.SetErrorMsg(llErrNumber, lsMessage)
@@ -389,25 +389,25 @@ Public Class VRecordScale
 
 			Select Case lsError
 				Case "FK_Record$Scale_Organisation"
-					llErrNumber = 3
+					llErrNumber = ERROR_NO_SUCH_ORGANISATION
 					lsMessage = GetErrorMessage(llErrNumber)
 				Case "FK_Record$Scale_OrgPerson__Info_Created"
-					llErrNumber = 12
+					llErrNumber = ERROR_NO_SUCH_USER
 					lsMessage = GetErrorMessage(llErrNumber)
 				Case "FK_Record$Scale_OrgPerson__Info_Modified"
-					llErrNumber = 12
+					llErrNumber = ERROR_NO_SUCH_USER
 					lsMessage = GetErrorMessage(llErrNumber)
 				Case "FK_Record$Scale_Record$Location_Created"
-					llErrNumber = 2
+					llErrNumber = ERROR_NO_SUCH_LOCATION_EXIST
 					lsMessage = GetErrorMessage(llErrNumber)
 				Case "FK_Record$Scale_Record$Location_Modified"
-					llErrNumber = 2
+					llErrNumber = ERROR_NO_SUCH_LOCATION_EXIST
 					lsMessage = GetErrorMessage(llErrNumber)
 				Case "FK_Record$Scale_Record$PayCommission"
-					llErrNumber = 22
+					llErrNumber = ERROR_NO_SUCH_PAYCOMMISSION
 					lsMessage = GetErrorMessage(llErrNumber)
 				Case Else
-					llErrNumber = 1
+					llErrNumber = ERROR_UNKNOWN
 					lsMessage = GetErrorMessage(llErrNumber)
 			End Select
 			VErr.SetErrorMsg(llErrNumber, lsMessage)
@@ -546,10 +546,10 @@ Public Class VRecordScale
 			lsError = excep.Message
 			Select Case lsError
 				Case "FK_Exp_PayScaleDetails_Record$Scale"
-					llErrNumber = 14
+					llErrNumber = ERROR_REFERENCE_WITH_EXISTING_PERSON
 					lsMessage = GetErrorMessage(llErrNumber)
 				Case Else
-					llErrNumber = 1
+					llErrNumber = ERROR_UNKNOWN
 					lsMessage = GetErrorMessage(llErrNumber)
 			End Select
 			VErr.SetErrorMsg(llErrNumber, lsMessage)

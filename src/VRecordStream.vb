@@ -178,22 +178,22 @@ Public Class VRecordStream
             Select Case lsErrorMessage
 
                 Case "FK_Record$Stream_Organisation"
-                    llErrorCode = 3
+                    llErrorCode = ERROR_NO_SUCH_ORGANISATION
                     lsErrorMessage = GetErrorMessage(llErrorCode)
                 Case "FK_Record$Stream_OrgPerson__Info_Created"
-                    llErrorCode = 12
+                    llErrorCode = ERROR_NO_SUCH_USER
                     lsErrorMessage = GetErrorMessage(llErrorCode)
                 Case "FK_Record$Stream_OrgPerson__Info_Modified"
-                    llErrorCode = 12
+                    llErrorCode = ERROR_NO_SUCH_USER
                     lsErrorMessage = GetErrorMessage(llErrorCode)
                 Case "FK_Record$Stream_Record$Location_Created"
-                    llErrorCode = 2
+                    llErrorCode = ERROR_NO_SUCH_LOCATION_EXIST
                     lsErrorMessage = GetErrorMessage(llErrorCode)
                 Case "FK_Record$Stream_Record$Location_Modified"
-                    llErrorCode = 2
+                    llErrorCode = ERROR_NO_SUCH_LOCATION_EXIST
                     lsErrorMessage = GetErrorMessage(llErrorCode)
                 Case Else
-                    llErrorCode = 1
+                    llErrorCode = ERROR_UNKNOWN
                     lsErrorMessage = GetErrorMessage(llErrorCode)
             End Select
 
@@ -261,22 +261,22 @@ GetQuote(ModifiedOn) & " , " & Status & "," & OrgID & " )"
             Select Case lsErrorMessage
 
                 Case "FK_Record$Stream_Organisation"
-                    llErrorCode = 3
+                    llErrorCode = ERROR_NO_SUCH_ORGANISATION
                     lsErrorMessage = GetErrorMessage(llErrorCode)
                 Case "FK_Record$Stream_OrgPerson__Info_Created"
-                    llErrorCode = 12
+                    llErrorCode = ERROR_NO_SUCH_USER
                     lsErrorMessage = GetErrorMessage(llErrorCode)
                 Case "FK_Record$Stream_OrgPerson__Info_Modified"
-                    llErrorCode = 12
+                    llErrorCode = ERROR_NO_SUCH_USER
                     lsErrorMessage = GetErrorMessage(llErrorCode)
                 Case "FK_Record$Stream_Record$Location_Created"
-                    llErrorCode = 2
+                    llErrorCode = ERROR_NO_SUCH_LOCATION_EXIST
                     lsErrorMessage = GetErrorMessage(llErrorCode)
                 Case "FK_Record$Stream_Record$Location_Modified"
-                    llErrorCode = 2
+                    llErrorCode = ERROR_NO_SUCH_LOCATION_EXIST
                     lsErrorMessage = GetErrorMessage(llErrorCode)
                 Case Else
-                    llErrorCode = 1
+                    llErrorCode = ERROR_UNKNOWN
                     lsErrorMessage = GetErrorMessage(llErrorCode)
             End Select
 
@@ -447,13 +447,13 @@ GetQuote(ModifiedOn) & " , " & Status & "," & OrgID & " )"
                 ' 32.
                 Case "FK_Record$Qualification_Record$Stream"
 
-                    llErrorCode = 32
+                    llErrorCode = ERROR_REFERENCE_WITH_QUALIFICATION
                     lsErrorMessage = GetErrorMessage(llErrorCode)
                 Case "FK_Stream_Stream"
-                    llErrorCode = 35
+                    llErrorCode = ERROR_REFERENCE_WITH_EXISTING_STREAM
                     lsErrorMessage = GetErrorMessage(llErrorCode)
                 Case Else
-                    llErrorCode = 1
+                    llErrorCode = ERROR_UNKNOWN
                     lsErrorMessage = GetErrorMessage(llErrorCode)
             End Select
 

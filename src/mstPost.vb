@@ -549,7 +549,7 @@ Public Class MstPost
         Catch ex As Exception
             RollBackTrans(lbOpenTrans, "DataSource")
             VErr = New VError
-            VErr.SetErrorMsg(1, GetErrorMessage(1))
+            VErr.SetErrorMsg(ERROR_UNKNOWN, GetErrorMessage(ERROR_UNKNOWN))
         Finally
             ldtblMstPost = Nothing
             CommitTrans(lbOpenTrans, "DataSource")
@@ -910,7 +910,7 @@ Public Class MstPost
         Catch ex As Exception
             RollBackTrans(lbOpenTrans, "DataSource")
             VErr = New VError
-            VErr.SetErrorMsg(1, GetErrorMessage(1))
+            VErr.SetErrorMsg(ERROR_UNKNOWN, GetErrorMessage(ERROR_UNKNOWN))
 
         Finally
             CommitTrans(lbOpenTrans, "DataSource")

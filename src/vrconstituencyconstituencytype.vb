@@ -197,16 +197,16 @@ Public Class VRConstituencyConstituencyType : Inherits VRecordConstituency : Imp
             ' exception is not raised again, so callers must read VErr to learn the outcome.
             Select Case errDesc
                 Case "FK_Record$Constituency_Types_Organisation"
-                    errNum = 3
+                    errNum = ERROR_NO_SUCH_ORGANISATION
                     errDesc = GetErrorMessage(errNum)
                 Case "FK_Record$Constituency_Types_Record$Location"
-                    errNum = 2
+                    errNum = ERROR_NO_SUCH_LOCATION_EXIST
                     errDesc = GetErrorMessage(errNum)
                 Case "ERROR_DUPLICATE_CONSTITUENCYNAME"
-                    errNum = 1
+                    errNum = ERROR_UNKNOWN
                     errDesc = GetErrorMessage(errNum)
                 Case Else
-                    errNum = 1
+                    errNum = ERROR_UNKNOWN
                     errDesc = GetErrorMessage(errNum)
             End Select
             VErr.SetErrorMsg(errNum, errDesc)
@@ -333,17 +333,17 @@ Public Class VRConstituencyConstituencyType : Inherits VRecordConstituency : Imp
             errDesc = ex.Message
             Select Case errDesc
                 Case "FK_Record$Constituency_Types_Organisation"
-                    errNum = 3
+                    errNum = ERROR_NO_SUCH_ORGANISATION
                     errDesc = GetErrorMessage(errNum)
                 Case "FK_Record$Constituency_Types_Record$Location"
-                    errNum = 2
+                    errNum = ERROR_NO_SUCH_LOCATION_EXIST
                     errDesc = GetErrorMessage(errNum)
                 Case "ERROR_DUPLICATE_CONSTITUENCYNAME"
                     ' Duplicate names map to 5 here, unlike CreateConstituencyType, which uses 1.
-                    errNum = 5
+                    errNum = ERROR_DUPLICATE_NAME
                     errDesc = GetErrorMessage(errNum)
                 Case Else
-                    errNum = 1
+                    errNum = ERROR_UNKNOWN
                     errDesc = GetErrorMessage(errNum)
             End Select
             VErr.SetErrorMsg(errNum, errDesc)
@@ -379,21 +379,21 @@ Public Class VRConstituencyConstituencyType : Inherits VRecordConstituency : Imp
             errDesc = ex.Message
             Select Case errDesc
                 Case "FK_Record$Constituency_Types_Organisation"
-                    errNum = 3
+                    errNum = ERROR_NO_SUCH_ORGANISATION
                     errDesc = GetErrorMessage(errNum)
                 Case "FK_Record$Constituency_Types_Record$Location"
-                    errNum = 2
+                    errNum = ERROR_NO_SUCH_LOCATION_EXIST
                     errDesc = GetErrorMessage(errNum)
                 Case "ERROR_DUPLICATE_CONSTITUENCYNAME"
-                    errNum = 5
+                    errNum = ERROR_DUPLICATE_NAME
                     errDesc = GetErrorMessage(errNum)
                 ' Rows in Record$Constituency_Member that still refer to this type fail on this
                 ' constraint, reported as number 37.
                 Case "FK_Record$Constituency_Member_Record$Constituency_Types"
-                    errNum = 37
+                    errNum = ERROR_REFERENCE_WITH_CONSTITUENCYMEMBER
                     errDesc = GetErrorMessage(errNum)
                 Case Else
-                    errNum = 1
+                    errNum = ERROR_UNKNOWN
                     errDesc = GetErrorMessage(errNum)
             End Select
             VErr.SetErrorMsg(errNum, errDesc)
