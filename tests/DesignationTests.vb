@@ -3,7 +3,7 @@ Imports RALNETEC.DataAccess
 Imports RALNETEC.DataAccess.clsEnums
 Imports Xunit
 
-''' <summary>Designations and their hierarchy (jobs J5 and J6).</summary>
+''' <summary>Designations and their hierarchy.</summary>
 Public Class DesignationTests
     Private Shared ReadOnly mdtStamp As New Date(2026, 3, 4, 10, 20, 30)
 

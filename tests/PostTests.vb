@@ -3,7 +3,7 @@ Imports RALNETEC.DataAccess
 Imports RALNETEC.DataAccess.clsEnums
 Imports Xunit
 
-''' <summary>Posts, their hierarchy, report-to, department and area lines, person-post mapping (J7 to J10).</summary>
+''' <summary>Posts, their hierarchy, report-to, department and area lines, person-post mapping.</summary>
 Public Class PostTests
     Private Shared ReadOnly mdtStamp As New Date(2026, 5, 6, 0, 0, 0)
 

@@ -3,7 +3,7 @@ Imports CSWorkFlow
 Imports RALNETEC.DataAccess
 Imports Xunit
 
-''' <summary>The record base (Vidya, VRecord, record flows) and the record masters, jobs J15 to J29.</summary>
+''' <summary>The record base (Vidya, VRecord, record flows) and the record masters.</summary>
 Public Class RecordTests
 
     ''' <summary>A caller's own record kind, as VRecordBudget expects one.</summary>
@@ -65,7 +65,6 @@ Public Class RecordTests
         Return lReligion
     End Function
 
-    ' J15
     <Fact>
     Sub RecordFlowsAreWrittenOnlyWhenRequiredReadBackAndRemovedWithTheRecord()
         Dim lNotRequired As New FlowRecord With {.RecordFlows = New ArrayList From {NewFlow("IN-0")}}
@@ -93,7 +92,6 @@ Public Class RecordTests
         Assert.Equal(0, VidyaRows(lRecord.LeafID))
     End Sub
 
-    ' J16
     <Fact>
     Sub AllowanceIsCreatedReadUpdatedListedAndDeleted()
         Dim liOrg As Integer = NewOrganisation()
@@ -121,7 +119,6 @@ Public Class RecordTests
         Assert.Equal(0, VidyaRows(lAllowance.LeafID))
     End Sub
 
-    ' J17
     <Fact>
     Sub CadreIsCreatedReadUpdatedListedAndDeleted()
         Dim liOrg As Integer = NewOrganisation()
@@ -144,7 +141,6 @@ Public Class RecordTests
         Assert.Equal(0, VidyaRows(lCadre.LeafID))
     End Sub
 
-    ' J18
     <Fact>
     Sub DepartmentExamIsCreatedReadUpdatedListedAndDeleted()
         Dim liOrg As Integer = NewOrganisation()
@@ -167,7 +163,6 @@ Public Class RecordTests
         Assert.Null(lExam.GetDepartmentExamById(lExam.LeafID))
     End Sub
 
-    ' J19
     <Fact>
     Sub GISIsCreatedReadUpdatedListedWithItsClassAndDeleted()
         Dim liOrg As Integer = NewOrganisation()
@@ -193,7 +188,6 @@ Public Class RecordTests
         Assert.Null(lGIS.GetGISByID(lGIS.LeafID))
     End Sub
 
-    ' J20
     <Fact>
     Sub GPFSeriesWithoutLocationIsCreatedReadUpdatedListedAndDeleted()
         Dim liOrg As Integer = NewOrganisation()
@@ -228,7 +222,6 @@ Public Class RecordTests
         Assert.Equal({lSeries.LeafID, lOther.LeafID}, Ids(lSeries.GetGPFSeries(liOrg, psLocationID:=liOffice & "," & liOtherOffice, psSortOn:="GS.GPFSeriesID"), "GPFSeriesID"))
     End Sub
 
-    ' J21
     <Fact>
     Sub HolidayIsCreatedReadUpdatedListedByMonthYearAndOfficeAndDeleted()
         Dim liOrg As Integer = NewOrganisation()
@@ -257,7 +250,6 @@ Public Class RecordTests
         Assert.Null(lAugust.GetHolidayById(lAugust.LeafID))
     End Sub
 
-    ' J22
     <Fact>
     Sub LeaveIsCreatedReadUpdatedListedAndDeleted()
         Dim liOrg As Integer = NewOrganisation()
@@ -282,7 +274,6 @@ Public Class RecordTests
         Assert.Null(lLeave.GetLeaveByID(lLeave.LeafID))
     End Sub
 
-    ' J23
     <Fact>
     Sub MiscIsCreatedReadUpdatedListedUnderItsParentAndDeleted()
         Dim liOrg As Integer = NewOrganisation()
@@ -303,7 +294,6 @@ Public Class RecordTests
         Assert.Null(lChild.GetMiscByID(lChild.LeafID))
     End Sub
 
-    ' J24
     <Fact>
     Sub PayCommissionIsCreatedReadUpdatedListedAndDeleted()
         Dim liOrg As Integer = NewOrganisation()
@@ -323,7 +313,6 @@ Public Class RecordTests
         Assert.Null(lPc.GetPayCommissionByID(lPc.LeafID))
     End Sub
 
-    ' J25
     <Fact>
     Sub QualificationIsCreatedReadUpdatedListedByStreamAndDeleted()
         Dim liOrg As Integer = NewOrganisation()
@@ -344,7 +333,6 @@ Public Class RecordTests
         Assert.Null(lQualification.GetQualificationByID(lQualification.LeafID))
     End Sub
 
-    ' J26
     <Fact>
     Sub ReligionKeepsAHistoryRowPerChangeAndCannotBeDeletedWhilePersonsHoldIt()
         Dim liOrg As Integer = NewOrganisation()
@@ -383,7 +371,6 @@ Public Class RecordTests
         Assert.Equal(0, Count(lsHistory))
     End Sub
 
-    ' J27
     <Fact>
     Sub ScaleIsCreatedReadUpdatedListedByPayCommissionAndDeleted()
         Dim liOrg As Integer = NewOrganisation()
@@ -407,7 +394,6 @@ Public Class RecordTests
         Assert.Null(lScale.GetScaleByID(lScale.LeafID))
     End Sub
 
-    ' J28
     <Fact>
     Sub StreamIsCreatedReadUpdatedListedUnderItsParentAndDeleted()
         Dim liOrg As Integer = NewOrganisation()
@@ -425,7 +411,6 @@ Public Class RecordTests
         Assert.Null(lStream.GetStreamByID(lStream.LeafID))
     End Sub
 
-    ' J29
     <Fact>
     Sub NextWorkingDayStepsOverTheStoredHolidays()
         Dim liOrg As Integer = NewOrganisation()
