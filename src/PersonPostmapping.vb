@@ -25,7 +25,6 @@ Public Class PersonPostMapping : Inherits RALNETEC.DataAccess.clsHierarchy
     Public Function GetMappedDetails(ByVal postId As Integer) As DataTable
         Dim strSql As String
         Dim dtPostid As New DataTable
-        Dim drPost As DataRow
         Try
             strSql = "Select * From Person_PostMapping Where PostID=" & postId
             dtPostid = GetData(strSql).Tables(0)

@@ -29,8 +29,6 @@ Public MustInherit Class VRecordConstituency
     ''''	This method creates the constituency
     ''''	Exit Data: None
     Protected Sub CreateConstituency()
-        Dim lErrNum As Long
-        Dim sErrDesc As String
 
         Try
             'Create a new record
@@ -44,8 +42,6 @@ Public MustInherit Class VRecordConstituency
 
     End Sub
     Protected Sub UpdateConstituency()
-        Dim lErrNum As Long
-        Dim sErrDesc As String
         Try
 
             UpdaeRecord()
