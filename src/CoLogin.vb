@@ -39,11 +39,9 @@ Public Class CoLogin
             dt = GetData(sql, "", Nothing, "DataSource").Tables(0)
             If dt.Rows.Count <> 0 Then
                 If dt.Rows(0).Item(0) = ORGANISATION Then
-                    Dim stringsql As String = "SELECT OrgId FROM Organisation WHERE Password= " & GetQuote(ModVariables.Encrypt(Password), False) & " AND LoginNm = " & GetQuote(LoginName) & ""
-                    sql = stringsql
+                    sql = "SELECT OrgId FROM Organisation WHERE Password= " & GetQuote(ModVariables.Encrypt(Password), False) & " AND LoginNm = " & GetQuote(LoginName) & ""
                 ElseIf dt.Rows(0).Item(0) = PERSON Then
-                    Dim stringsql As String = "SELECT PersonId FROM Person WHERE Password= " & GetQuote(ModVariables.Encrypt(Password), False) & " AND LoginNm = " & GetQuote(LoginName) & ""
-                    sql = stringsql
+                    sql = "SELECT PersonId FROM Person WHERE Password= " & GetQuote(ModVariables.Encrypt(Password), False) & " AND LoginNm = " & GetQuote(LoginName) & ""
                 Else
                     Throw (New Exception("ERROR_WRONG_PASSWORD"))
                 End If
@@ -59,16 +57,13 @@ Public Class CoLogin
         Catch ex As Exception
             ErrorLog(Today, "Login", "CoLogin", "Login", ex.Message)
             VErr = New VError
-            Dim sError As String = ex.Message
-            Select Case sError
+            Select Case ex.Message
                 Case "ERROR_WRONG_PASSWORD"
                     lErrNo = ERROR_WRONG_PASSWORD
                     sErrDesc = ModVariables.GetErrorMessage(lErrNo)
-                    Exit Select
                 Case "ERROR_WRONG_USERNAME"
                     lErrNo = ERROR_WRONG_USERNAME
                     sErrDesc = ModVariables.GetErrorMessage(lErrNo)
-                    Exit Select
                 Case Else
                     lErrNo = ERROR_UNKNOWN
                     sErrDesc = ModVariables.GetErrorMessage(lErrNo)
