@@ -30,8 +30,6 @@ Public MustInherit Class VRecordBudget
   Protected Sub CreateBudget()
 
     Dim ls As String
-    Dim llResult As Long
-    Dim lsError As String
     Try
 
       ' The generic record is created first. The budget row below reuses Me.LeafID as its
@@ -61,24 +59,20 @@ Public MustInherit Class VRecordBudget
   ''************************************************************************************************
   Public Sub UpdateBudget()
 
-    Dim msTransactionID As Boolean
-    Dim lsError As String
+    Dim lbBeginTransaction As Boolean
     Dim llErrNum As Long
     Dim lsErrDesc As String
-    Dim ls As String
     Me.VErr = Nothing
     Try
-      msTransactionID = BeginTransaction()
+      lbBeginTransaction = BeginTransaction()
       Call Me.UpdaeRecord()
-      CommitTransaction(msTransactionID)
+      CommitTransaction(lbBeginTransaction)
 
     Catch ex As Exception
-      Dim lsMessage As String = ex.Message
-      RollBackTransaction(msTransactionID)
+      RollBackTransaction(lbBeginTransaction)
       ' A new VError replaces any earlier one. Failures are reported here instead of thrown, so
       ' callers must check VErr.
       Me.VErr = New VError
-      lsError = lsMessage
       llErrNum = ERROR_UNKNOWN    '--Un-trapped error encountered in update budget
       lsErrDesc = GetErrorMessage(llErrNum)
       Me.VErr.SetErrorMsg(llErrNum, lsErrDesc)
@@ -98,14 +92,13 @@ Public MustInherit Class VRecordBudget
   ''************************************************************************************************
   Public Sub DeleteBudget()
 
-    Dim lsError As String
     Dim llErrNum As Long
     Dim lsErrDesc As String
-    Dim lbAllDeletesOK As Boolean
+    Dim lbBeginTransaction As Boolean
     Dim ls As String
     Me.VErr = Nothing
     Try
-      lbAllDeletesOK = BeginTransaction()
+      lbBeginTransaction = BeginTransaction()
       '' Delete Budget Data
       ls = "DELETE FROM Record$Budget " & _
           "WHERE BudgetID = " & Me.LeafID & ""
@@ -114,14 +107,12 @@ Public MustInherit Class VRecordBudget
 
       '' Delete generic Record Data
       Call Me.DeleteRecord()
-      CommitTransaction(lbAllDeletesOK)
+      CommitTransaction(lbBeginTransaction)
 
     Catch ex As Exception
-      Dim lsMessage As String = ex.Message
-      RollBackTransaction(lbAllDeletesOK)
+      RollBackTransaction(lbBeginTransaction)
       ' Code 1 is used for any untrapped delete failure. The exception text is not passed to VErr.
       Me.VErr = New VError
-      lsError = lsMessage
       llErrNum = ERROR_UNKNOWN    ''Un-trapped error In Delete Budget
       lsErrDesc = GetErrorMessage(llErrNum)
       Me.VErr.SetErrorMsg(llErrNum, lsErrDesc)
