@@ -1052,7 +1052,7 @@ Public Class VRecordLocation
             lsSQL = "INSERT INTO Record$Location ( CreatedOfficeId, " _
         & "LocationShortName,LocationName,LocationType, " _
         & " GroupType,LocMapID,ParentLocationID,FormationDate, FormationOrderRef,FormationOrderDate, ContactClsID, ContactID,CityClass,Area,AreaUnit,Population,Address, City,State,StdCode,PhoneNo,OrgID,Status,isExternal,CreatedOn, ModifiedOn,Jurisdiction, " _
-        & " OfficeCode,RateCard,DDOCode,BCOCode,LOCNumber,LocatedAt, ParentLocationId2) VALUES (" & IIf(CDbl(CreatedOfficeId) = 0, "NULL", CreatedOfficeId) & " , " & GetQuote(LocationShortName) & ", " & GetQuote(LocationName) & ", " & LocationType & "," & GroupType & ", " & IIf(CDbl(LocationMappingID) = 0, "NULL", LocationMappingID) & " , " & ParentLocationID & "," & GetQuote(FormationDate) & ", " & GetQuote(FormationOrderRef) & "," & GetQuote(FormationOrderDate) & ", " & ContactClassID & ", " & ContactID & ", " & CityClass & ", " & Area & ", " & AreaUnit & ", " & Population & ", " & GetQuote(Address) & "," & GetQuote(City) & ", " & GetQuote(State) & ", " & GetQuote(StdCode) & "," & GetQuote(PhoneNo) & ", " & OrgID & "," & Status & ", " & IsExternal & "," & GetQuote(CreatedOn) & ", " & GetQuote(ModifiedOn) & "," & GetQuote(Jurisdiction) & "," & GetQuote(OfficeCode) & "," & RateCard & "," & GetQuote(DDOCode) & "," & GetQuote(BCOCode) & "," & GetQuote(LOCNumber) & "," & LocatedAt & "," & ParentLocationId2 & ")"
+        & " OfficeCode,RateCard,DDOCode,BCOCode,LOCNumber,LocatedAt, ParentLocationId2) VALUES (" & IIf(CreatedOfficeId = 0, "NULL", CreatedOfficeId) & " , " & GetQuote(LocationShortName) & ", " & GetQuote(LocationName) & ", " & LocationType & "," & GroupType & ", " & IIf(LocationMappingID = 0, "NULL", LocationMappingID) & " , " & ParentLocationID & "," & GetQuote(FormationDate) & ", " & GetQuote(FormationOrderRef) & "," & GetQuote(FormationOrderDate) & ", " & ContactClassID & ", " & ContactID & ", " & CityClass & ", " & Area & ", " & AreaUnit & ", " & Population & ", " & GetQuote(Address) & "," & GetQuote(City) & ", " & GetQuote(State) & ", " & GetQuote(StdCode) & "," & GetQuote(PhoneNo) & ", " & OrgID & "," & Status & ", " & IsExternal & "," & GetQuote(CreatedOn) & ", " & GetQuote(ModifiedOn) & "," & GetQuote(Jurisdiction) & "," & GetQuote(OfficeCode) & "," & RateCard & "," & GetQuote(DDOCode) & "," & GetQuote(BCOCode) & "," & GetQuote(LOCNumber) & "," & LocatedAt & "," & ParentLocationId2 & ")"
 
             ' The value AddData returns becomes LocationID, and from here on the setters track
             ' changes.
@@ -1085,7 +1085,7 @@ Public Class VRecordLocation
             ' Record$Location has no column for them.
             lsSQL = "INSERT INTO Record$LocationHist(LocationID, " _
         & "LocationName,LocMapID,ParentLocationID, " _
-        & " FormationDate,FormationOrderRef,FormationOrderDate,CityClass, Address,StdCode, PhoneNo, Reason,Remarks,Status,OfficeCode) VALUES (" & LocationID & "  , " & GetQuote(LocationName) & ", " & IIf(CDbl(LocationMappingID) = 0, "NULL", LocationMappingID) & ", " & ParentLocationID & "," & GetQuote(FormationDate) & ", " & GetQuote(FormationOrderRef) & "," & GetQuote(FormationOrderDate) & ", " & CityClass & ", " & GetQuote(Address) & ", " & GetQuote(StdCode) & ", " & GetQuote(PhoneNo) & ", " & Reason & ", " & GetQuote(Remark) & ", " & Status & "," & GetQuote(OfficeCode) & ")"
+        & " FormationDate,FormationOrderRef,FormationOrderDate,CityClass, Address,StdCode, PhoneNo, Reason,Remarks,Status,OfficeCode) VALUES (" & LocationID & "  , " & GetQuote(LocationName) & ", " & IIf(LocationMappingID = 0, "NULL", LocationMappingID) & ", " & ParentLocationID & "," & GetQuote(FormationDate) & ", " & GetQuote(FormationOrderRef) & "," & GetQuote(FormationOrderDate) & ", " & CityClass & ", " & GetQuote(Address) & ", " & GetQuote(StdCode) & ", " & GetQuote(PhoneNo) & ", " & Reason & ", " & GetQuote(Remark) & ", " & Status & "," & GetQuote(OfficeCode) & ")"
 
             AddData(lsSQL, "Record$LocationHist")
         Catch Ex As Exception
@@ -1200,7 +1200,7 @@ Public Class VRecordLocation
             "LocationName = " & GetQuote(LocationName) & " , " & _
             "LocationType = " & LocationType & " , " & _
             "GroupType = " & GroupType & " , " & _
-            "LocMapID = " & IIf(CDbl(LocationMappingID) = 0, "NULL", LocationMappingID) & " , " & _
+            "LocMapID = " & IIf(LocationMappingID = 0, "NULL", LocationMappingID) & " , " & _
             "ParentLocationID = " & ParentLocationID & " , " & _
             " FormationDate = " & GetQuote(FormationDate) & " , " & _
             "FormationOrderRef = " & GetQuote(FormationOrderRef) & " , " & _
@@ -1261,7 +1261,7 @@ Public Class VRecordLocation
             'UPDATE
             lsSQL = "UPDATE Record$LocationHist " _
             & "SET LocationName = " & GetQuote(LocationName) & " , " _
-            & "LocMapID = " & IIf(CDbl(LocationMappingID) = 0, "NULL", LocationMappingID) _
+            & "LocMapID = " & IIf(LocationMappingID = 0, "NULL", LocationMappingID) _
             & " , ParentLocationID = " & ParentLocationID _
             & ",  FormationDate = " & GetQuote(FormationDate) _
             & " , FormationOrderRef = " & GetQuote(FormationOrderRef) _
@@ -1372,7 +1372,7 @@ Public Class VRecordLocation
         Dim lsMessage As String
         Dim llErrorCode As Long
         Dim lbRetValue As Boolean
-        Dim liParentID As Integer
+        Dim liChildID As Integer
 
         VErr = Nothing
         Try
@@ -1383,9 +1383,9 @@ Public Class VRecordLocation
             lsSQL = " SELECT LocationID FROM Record$Location" _
             & " WHERE ParentLocationID = " & LocationID & " "
             ' Only the first child's ID is read; any value above 0 blocks the delete.
-            liParentID = CType(GetValue(lsSQL), Integer)
+            liChildID = CType(GetValue(lsSQL), Integer)
 
-            If liParentID > 0 Then
+            If liChildID > 0 Then
                 ' Raised inside the Try, so the transaction rolls back and the error is
                 ' reported through VErr.
                 Err.Raise(38, , "FK_Record$Location_Record$Location")
@@ -1648,7 +1648,6 @@ Public Class VRecordLocation
         ' bad list or sort expression, is swallowed and the function returns Nothing.
         Dim lsSql As String
         Dim lswhere As String
-        Dim ldtLocation As New DataTable
         Try
 
             ' With pbWithHistory the join to Record$LocationHist yields one row per history
@@ -1954,7 +1953,6 @@ Public Class VRecordLocation
     ''' </history>
     Public Function GetLocationsOfMappingID(ByVal psLocationMappingID As String) As DataTable
         Dim lsSql As String
-        Dim ldtLocation As New DataTable
         ' Returns Nothing on an invalid ID list or any other failure.
         Try
 
@@ -1971,7 +1969,6 @@ Public Class VRecordLocation
     End Function
     Public Function GetOfficeConstituency(ByVal psOfficeID As String) As DataTable
         Dim lsSql As String
-        Dim ldtLocation As New DataTable
         ' Mapping rows with no matching row in Record$Constituency_Types are dropped by the
         ' inner join. Returns Nothing on any failure.
         Try
@@ -2054,7 +2051,6 @@ Public Class VRecordLocation
     ''' </summary>
     Public Function GetDivisions(ByVal plOrgID As Long, ByVal piParentID As Integer) As DataTable
         Dim lsSql As String
-        Dim ldtLocation As New DataTable
         Try
 
             lsSql = " SELECT Loc.LocationID,Loc.LocationShortName,Loc.LocationName, " & _
@@ -2140,7 +2136,6 @@ Public Class VRecordLocation
         ' trimmed, so ",5,6," becomes "5,6", but empty entries inside, as in "5,,6", stay.
         ' Returns "" on any failure, including an invalid ID list.
         Dim lsSql As String
-        Dim ldrLocation As DataRowCollection
         Try
 
 
@@ -2165,14 +2160,13 @@ Public Class VRecordLocation
     ''' DEPARTMENT.DEPTHEADID set a label; other pairs throw with an empty label.
     ''' </summary>
     Private Sub IsRefferedWith(ByVal psCheckWithTable As String, ByVal psCheckWithColumn As String)
-        Dim lsSql As String
         Dim ldt As DataTable
         Dim lsReffered As String
 
-        Dim lsMsg As New System.Text.StringBuilder
-        lsMsg.Append("SELECT ").Append(psCheckWithColumn).Append(" FROM ").Append(psCheckWithTable).Append(" WHERE ").Append(psCheckWithColumn).Append("=").Append(LocationID)
+        Dim lsSql As New System.Text.StringBuilder
+        lsSql.Append("SELECT ").Append(psCheckWithColumn).Append(" FROM ").Append(psCheckWithTable).Append(" WHERE ").Append(psCheckWithColumn).Append("=").Append(LocationID)
 
-        ldt = GetData(lsMsg.ToString, , , "DataSource").Tables(0)
+        ldt = GetData(lsSql.ToString, , , "DataSource").Tables(0)
         If ldt.Rows.Count > 0 Then
             Select Case psCheckWithTable.ToUpper
                 Case "PERSON"
