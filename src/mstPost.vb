@@ -42,7 +42,7 @@ Public Class MstPost
     ''' Department entries of the post. The loaders append without clearing, so loading twice gives
     ''' duplicates, and save writes whatever the list holds at that time.
     ''' </summary>
-    Private mAl As New ArrayList
+    Private mAlPostDept As New ArrayList
 
     Private mAlPostArea As New ArrayList
 
@@ -62,10 +62,10 @@ Public Class MstPost
 
     Public Property objPostDept() As ArrayList
         Get
-            Return mAl
+            Return mAlPostDept
         End Get
         Set(ByVal Value As ArrayList)
-            mAl = Value
+            mAlPostDept = Value
         End Set
     End Property
 
@@ -244,7 +244,6 @@ Public Class MstPost
     Public Sub GetmyDetails(ByVal piID As Long)
         Dim lsSql As String
         Dim ldtblGetmyDetails As DataTable
-        Dim lrowGetmyDetails As DataRow
         Try
             lsSql = "SELECT MP.*,P.Name as EmployeeName,Desig.DesignationName,RL.LocationName OfficeName " & _
             " FROM mst_post MP " & _
@@ -287,7 +286,7 @@ Public Class MstPost
 
                 lPostDepartment = New MstPostDepartment
                 lPostDepartment.FillData(lrowGetPostDepartment)
-                mAl.Add(lPostDepartment)
+                mAlPostDept.Add(lPostDepartment)
                 lPostDepartment = Nothing
             Next
 
@@ -459,7 +458,6 @@ Public Class MstPost
     Public Sub save()
         VErr = Nothing
         Dim lbOpenTrans As Boolean
-        Dim ldtblMstPost As DataTable
         Try
 
             Dim lsSql As String
@@ -551,7 +549,6 @@ Public Class MstPost
             VErr = New VError
             VErr.SetErrorMsg(ERROR_UNKNOWN, GetErrorMessage(ERROR_UNKNOWN))
         Finally
-            ldtblMstPost = Nothing
             CommitTrans(lbOpenTrans, "DataSource")
         End Try
 
@@ -568,7 +565,7 @@ Public Class MstPost
         lsSql = "DELETE FROM Mst_PostDept WHERE PostID = " & ID
         DeleteData(lsSql, "DataSource")
         Dim lPostDepartment As MstPostDepartment
-        For Each lPostDepartment In mAl
+        For Each lPostDepartment In mAlPostDept
 
             ' Set on every entry, so entries loaded for or added to another post are saved under
             ' this one.
@@ -872,7 +869,6 @@ Public Class MstPost
 
         Dim lsSql As String
         Dim ldtbl As DataTable
-        Dim ldrow As DataRow
         Try
             If piDesigId = 0 Then
                 lsSql = "SELECT MstP.ID,MstP.PostName,MstP.PostShortName " & _
