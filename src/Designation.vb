@@ -229,10 +229,9 @@ Public Class Designation
             ErrorLog(Today, "Designation", "Designation", "Create Designation", ex.Message)
             RollBackTransaction(lblnNewTransaction)
             VErr = New VError
-            Dim lsMessage As String = ex.Message
             Dim llErrCode As Long
             Dim sErrMsg As String
-            Select Case lsMessage
+            Select Case ex.Message
                 Case "FK_Designation_Designation"
                     llErrCode = ERROR_NO_SUCH_DESIGNATION_EXIST
                     sErrMsg = GetErrorMessage(llErrCode)
@@ -364,7 +363,6 @@ Public Class Designation
     End Function
     Public Function GetDesignationByName(ByVal psDesignationName As String, Optional ByVal psDesignationShortName As String = "", Optional ByVal piOrgID As Int32 = 1) As String
         Dim lsSql As String
-        Dim llDes As Designation
         Dim ldt As DataTable
         Try
 
@@ -421,8 +419,7 @@ Public Class Designation
             VErr = New VError
             Dim llErrCode As Long
             Dim sErrMsg As String
-            Dim lsMessage As String = ex.Message
-            Select Case lsMessage
+            Select Case ex.Message
                 Case "FK_Designation_Designation"
                     llErrCode = ERROR_NO_SUCH_DESIGNATION_EXIST
                     sErrMsg = GetErrorMessage(llErrCode)
@@ -561,7 +558,6 @@ Public Class Designation
     End Function
     Public Function GetDesignationBySysCode(ByVal psSysCode As String, Optional ByVal piOrgID As Int32 = 1) As String
         Dim lsSql As String
-        Dim llDes As Designation
         Dim ldt As DataTable
         Try
 
