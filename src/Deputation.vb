@@ -121,7 +121,6 @@ Public Class Deputation
         Dim lErrNum As Long
         Dim lsSql As String
         Dim lTrans As Boolean
-        Dim lErrDesc As String
 
         VErr = Nothing
         Try
@@ -143,12 +142,10 @@ Public Class Deputation
             ' VErr is cleared at the start of each call and assigned here only on failure.
             VErr = New VError
 
-            lErrDesc = ex.Message
-
             ' The whole exception message is compared with the constraint name. Only a message
             ' equal to "FK_Deputation_Organisation" maps to code 3. Any other message maps to code
             ' 1.
-            Select Case lErrDesc
+            Select Case ex.Message
                 Case "FK_Deputation_Organisation"
                     'Foreign Key violation
                     lErrNum = ERROR_NO_SUCH_ORGANISATION
@@ -304,7 +301,6 @@ Public Class Deputation
         Dim lTrans As String
         Dim lError As String
         Dim lErrNum As Long
-        Dim lErrDesc As String
 
         VErr = Nothing
         Try
@@ -330,9 +326,7 @@ Public Class Deputation
             RollBackTransaction(lTrans)
             VErr = New VError
 
-            lErrDesc = ex.Message
-
-            Select Case lErrDesc
+            Select Case ex.Message
                 Case "FK_Deputation_Organisation"
                     lErrNum = ERROR_NO_SUCH_ORGANISATION
                     lError = GetErrorMessage(lErrNum)
@@ -365,7 +359,6 @@ Public Class Deputation
         Dim lTrans As Boolean
         Dim lError As String
         Dim lErrNum As Long
-        Dim lErrDesc As String
 
         VErr = Nothing
         Try
@@ -384,9 +377,7 @@ Public Class Deputation
 
             VErr = New VError
 
-            lErrDesc = ex.Message
-
-            Select Case lErrDesc
+            Select Case ex.Message
                 Case "FK_Deputation_Organisation"
                     lErrNum = ERROR_NO_SUCH_ORGANISATION
                     lError = GetErrorMessage(lErrNum)
