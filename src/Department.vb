@@ -315,7 +315,6 @@ Public Class Department
 
         Dim lsSql As String
         Dim ldrData As DataTable
-        Dim ldtData As New DataTable
         Try
 
             ' Rows whose OrgID is NULL are returned for every organisation. ParentName is an empty
