@@ -411,7 +411,7 @@ Public Class Organisation
     ''' </summary>
     Public Sub CreateOrganisation()
         Dim llErrNo As Long
-        Dim lsSql, lserror As String
+        Dim lsSql As String
         Dim lbStartedTransaction As Boolean
         Dim lException As Exception
         Dim lsMsg As String
@@ -444,8 +444,6 @@ Public Class Organisation
             RollBackTransaction(lbStartedTransaction)
 
             VErr = New VError
-            lserror = lException.Message
-            Dim _sViol = lserror
             llErrNo = ERROR_UNKNOWN
             lsMsg = GetErrorMessage(llErrNo)
             VErr.SetErrorMsg(llErrNo, lsMsg)
@@ -459,7 +457,7 @@ Public Class Organisation
     ''' </summary>
     Public Sub UpdateOrganisation()
         Dim llErrNo As Long
-        Dim lsSql, lserror As String
+        Dim lsSql As String
         Dim lbStartedTransaction As Boolean
 
         Dim lException As Exception
@@ -491,8 +489,6 @@ Public Class Organisation
             RollBackTransaction(lbStartedTransaction)
 
             VErr = New VError
-            lserror = lException.Message
-            Dim _sViol = lserror
             llErrNo = ERROR_UNKNOWN
             lsMsg = GetErrorMessage(llErrNo)
             VErr.SetErrorMsg(llErrNo, lsMsg)
@@ -505,7 +501,7 @@ Public Class Organisation
     ''' </summary>
     Public Sub DeleterOrganisation()
         Dim llErrNo As Long
-        Dim lsSql, lserror As String
+        Dim lsSql As String
         Dim lbStartedTransaction As Boolean
 
 
@@ -525,8 +521,6 @@ Public Class Organisation
             RollBackTransaction(lbStartedTransaction)
 
             VErr = New VError
-            lserror = lException.Message
-            Dim _sViol = lserror
             llErrNo = ERROR_UNKNOWN
             lsMsg = GetErrorMessage(llErrNo)
             VErr.SetErrorMsg(llErrNo, lsMsg)
