@@ -400,7 +400,7 @@ Public Class ObjectCategory
                             Me.SubTypeID & "," & _
                             Me.ObjectID & ", " & _
                             Me.CategoryID & "," & _
-                            IIf(CDbl(Me.DepartmentID) = 0, "NULL", Me.DepartmentID) & ","
+                            IIf(Me.DepartmentID = 0, "NULL", Me.DepartmentID) & ","
             lsCreateStr = lsCreateStr & GetQuote(Me.Severity) & ", " & GetQuote(Me.Nature) & ", " & GetQuote(Me.FormID) & ")"
 
             AddData(lsCreateStr, "CategoryMapping")
@@ -576,7 +576,7 @@ Public Class ObjectCategory
             ' The mapping row is found by CategoryId, so CategoryID must already hold the existing
             ' id.
             lsUpdatestr = "UPDATE CategoryMapping SET  ClsId = " & Me.ClassID & ", SubClsId = " & Me.SubClassID & _
-                            " , TypeId = " & Me.TypeID & ",  SubTypeId = " & Me.SubTypeID & " , ObjectId = " & Me.ObjectID & " , DeptId = " & IIf(CDbl(Me.DepartmentID) = 0, "NULL", Me.DepartmentID) & " , Severity = " & Me.Severity & ", Nature = " & GetQuote(Me.Nature) & " , FormID = " & Me.FormID _
+                            " , TypeId = " & Me.TypeID & ",  SubTypeId = " & Me.SubTypeID & " , ObjectId = " & Me.ObjectID & " , DeptId = " & IIf(Me.DepartmentID = 0, "NULL", Me.DepartmentID) & " , Severity = " & Me.Severity & ", Nature = " & GetQuote(Me.Nature) & " , FormID = " & Me.FormID _
                             & " WHERE CategoryId = " & Me.CategoryID & ""
             UpdateData(lsUpdatestr)
             CommitTransaction(lbStartTrans)
@@ -630,15 +630,14 @@ Public Class ObjectCategory
         Dim llErrNum As Long
         Dim lsErrorString As String
         Dim lsDeleteStr As String
-        Dim lsCreateStr As String
-        Dim lsUpdateStr As String
+        Dim lsSelstr As String
         Dim lvalue As Object
         VErr = Nothing
         Try
             lbStartTrans = BeginTransaction()
 
-            lsCreateStr = "SELECT CategoryID FROM ObjectCategory WHERE ParentID  = " & CategoryID & ""
-            lvalue = GetValue(lsCreateStr)
+            lsSelstr = "SELECT CategoryID FROM ObjectCategory WHERE ParentID  = " & CategoryID & ""
+            lvalue = GetValue(lsSelstr)
             ' Any child category whose ParentID is this id blocks the delete. The raised
             ' description equals FK_ERROR, which the catch maps to its own message.
             If lvalue > 0 Then
@@ -646,9 +645,9 @@ Public Class ObjectCategory
             End If
             ' A Record$Location row whose LocationType equals this CategoryID also blocks the
             ' delete.
-            lsUpdateStr = "SELECT LocationId FROM Record$Location WHERE  LocationType = " & Me.CategoryID & " "
+            lsSelstr = "SELECT LocationId FROM Record$Location WHERE  LocationType = " & Me.CategoryID & " "
 
-            lvalue = GetValue(lsUpdateStr)
+            lvalue = GetValue(lsSelstr)
             If lvalue > 0 Then
                 Err.Raise(38, , FK_RECORD_LOCATION)
             End If
