@@ -139,18 +139,16 @@ Public Class mstPostReportTo
     Public Function GetAllByReportToId(ByVal plReportToID As Integer) As DataSet
         Dim lsSQL As String
         Dim lsAllByReportToId As DataSet
-        Dim lsAllReportToByReportId As DataSet
         Try
             ' P2 adds no columns. Each P1 row repeats once for every entry whose ReportToID equals
             ' P1's PostID.
             lsSQL = " Select P1.ID, Isnull(P1.PostID,0) as PostID, P1.ReportToID From Mst_PostReportTo P1 Left Outer join " & _
                     " Mst_PostReportTo P2  On P1.PostId=P2.ReportToID Where P1.ReportToID=" & plReportToID
             lsAllByReportToId = clsDataAccessFunctions.GetData(lsSQL, "", Nothing, "DataSource")
-            lsAllReportToByReportId = lsAllByReportToId
         Catch ex As Exception
         End Try
         ' Holds Nothing when the query throws, so callers must test for it.
-        Return lsAllReportToByReportId
+        Return lsAllByReportToId
     End Function
 
 End Class
@@ -367,7 +365,6 @@ Public Class MstPostArea
     Public Function getListOfEmp(ByVal plLocID As Long) As DataSet
         Dim lsSql As String
         Dim lldsEmp As DataSet
-        Dim lsOrderRef As Byte
         Try
 
             ' A post with several area rows at the same location appears once per row.
@@ -389,7 +386,6 @@ Public Class MstPostArea
     Public Function getListOfAssignArea(ByVal plPOstId As Long) As DataSet
         Dim lsSql As String
         Dim lldsEmp As DataSet
-        Dim lsOrderRef As Byte
         Try
 
             lsSql = "SELECT MP.ID as PostID, MP.PostName as PostName, RL.OfficeCode,RL.LocationID" &
