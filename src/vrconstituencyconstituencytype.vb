@@ -273,7 +273,6 @@ Public Class VRConstituencyConstituencyType : Inherits VRecordConstituency : Imp
         Dim lsSQL As String
         Dim rsConstituencyType As DataTable
         Dim lyConstituencyType As VRConstituencyConstituencyType
-        Dim lbFound As Boolean
 
         Try
             lsSQL = "SELECT ConstituencyTypeID,CreatedOfficeId, " & _
