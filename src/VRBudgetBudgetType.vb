@@ -210,8 +210,8 @@ Public Class VRBudgetBudgetType
             Optional ByVal psBudgetHeadNumber As String = "", _
             Optional ByVal psBudgetHeadName As String = "", _
             Optional ByVal psParentHeadID As String = "", _
-            Optional ByVal penParentHeadType As enBudgetType = 0, _
-            Optional ByVal penBudgetType As enBudgetType = 0, _
+            Optional ByVal penParentHeadType As enBudgetType = enBudgetType.None, _
+            Optional ByVal penBudgetType As enBudgetType = enBudgetType.None, _
             Optional ByVal psSortOn As String = "BudgetHeadNumber", _
             Optional ByVal pbSortOrder As Boolean = True) As DataTable
         Dim lsSQL As String
@@ -452,7 +452,7 @@ Public Class VRBudgetBudgetType
     ''' </summary>
     Public Function GetBudgetTypeByNumber(ByVal psBudgetHeadNumber As String, _
                                           Optional ByVal piCreatedOfficeId As Integer = 0, _
-                                          Optional ByVal pbtBudgetType As enBudgetType = 0, _
+                                          Optional ByVal pbtBudgetType As enBudgetType = enBudgetType.None, _
                                           Optional ByVal psBudgetHeadName As String = "", _
                                           Optional ByVal piParentBudgetHeadID As Integer = 0 _
                                           ) As String
@@ -491,7 +491,7 @@ Public Class VRBudgetBudgetType
                 ' The parent ID goes in as a string, and Val of "0" is 0, so a zero parent adds no
                 ' parent filter to the read-back. The new head's own ID picks the row just created,
                 ' whichever office the lookup asked for.
-                ldtBugetInfo = loBudgetType.GetBudgetType(1, CStr(loBudgetType.BudgetHeadID), psBudgetHeadNumber, psBudgetHeadName, piParentBudgetHeadID, 0, pbtBudgetType, "BudgetHeadNumber", True)
+                ldtBugetInfo = loBudgetType.GetBudgetType(1, CStr(loBudgetType.BudgetHeadID), psBudgetHeadNumber, psBudgetHeadName, piParentBudgetHeadID, enBudgetType.None, pbtBudgetType, "BudgetHeadNumber", True)
                 GetBudgetTypeByNumber = ldtBugetInfo.Rows(0)(0)
             End If
         Catch oExp As Exception
