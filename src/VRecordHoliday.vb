@@ -32,7 +32,7 @@ Public Class VRecordHoliday
 
 
     'mention the Class,SubClass & Type of the Record
-    Private Const CnstClsIdVidya As Integer = 6I
+    Private Const CnstClsIdVidya As Integer = 6
     ''' <summary>
     ''' Assigned to the inherited ClassID, SubClassID and TypeID in New.
     ''' </summary>
@@ -450,8 +450,6 @@ Public Class VRecordHoliday
         Catch ex As Exception
             RollBackTransaction(lbFuncResult)
             VErr = New VError
-            Dim lsErrSource As String
-            lsErrSource = ex.Message
             Dim lsErrMsg As String
             Dim llErrNum As Long
             llErrNum = ERROR_UNKNOWN
