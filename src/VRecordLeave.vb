@@ -447,7 +447,7 @@ Public Class VRecordLeave
 
         Dim lSQL As String
         Dim ldTable As DataTable
-        Dim lReligion As VRecordLeave
+        Dim lLeave As VRecordLeave
         Try
 
             lSQL = " SELECT  LeaveID,CreatedOfficeID, LeaveName, LeaveShortName,Entitlement,TribalArea,Remarks,ApplicableFromDate, ApplicableToDate,CreatedByClsID, CreatedByID, ModifiedByClsID,ModifiedByID,  CreatedOn,ModifiedOn,Status,LeavesPerYear,CreditLimit,NoticePeriod,NoOfTimesPerYear,MaxLeavesDuringService,MaxLeavesInSingleStreach,MaxLeavesWithoutMC,LeaveCarryForward,Encashable,OrgId FROM Record$Leave " & "WHERE(LeaveID = " & piLeaveID & ")"
@@ -456,11 +456,11 @@ Public Class VRecordLeave
             ldTable = GetData(lSQL, "", Nothing, "DataSource").Tables(0)
 
             If ((ldTable.Rows.Count) <> 0) Then
-                lReligion = New VRecordLeave
-                Call Initialise_Leave(lReligion, ldTable)
+                lLeave = New VRecordLeave
+                Call Initialise_Leave(lLeave, ldTable)
             End If
 
-            GetLeaveByID = lReligion
+            GetLeaveByID = lLeave
 
         Catch ex As Exception
             Err.Raise(Err.Number, Err.Source, Err.Description)
@@ -573,7 +573,6 @@ Public Class VRecordLeave
 
         Dim ldTable As DataTable
         Dim lSQL As String
-        Dim ldDataTable As New DataTable
         Try
 
 
