@@ -489,7 +489,6 @@ GetQuote(ModifiedOn) & " , " & Status & "," & OrgID & " )"
     Public Function GetStream(ByVal piOrgID As Long, Optional ByVal psStreamID As String = "", Optional ByVal psStreamName As String = "", Optional ByVal psParentID As String = "", Optional ByVal psStreamType As String = "", Optional ByVal psStatus As String = "", Optional ByVal psSortOn As String = "StreamName", Optional ByVal pbSortOrder As Boolean = True) As DataTable
 
         Dim lsSql As String
-        Dim ldtStreams As New DataTable
         Dim lobjErr As Exception
         Try
 
