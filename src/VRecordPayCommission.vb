@@ -171,7 +171,6 @@ Public Class VRecordPayCommission : Inherits VRecord : Implements IDisposable
         Dim lsErrorMessage As String
         Dim lbFlag As Boolean
         Dim lsErrString As String
-        Dim lsErrNumber As String
         VErr = Nothing
         Try
             lbFlag = BeginTransaction()
@@ -186,10 +185,9 @@ Public Class VRecordPayCommission : Inherits VRecord : Implements IDisposable
             RollBackTransaction(lbFlag)
             VErr = New VError
             lsErrString = ex.Message
-            lsErrNumber = lsErrString
             ' The whole exception message is compared with the constraint names. Only an exact
             ' match picks a specific code; any other text becomes error 1.
-            Select Case lsErrNumber
+            Select Case lsErrString
                 Case "FK_Record$PayCommission_Organisation"
                     llErrorNo = ERROR_NO_SUCH_ORGANISATION
                     lsErrorMessage = GetErrorMessage(llErrorNo)
@@ -257,7 +255,6 @@ Public Class VRecordPayCommission : Inherits VRecord : Implements IDisposable
         Dim lsErrorMessage As String
         Dim lbFlag As Boolean
         Dim lsErrString As String
-        Dim lsErrNumber As String
         VErr = Nothing
         Try
 
@@ -272,8 +269,7 @@ Public Class VRecordPayCommission : Inherits VRecord : Implements IDisposable
             RollBackTransaction(lbFlag)
             VErr = New VError
             lsErrString = ex.Message
-            lsErrNumber = lsErrString
-            Select Case lsErrNumber
+            Select Case lsErrString
                 Case "FK_Record$PayCommission_Organisation"
                     llErrorNo = ERROR_NO_SUCH_ORGANISATION
                     lsErrorMessage = GetErrorMessage(llErrorNo)
@@ -392,7 +388,6 @@ Public Class VRecordPayCommission : Inherits VRecord : Implements IDisposable
         Dim lbFlag As Boolean
         Dim llErrorNo As Long
         Dim lsErrorMessage As String
-        Dim lsErrNumber As String
         Dim lsMessage As String
 
         VErr = Nothing
@@ -411,8 +406,7 @@ Public Class VRecordPayCommission : Inherits VRecord : Implements IDisposable
             RollBackTransaction(lbFlag)
             VErr = New VError
             lsMessage = ex.Message
-            lsErrNumber = lsMessage
-            Select Case lsErrNumber
+            Select Case lsMessage
                 Case "FK_Record$Scale_Record$PayCommission"
                     llErrorNo = ERROR_REFERENCE_WITH_SCALE 'Me is refered by Scale
                 Case "Reffered With Scale"
@@ -474,7 +468,6 @@ Public Class VRecordPayCommission : Inherits VRecord : Implements IDisposable
 
         Dim lsSQL As String
         Dim ldtTable As DataTable
-        Dim ldtTable1 As New DataTable
 
         Try
             lsSQL = "SELECT PayCommissionID,CreatedOfficeID, PayCommissionName, EffectiveDate,TillDate, CreatedByClsID, CreatedByID, ModifiedByClsID,ModifiedByID,  CreatedOn,ModifiedOn,Status,OrgId FROM Record$PayCommission " & _
