@@ -193,7 +193,6 @@ Public Class VRecordDepartmentExam
         Dim mblnBeginTran As Boolean
         Dim mlErrNumber As Long
         Dim msErrMsg As String
-        Dim mstrError As String
         VErr = Nothing
         Try
             ' The flag from BeginTransaction is handed unchanged to both CommitTransaction and
@@ -208,11 +207,10 @@ Public Class VRecordDepartmentExam
             clsFunctions.ErrorLog(Today, "Department-Exam", "VRecordDeptExam", "Create DepartmentExam", ex.Message)
             RollBackTransaction(mblnBeginTran)
             VErr = New VError
-            mstrError = ex.Message
             ' Only a message equal to a constraint name gets its own number. The Created and
             ' Modified variants of a key share a number. Any other message, including one that
             ' merely contains a constraint name, falls to 1.
-            Select Case mstrError
+            Select Case ex.Message
                 Case "FK_Record$DepartmentExam_Organisation"
                     mlErrNumber = ERROR_NO_SUCH_ORGANISATION
                     msErrMsg = GetErrorMessage(mlErrNumber)
@@ -301,7 +299,6 @@ Public Class VRecordDepartmentExam
         Dim mblnBeginTran As Boolean
         Dim mlErrNumber As Long
         Dim msErrMsg As String
-        Dim mstrError As String
         VErr = Nothing
         Try
             mblnBeginTran = BeginTransaction()
@@ -314,8 +311,7 @@ Public Class VRecordDepartmentExam
             clsFunctions.ErrorLog(Today, "Department-Exam", "VRecordDeptExam", "Create DepartmentExam", ex.Message)
             RollBackTransaction(mblnBeginTran)
             VErr = New VError
-            mstrError = ex.Message
-            Select Case mstrError
+            Select Case ex.Message
                 Case "FK_Record$DepartmentExam_Organisation"
                     mlErrNumber = ERROR_NO_SUCH_ORGANISATION
                     msErrMsg = GetErrorMessage(mlErrNumber)
@@ -435,7 +431,6 @@ Public Class VRecordDepartmentExam
         Dim mblnBeginTran As Boolean
         Dim mlErrNumber As Long
         Dim msErrMsg As String
-        Dim mstrError As String
         VErr = Nothing
         Try
             mblnBeginTran = BeginTransaction()
@@ -446,7 +441,6 @@ Public Class VRecordDepartmentExam
             clsFunctions.ErrorLog(Today, "Department-Exam", "VRecordDeptExam", "Create DepartmentExam", ex.Message)
             RollBackTransaction(mblnBeginTran)
             VErr = New VError
-            mstrError = ex.Message
             mlErrNumber = ERROR_UNKNOWN
             msErrMsg = GetErrorMessage(mlErrNumber)
             VErr.SetErrorMsg(mlErrNumber, msErrMsg)
@@ -470,9 +464,7 @@ Public Class VRecordDepartmentExam
     ''' raised to the caller. pbSortOrder True sorts ascending.
     ''' </summary>
     Public Function GetDepartmentExam(ByVal piOrgID As Long, Optional ByVal psDeptExamID As String = "", Optional ByVal psDeptExamName As String = "", Optional ByVal psDesignationID As String = "", Optional ByVal psFromDate As String = "", Optional ByVal psToDate As String = "", Optional ByVal psStatus As String = "", Optional ByVal psSortOn As String = "DeptExamName", Optional ByVal pbSortOrder As Boolean = True) As DataTable
-        Dim mobjValue As VRecordDepartmentExam
         Dim mdt As DataTable
-        Dim mobjTable As New DataTable
         Dim mstrCommand As String
         Dim e As Exception
         Try
