@@ -186,10 +186,8 @@ Public Class VRecordAllowance
             Call ErrorLog(Today, "Allowance", "VRecordAllowance", "Create CreateRecord", ex.Message)
             RollBackTransaction(lbTran)
             VErr = New VError
-            Dim sField As String
 
-            sField = ex.Message
-            Select Case sField
+            Select Case ex.Message
                 Case "FK_Record$Allowance_Organisation"
                     llErrorCode = ERROR_NO_SUCH_ORGANISATION
                     lsErrorDescription = GetErrorMessage(llErrorCode)
@@ -273,10 +271,8 @@ Public Class VRecordAllowance
             Call ErrorLog(Today, "Religion", "VRecordReligion", "Create CreateRecord", ex.Message)
             RollBackTransaction(lbTran)
             VErr = New VError
-            Dim sField As String
 
-            sField = ex.Message
-            Select Case sField
+            Select Case ex.Message
                 Case "FK_Record$Allowance_Organisation"
                     llErrorCode = ERROR_NO_SUCH_ORGANISATION
                     lsErrorDescription = GetErrorMessage(llErrorCode)
@@ -409,10 +405,8 @@ Public Class VRecordAllowance
             Dim lsErrorDescription As String
             RollBackTransaction(lbTran)
             VErr = New VError
-            Dim sField As String
 
-            sField = ex.Message
-            Select Case sField
+            Select Case ex.Message
                 Case Else
                     llErrorCode = ERROR_UNKNOWN
                     lsErrorDescription = GetErrorMessage(llErrorCode)
@@ -447,7 +441,6 @@ Public Class VRecordAllowance
 
         Dim lsSQL As String
         Dim ldttAllowance As DataTable
-        Dim ldtQualifications As New DataTable
         Try
             lsSQL = " SELECT" &
            " AllowanceID," &
