@@ -191,7 +191,7 @@ Public Class VRecordCadre
 #Region "Methods"
     Public Sub CreateCadre()
         Dim lngError As Long
-        Dim strErrMesg, strErrcase As String
+        Dim strErrMesg As String
         Dim mbFromTransaction As Boolean
         VErr = Nothing
         Try
@@ -203,9 +203,8 @@ Public Class VRecordCadre
             ErrorLog(Today, "Cadre", "VRecordGIS", "Create Cadre", ex.Message)
             RollBackTransaction(mbFromTransaction)
             VErr = New VError()
-            strErrcase = ex.Message
 
-            Select Case strErrcase
+            Select Case ex.Message
                 Case "FK_Record$Cadre_Organisation"
                     lngError = ERROR_NO_SUCH_ORGANISATION
                     strErrMesg = GetErrorMessage(lngError)
@@ -248,7 +247,7 @@ Public Class VRecordCadre
 
     Public Sub UpdateCadre()
         Dim lngError As Long
-        Dim strErrMesg, strErrcase As String
+        Dim strErrMesg As String
         Dim mbFromTransaction As Boolean
         VErr = Nothing
         Try
@@ -260,9 +259,8 @@ Public Class VRecordCadre
             ErrorLog(Today, "Cadre", "VRecordGIS", "Create Cadre", ex.Message)
             RollBackTransaction(mbFromTransaction)
             VErr = New VError()
-            strErrcase = ex.Message
 
-            Select Case strErrcase
+            Select Case ex.Message
                 Case "FK_Record$Cadre_Organisation"
                     lngError = ERROR_NO_SUCH_ORGANISATION
                     strErrMesg = GetErrorMessage(lngError)
@@ -371,7 +369,7 @@ Public Class VRecordCadre
     End Sub
     Public Sub DeleteCadre()
         Dim lngError As Long
-        Dim strErrMesg, strErrcase As String
+        Dim strErrMesg As String
         Dim mbFromTransaction As Boolean
         VErr = Nothing
         Try
@@ -383,9 +381,8 @@ Public Class VRecordCadre
             ErrorLog(Today, "Cadre", "VRecordGIS", "Create Cadre", ex.Message)
             RollBackTransaction(mbFromTransaction)
             VErr = New VError()
-            strErrcase = ex.Message
 
-            Select Case strErrcase
+            Select Case ex.Message
 
                 Case "FK_Designation_Record$Cadre"
                     lngError = ERROR_REFERENCE_WITH_DESIGNATION
