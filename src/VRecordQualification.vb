@@ -164,11 +164,10 @@ Public Class VRecordQualification
             Dim plngErrNo As Long
             Dim psErrMsg As String
             VErr = New VError
-            Dim plngErr As String = ex.Message.ToString()
             ' The whole exception message must equal a constraint name for a specific number to be
             ' chosen. Any other text, including a longer message that contains the name, maps to
             ' error 1.
-            Select Case plngErr
+            Select Case ex.Message
                 Case "FK_Record$Qualification_Organisation"
                     plngErrNo = ERROR_NO_SUCH_ORGANISATION
                     psErrMsg = GetErrorMessage(plngErrNo)
@@ -227,8 +226,7 @@ Public Class VRecordQualification
             Dim plngErrNo As Long
             Dim psErrMsg As String
             VErr = New VError
-            Dim plngErr As String = ex.Message.ToString()
-            Select Case plngErr
+            Select Case ex.Message
                 Case "FK_Record$Qualification_Organisation"
                     plngErrNo = ERROR_NO_SUCH_ORGANISATION
                     psErrMsg = GetErrorMessage(plngErrNo)
@@ -349,8 +347,7 @@ Public Class VRecordQualification
             Dim plngErrNo As Long
             Dim psErrMsg As String
             VErr = New VError
-            Dim plngErr As String = ex.Message.ToString()
-            Select Case plngErr
+            Select Case ex.Message
                 Case "FK_Record$Qualification_Record$Stream"
                     plngErrNo = ERROR_REFERENCE_WITH_EXISTING_STREAM
                     psErrMsg = GetErrorMessage(plngErrNo)
