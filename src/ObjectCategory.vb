@@ -429,7 +429,6 @@ Public Class ObjectCategory
                                 Optional ByVal psCategoryLevel As String = "") _
                                 As DataTable
         Dim lstr As String
-        Dim ldtObjectCatogery As New DataTable
         Try
             lstr = "SELECT ObjCat.CategoryID,ObjCat.CategoryName, ObjCat.CategoryShortName, " & _
                                 "ObjCat.Description,ObjCat.ParentID,ObjCat.OrgID, " & _

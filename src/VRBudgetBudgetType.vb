@@ -134,7 +134,6 @@ Public Class VRBudgetBudgetType
         Dim llErrNo As Long
         Dim lbTrasacationPending As Boolean
         Dim lsMessage As String = ""
-        Dim lsErrorSource As String = ""
 
         VErr = Nothing
         Try
@@ -173,11 +172,10 @@ Public Class VRBudgetBudgetType
             RollBackTransaction(lbTrasacationPending)
             ' VErr is cleared at the start of each call and set here only when it fails.
             VErr = New VError
-            lsErrorSource = oExp.Message
             ' The exception message is compared exactly with constraint names and one custom text.
             ' Each maps to an error code looked up by GetErrorMessage (3, 7, 2 or 5), and any
             ' other message falls back to code 1.
-            Select Case lsErrorSource
+            Select Case oExp.Message
                 Case "FK_Record$Constituency_Types_Organisation"
                     llErrNo = ERROR_NO_SUCH_ORGANISATION
                     lsMessage = GetErrorMessage(llErrNo)
@@ -323,7 +321,6 @@ Public Class VRBudgetBudgetType
         Dim llErrNo As Long
         Dim lbTrasacationPending As Boolean
         Dim lsMessage As String
-        Dim lsErrorSource As String
 
         VErr = Nothing
         Try
@@ -350,8 +347,7 @@ Public Class VRBudgetBudgetType
             ErrorLog(Today, "BudgetType", "VRBudgetBudgetType", "CreateBudgetType", oExp.Message)
             RollBackTransaction(lbTrasacationPending)
             VErr = New VError
-            lsErrorSource = oExp.Message
-            Select Case lsErrorSource
+            Select Case oExp.Message
                 Case "FK_Record$Constituency_Types_Organisation"
                     llErrNo = ERROR_NO_SUCH_ORGANISATION
                     lsMessage = GetErrorMessage(llErrNo)
@@ -378,7 +374,6 @@ Public Class VRBudgetBudgetType
         Dim llErrNo As Long
         Dim lbTrasacationPending As Boolean
         Dim lsMessage As String
-        Dim lsErrorSource As String
 
         VErr = Nothing
         Try
@@ -405,8 +400,7 @@ Public Class VRBudgetBudgetType
         Catch oExp As Exception
             RollBackTransaction(lbTrasacationPending)
             VErr = New VError
-            lsErrorSource = oExp.Message
-            Select Case lsErrorSource
+            Select Case oExp.Message
                 Case "FK_Record$Budget_BudgetTypes_Record$Budget_BudgetTypes"
                     llErrNo = ERROR_NO_SUCH_BUDGET
                     lsMessage = GetErrorMessage(llErrNo)

@@ -162,7 +162,6 @@ Public Class VRecordGPFSeries
     ' As it involves database tranxactionns the code shoudl be between begin and commit transaction
     ''DateCreated=11/07/2010
     Public Sub CreateGPFSeries()
-        Dim lsMsg As String
         Dim lbBeginTransaction As Boolean
         Dim llErrNo As Long
         Dim lsErrorMessage As String
@@ -184,15 +183,14 @@ Public Class VRecordGPFSeries
         Catch Ex
             ErrorLog(Today, "PayCommission", "VRecordPaycommission", "Create PayCommission", Ex.Message)
 
-            '   If Initializedfailed value is false and if called from
-            '   outside and inside then only Rollback  otherwise not
+            '   Rolls back only when lbBeginTransaction says this call began the transaction;
+            '   a call nested in an outer transaction leaves that to the outer caller.
 
             RollBackTransaction(lbBeginTransaction)
             VErr = New VError
             'This part is important and should be done inall the class modules that are likely to get called as nested
-            lsMsg = Ex.Message
             'ALL THE BOLDFACED ITEMS SHOULD BE CHANGED ACCORDING TO THE METHOD AS WELL AS CONSTRAINTS DEFINED FOR EACH TABLE
-            Select Case lsMsg
+            Select Case Ex.Message
 
                 ' Ex.Message must equal the constraint name exactly; any other text, including a
                 ' longer message that contains it, falls to code 1.
@@ -279,7 +277,6 @@ Public Class VRecordGPFSeries
     ''DateCreated=11/07/2010
 
     Public Sub UpdateGPFSeries()
-        Dim lsMsg As String
         Dim lbBeginTransaction As Boolean
         Dim lsErrorMessage As String
         Dim llErrNo As Long
@@ -299,16 +296,15 @@ Public Class VRecordGPFSeries
             CommitTransaction(lbBeginTransaction)
         Catch Ex
             ErrorLog(Today, "PayCommission", "VRecordPaycommission", "Create PayCommission", Ex.Message)
-            '   If Initializedfailed value is false and if called from
-            '   outside and inside then only Rollback  otherwise not
+            '   Rolls back only when lbBeginTransaction says this call began the transaction;
+            '   a call nested in an outer transaction leaves that to the outer caller.
 
             RollBackTransaction(lbBeginTransaction)
 
             VErr = New VError
 
             'This part is important and should be done inall the class modules that are likely to get called as nested
-            lsMsg = Ex.Message
-            Select Case lsMsg
+            Select Case Ex.Message
 
                 Case "FK_Record$GPFSeries_Organisation"
                     lsErrorMessage = GetErrorMessage(ERROR_NO_SUCH_ORGANISATION)
@@ -446,7 +442,6 @@ Public Class VRecordGPFSeries
     'Code between begin and commit transactions
     ''DateCreated=11/07/2010
     Public Sub DeleteGPFSeries()
-        Dim lsMsg As String
         Dim lbBeginTransaction As Boolean
         Dim lsErrorMessage As String
         Dim llErrNo As Long
@@ -463,17 +458,16 @@ Public Class VRecordGPFSeries
             CommitTransaction(lbBeginTransaction)
 
         Catch Ex
-            '   If Initializedfailed value is false and if called from
-            '   outside and inside then only Rollback  otherwise not
+            '   Rolls back only when lbBeginTransaction says this call began the transaction;
+            '   a call nested in an outer transaction leaves that to the outer caller.
 
             RollBackTransaction(lbBeginTransaction)
             VErr = New VError
 
 
             'This part is important and should be done inall the class modules that are likely to get called as nested
-            lsMsg = Ex.Message
 
-            Select Case lsMsg
+            Select Case Ex.Message
                 ' Raised when another row still refers to this series; it maps to message 14.
                 Case "FK_Person$Expert_Record$GPFSeries"
                     lsErrorMessage = GetErrorMessage(ERROR_REFERENCE_WITH_EXISTING_PERSON)

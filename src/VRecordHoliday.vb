@@ -243,13 +243,11 @@ Public Class VRecordHoliday
             Call ErrorLog(Today, "Religion", "VRecordReligion", "Create CreateRecord", ex.Message)
             RollBackTransaction(lbFuncResult)
             VErr = New VError
-            Dim lsErrSource As String
-            lsErrSource = ex.Message
             Dim lsErrMsg As String
             Dim llErrNum As Long
             ' The whole exception message must equal a constraint name. Any other text, even one
             ' that contains the name, falls to error 1.
-            Select Case lsErrSource
+            Select Case ex.Message
                 Case "FK_Record$Holiday_Organisation"
                     llErrNum = ERROR_NO_SUCH_ORGANISATION
                     lsErrMsg = GetErrorMessage(llErrNum)
@@ -317,11 +315,9 @@ Public Class VRecordHoliday
             Call ErrorLog(Today, "Religion", "VRecordReligion", "Create CreateRecord", ex.Message)
             RollBackTransaction(lbFuncResult)
             VErr = New VError
-            Dim lsErrSource As String
-            lsErrSource = ex.Message
             Dim lsErrMsg As String
             Dim llErrNum As Long
-            Select Case lsErrSource
+            Select Case ex.Message
                 Case "FK_Record$Holiday_Organisation"
                     llErrNum = ERROR_NO_SUCH_ORGANISATION
                     lsErrMsg = GetErrorMessage(llErrNum)

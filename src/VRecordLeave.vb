@@ -298,9 +298,8 @@ Public Class VRecordLeave
             Call RollBackTransaction(lblnTransaction)
             Dim llngErrNo As Long, lsDBErrMsg As String
             VErr = New VError
-            lsDBErrMsg = ex.Message
 
-            Select Case lsDBErrMsg
+            Select Case ex.Message
 
 
                 Case "FK_Record$Leave_Organisation"
@@ -377,9 +376,8 @@ Public Class VRecordLeave
             Call RollBackTransaction(lblnTransaction)
             Dim llngErrNo As Long, lsDBErrMsg As String
             VErr = New VError
-            lsDBErrMsg = ex.Message
 
-            Select Case lsDBErrMsg
+            Select Case ex.Message
 
 
                 Case "FK_Record$Leave_Organisation"
@@ -539,8 +537,7 @@ Public Class VRecordLeave
             Call RollBackTransaction(lblnTransaction)
             Dim llngErrNo As Long, lsDBErrMsg As String
             VErr = New VError
-            lsDBErrMsg = ex.Message
-            Select Case lsDBErrMsg
+            Select Case ex.Message
                 Case Else
                     llngErrNo = ERROR_UNKNOWN
                     lsDBErrMsg = GetErrorMessage(llngErrNo)

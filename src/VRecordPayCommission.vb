@@ -170,7 +170,6 @@ Public Class VRecordPayCommission : Inherits VRecord : Implements IDisposable
         Dim llErrorNo As Long
         Dim lsErrorMessage As String
         Dim lbFlag As Boolean
-        Dim lsErrString As String
         VErr = Nothing
         Try
             lbFlag = BeginTransaction()
@@ -184,10 +183,9 @@ Public Class VRecordPayCommission : Inherits VRecord : Implements IDisposable
             ErrorLog(Today(), "PayCommission", "VRecordPaycommission", "Create PayCommission", ex.Message)
             RollBackTransaction(lbFlag)
             VErr = New VError
-            lsErrString = ex.Message
             ' The whole exception message is compared with the constraint names. Only an exact
             ' match picks a specific code; any other text becomes error 1.
-            Select Case lsErrString
+            Select Case ex.Message
                 Case "FK_Record$PayCommission_Organisation"
                     llErrorNo = ERROR_NO_SUCH_ORGANISATION
                     lsErrorMessage = GetErrorMessage(llErrorNo)
@@ -254,7 +252,6 @@ Public Class VRecordPayCommission : Inherits VRecord : Implements IDisposable
         Dim llErrorNo As Long
         Dim lsErrorMessage As String
         Dim lbFlag As Boolean
-        Dim lsErrString As String
         VErr = Nothing
         Try
 
@@ -268,8 +265,7 @@ Public Class VRecordPayCommission : Inherits VRecord : Implements IDisposable
             ErrorLog(Today(), "PayCommission", "VRecordPayCommission", "Create PayCommission", ex.Message)
             RollBackTransaction(lbFlag)
             VErr = New VError
-            lsErrString = ex.Message
-            Select Case lsErrString
+            Select Case ex.Message
                 Case "FK_Record$PayCommission_Organisation"
                     llErrorNo = ERROR_NO_SUCH_ORGANISATION
                     lsErrorMessage = GetErrorMessage(llErrorNo)
@@ -388,7 +384,6 @@ Public Class VRecordPayCommission : Inherits VRecord : Implements IDisposable
         Dim lbFlag As Boolean
         Dim llErrorNo As Long
         Dim lsErrorMessage As String
-        Dim lsMessage As String
 
         VErr = Nothing
         Try
@@ -405,8 +400,7 @@ Public Class VRecordPayCommission : Inherits VRecord : Implements IDisposable
         Catch ex As Exception
             RollBackTransaction(lbFlag)
             VErr = New VError
-            lsMessage = ex.Message
-            Select Case lsMessage
+            Select Case ex.Message
                 Case "FK_Record$Scale_Record$PayCommission"
                     llErrorNo = ERROR_REFERENCE_WITH_SCALE 'Me is refered by Scale
                 Case "Reffered With Scale"

@@ -266,7 +266,6 @@ Public Class VRecordScale
 		Dim lblnTransactionBegun As Boolean
 		Dim llErrNumber As Long
 		Dim lsMessage As String
-		Dim lsError As String
 		VErr = Nothing
 		Try
 			'Begin Transaction
@@ -283,12 +282,11 @@ Public Class VRecordScale
 
 			'Error Section
 			VErr = New VError()
-			lsError = excep.Message
 
 			' Matching is on the exact, whole exception message. A message that merely contains
 			' one of these constraint names falls through to the general error number 1. Both the
 			' created and the modified foreign keys map to the same number.
-			Select Case lsError
+			Select Case excep.Message
 				Case "FK_Record$Scale_Organisation"
 					llErrNumber = ERROR_NO_SUCH_ORGANISATION
 					lsMessage = GetErrorMessage(llErrNumber)
@@ -368,7 +366,6 @@ Public Class VRecordScale
 		Dim lblnTransactionBegun As Boolean
 		Dim llErrNumber As Long
 		Dim lsMessage As String
-		Dim lsError As String
 		VErr = Nothing
 		Try
 			'Begin Transaction
@@ -385,9 +382,8 @@ Public Class VRecordScale
 
 			'Error Section
 			VErr = New VError()
-			lsError = excep.Message
 
-			Select Case lsError
+			Select Case excep.Message
 				Case "FK_Record$Scale_Organisation"
 					llErrNumber = ERROR_NO_SUCH_ORGANISATION
 					lsMessage = GetErrorMessage(llErrNumber)
@@ -533,7 +529,6 @@ Public Class VRecordScale
 		Dim llErrNumber As Long
 		Dim lsMessage As String
 		Dim lblnTransactionBegun As Boolean
-		Dim lsError As String
 		VErr = Nothing
 		Try
 			lblnTransactionBegun = BeginTransaction()
@@ -543,8 +538,7 @@ Public Class VRecordScale
 		Catch excep As Exception
 			RollBackTransaction(lblnTransactionBegun)
 			VErr = New VError()
-			lsError = excep.Message
-			Select Case lsError
+			Select Case excep.Message
 				Case "FK_Exp_PayScaleDetails_Record$Scale"
 					llErrNumber = ERROR_REFERENCE_WITH_EXISTING_PERSON
 					lsMessage = GetErrorMessage(llErrNumber)

@@ -171,11 +171,10 @@ Public Class VRecordStream
             Dim lsErrorMessage As String
             Dim llErrorCode As Long
 
-            lsErrorMessage = Excep.Message
 
             ' Only a message equal to a whole constraint name gets a specific code. Created and
             ' Modified variants share a code, and any other text falls to code 1.
-            Select Case lsErrorMessage
+            Select Case Excep.Message
 
                 Case "FK_Record$Stream_Organisation"
                     llErrorCode = ERROR_NO_SUCH_ORGANISATION
@@ -256,9 +255,8 @@ GetQuote(ModifiedOn) & " , " & Status & "," & OrgID & " )"
             Dim lsErrorMessage As String
             Dim llErrorCode As Long
 
-            lsErrorMessage = Excep.Message
 
-            Select Case lsErrorMessage
+            Select Case Excep.Message
 
                 Case "FK_Record$Stream_Organisation"
                     llErrorCode = ERROR_NO_SUCH_ORGANISATION
@@ -440,9 +438,8 @@ GetQuote(ModifiedOn) & " , " & Status & "," & OrgID & " )"
             Dim lsErrorMessage As String
             Dim llErrorCode As Long
 
-            lsErrorMessage = Excep.Message
 
-            Select Case lsErrorMessage
+            Select Case Excep.Message
                 ' A qualification still pointing at this stream makes the delete fail with code
                 ' 32.
                 Case "FK_Record$Qualification_Record$Stream"

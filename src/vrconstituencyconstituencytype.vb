@@ -192,10 +192,9 @@ Public Class VRConstituencyConstituencyType : Inherits VRecordConstituency : Imp
             Dim errNum As Long
             Dim errDesc As String
             VErr = New VError
-            errDesc = ex.Message
             ' Known constraint names map to numbered messages; anything else becomes number 1. The
             ' exception is not raised again, so callers must read VErr to learn the outcome.
-            Select Case errDesc
+            Select Case ex.Message
                 Case "FK_Record$Constituency_Types_Organisation"
                     errNum = ERROR_NO_SUCH_ORGANISATION
                     errDesc = GetErrorMessage(errNum)
@@ -329,8 +328,7 @@ Public Class VRConstituencyConstituencyType : Inherits VRecordConstituency : Imp
             Dim errNum As Long
             Dim errDesc As String
             VErr = New VError
-            errDesc = ex.Message
-            Select Case errDesc
+            Select Case ex.Message
                 Case "FK_Record$Constituency_Types_Organisation"
                     errNum = ERROR_NO_SUCH_ORGANISATION
                     errDesc = GetErrorMessage(errNum)
@@ -375,8 +373,7 @@ Public Class VRConstituencyConstituencyType : Inherits VRecordConstituency : Imp
             Dim errNum As Long
             Dim errDesc As String
             VErr = New VError
-            errDesc = ex.Message
-            Select Case errDesc
+            Select Case ex.Message
                 Case "FK_Record$Constituency_Types_Organisation"
                     errNum = ERROR_NO_SUCH_ORGANISATION
                     errDesc = GetErrorMessage(errNum)
